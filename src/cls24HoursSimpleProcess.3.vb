@@ -42,7 +42,7 @@ Partial Public Class cls24HoursSimpleProcess
                     If vErrorFlag Then
                         Return False
                     Else
-                        objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord  :-EmployeeId='" & EmpID & "' Error : Invalid Branch", ToString(vAccountId))
+                        objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord  :-EmployeeId='" & EmpID & "' Error : Invalid Branch", Convert.ToString(vAccountId))
                         Return False
                     End If
                 End If
@@ -61,7 +61,7 @@ Partial Public Class cls24HoursSimpleProcess
                     If objFenrotoDataHalper.ErrorFlag Then
                         vErrorFlag = True
                         vErrorLog = objFenrotoDataHalper.ErrorLog
-                        objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord GetAttRegIdByEIdDate :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, ToString(vAccountId))
+                        objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord GetAttRegIdByEIdDate :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
                         Return False
                     Else
                         Dim vAttRec As Boolean = False
@@ -75,7 +75,7 @@ Partial Public Class cls24HoursSimpleProcess
                             If objFenrotoDataHalper.ErrorFlag Then
                                 vErrorFlag = True
                                 vErrorLog = objFenrotoDataHalper.ErrorLog
-                                objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord StoreAttendanceRegister :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, ToString(vAccountId))
+                                objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord StoreAttendanceRegister :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
                             End If
                             Return False
                         End If
@@ -89,7 +89,7 @@ Partial Public Class cls24HoursSimpleProcess
                         If objFenrotoDataHalper.ErrorFlag Then
                             vErrorFlag = True
                             vErrorLog = objFenrotoDataHalper.ErrorLog
-                            objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord UpdateAttendRegBranchStatus :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, ToString(vAccountId))
+                            objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord UpdateAttendRegBranchStatus :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
                         End If
                         Return False
                     End If
@@ -104,7 +104,7 @@ Partial Public Class cls24HoursSimpleProcess
                     If objFenrotoDataHalper.ErrorFlag Then
                         vErrorFlag = True
                         vErrorLog = objFenrotoDataHalper.ErrorLog
-                        objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord GetAttendanceRegisterId :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, ToString(vAccountId))
+                        objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord GetAttendanceRegisterId :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
                     End If
                     Return False
                 End If
@@ -140,7 +140,7 @@ Partial Public Class cls24HoursSimpleProcess
                                         If objFenrotoDataHalper.ErrorFlag Then
                                             vErrorFlag = True
                                             vErrorLog = objFenrotoDataHalper.ErrorLog
-                                            objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord1  :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, ToString(vAccountId))
+                                            objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord1  :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
                                         End If
                                         Return False
                                     End If
@@ -168,7 +168,7 @@ Partial Public Class cls24HoursSimpleProcess
                                                     If objFenrotoDataHalper.ErrorFlag Then
                                                         vErrorFlag = True
                                                         vErrorLog = objFenrotoDataHalper.ErrorLog
-                                                        objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord UpdateTM1 :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, ToString(vAccountId))
+                                                        objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord UpdateTM1 :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
                                                         Return False
                                                     End If
                                                 End If
@@ -190,7 +190,7 @@ Partial Public Class cls24HoursSimpleProcess
                                     If objFenrotoDataHalper.ErrorFlag Then
                                         vErrorFlag = True
                                         vErrorLog = objFenrotoDataHalper.ErrorLog
-                                        objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord2  :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, ToString(vAccountId))
+                                        objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord2  :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
                                     End If
                                     Return False
                                 End If
@@ -212,7 +212,7 @@ Partial Public Class cls24HoursSimpleProcess
                                                 If objFenrotoDataHalper.ErrorFlag Then
                                                     vErrorFlag = True
                                                     vErrorLog = objFenrotoDataHalper.ErrorLog
-                                                    objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord UpdateTM2 :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, ToString(vAccountId))
+                                                    objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord UpdateTM2 :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
                                                     Return False
                                                 End If
                                             End If
@@ -262,7 +262,7 @@ Partial Public Class cls24HoursSimpleProcess
                         If objFenrotoDataHalper.ErrorFlag Then
                             vErrorFlag = True
                             vErrorLog = objFenrotoDataHalper.ErrorLog
-                            objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord GetAttendanceRegisterId2 :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, ToString(vAccountId))
+                            objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord GetAttendanceRegisterId2 :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
                         End If
                         Return False
                     End If
@@ -275,7 +275,7 @@ Partial Public Class cls24HoursSimpleProcess
                         If objFenrotoDataHalper.ErrorFlag Then
                             vErrorFlag = True
                             vErrorLog = objFenrotoDataHalper.ErrorLog
-                            objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord CheckAttTMValid2 :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, ToString(vAccountId))
+                            objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord CheckAttTMValid2 :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
                             Return False
                         End If
                     Else
@@ -285,7 +285,7 @@ Partial Public Class cls24HoursSimpleProcess
                             If objFenrotoDataHalper.ErrorFlag Then
                                 vErrorFlag = True
                                 vErrorLog = objFenrotoDataHalper.ErrorLog
-                                objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord UpdateAttendanceRegister3 :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, ToString(vAccountId))
+                                objerr.GetErrorMessage("cls24HoursSimpleProcess : Function :SaveTimeRecord UpdateAttendanceRegister3 :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
                                 Return False
                             End If
                         End If
@@ -323,7 +323,7 @@ Partial Public Class cls24HoursSimpleProcess
 
                     Else
                         Dim vDayInd As Integer
-                        vDayInd = clsFENROTOEnumFn.GetDayIndex(vStrDayOfWeek)
+                        vDayInd = GetDayIndex(vStrDayOfWeek)
                         FromDate = GetEndDateOfWeek(vDayInd, CurrentProcessDate.Date)
                         ' Weeks are always seven days: ToDate is six days after FromDate.
                         ToDate = FromDate.AddDays(6)
@@ -352,7 +352,7 @@ Partial Public Class cls24HoursSimpleProcess
         Catch ex As Exception
             vErrorFlag = True
             vErrorLog = ex.Message
-            objerr.GetErrorMessage("cls24HoursSimpleProcess : Function : SaveTimeRecord :-EmployeeId='" & EmpID & "' Error :" & ex.Message, ToString(vAccountId))
+            objerr.GetErrorMessage("cls24HoursSimpleProcess : Function : SaveTimeRecord :-EmployeeId='" & EmpID & "' Error :" & ex.Message, Convert.ToString(vAccountId))
             Return False
         End Try
     End Function

@@ -14,8 +14,6 @@ Imports System.Globalization
 
 Partial Public Class clsVariablePattern
 
-    Public Property ErrorLog As String
-    Public Property ErrorFlag As Boolean
 
     Private Enum ShiftProcessMode
         TimeStamp

@@ -69,7 +69,7 @@ Partial Public Class clsVisiblilityProcess
 
             '-------Process for Rehire Aux Branch Transfer-------
             If LastProcessTimeStamp.Date.Equals(RecentDate) Then
-                RecentTimeStamp = GetBranchCreatedTS(BranchId)
+                GetBranchCreatedTS(BranchId)
                 If GetEmpTransferDetails(EmpID, BranchId, CurrentProcessDate, ProcDate) = False Then
                     Return False
                 End If
@@ -554,7 +554,7 @@ Partial Public Class clsVisiblilityProcess
             End If
 
             If LastProcessTimeStamp.Date.Equals(RecentDate) Then
-                RecentTimeStamp = GetBranchCreatedTS(BranchId)
+                GetBranchCreatedTS(BranchId)
                 If GetEmpTransferDetails(EmpID, BranchId, CurrentProcessDate, procdate) = False Then
                     Return False
                 End If
