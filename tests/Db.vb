@@ -65,4 +65,34 @@ Public MustInherit Class DbTest
             Return Command(cn, sql, args).ExecuteScalar()
         End Using
     End Function
+
+    ''' <summary>The account-wide rows every job reads: settings (week starts Monday), system params, leave year start.</summary>
+    Protected Shared Sub SeedSettings(Optional ByVal holidayShowFlag As Integer = 0)
+        Exec("INSERT INTO tblAccountSettings (FirstDayOfWeek, HolidayShowFlag) VALUES ('Monday', @p0)", holidayShowFlag)
+        Exec("INSERT INTO tblSystemParams (InSlot, OutSlot, InSlotMins_Rounding, OutSlotMins_Rounding) VALUES (60, 60, 0, 0)")
+        Exec("INSERT INTO tblLeaveYearStart (StartDate) VALUES ('2026-04-01')")
+    End Sub
+
+    Protected Shared Function SeedBranch(Optional ByVal visibilityStatus As Integer = 0, Optional ByVal createdTS As String = "2026-01-01") As Integer
+        Return CInt(Exec("INSERT INTO tblBranch (Branch_Code, Branch_Name, VisibilityStatus, CreatedTS) VALUES ('B1', 'Head Office', @p0, @p1)", visibilityStatus, createdTS))
+    End Function
+
+    Protected Shared Function SeedEmployee(ByVal branchId As Integer, Optional ByVal doj As String = "2026-01-01") As Integer
+        Return CInt(Exec("INSERT INTO tblEmployee (Emp_Code, FirstName, LastName, Branch_Id, DOJ, Email) VALUES ('E1', 'Ann', 'Lee', @p0, @p1, 'ann@example.test')", branchId, doj))
+    End Function
+
+    ''' <summary>A shift (times as HH:mm) allocated to the employee over the given dates.</summary>
+    Protected Shared Function SeedShift(ByVal branchId As Integer, ByVal empId As Integer, ByVal inTime As String, ByVal outTime As String, ByVal fromDate As String, ByVal toDate As String) As Integer
+        Dim plusDay As Integer = If(String.CompareOrdinal(outTime, inTime) < 0, 1, 0)
+        Dim shiftId As Integer = CInt(Exec("INSERT INTO tblShift (Name, Branch_Id, InTime, OutTime, PlusDay) VALUES ('Day', @p0, CONCAT('1900-01-01 ', @p1), CONCAT('1900-01-01 ', @p2), @p3)", branchId, inTime, outTime, plusDay))
+        Exec("INSERT INTO tblShiftAllocation (Emp_Id, Shift_Id, Branch_Id, StartDate, EndDate) VALUES (@p0, @p1, @p2, @p3, @p4)", empId, shiftId, branchId, fromDate, toDate)
+        Return shiftId
+    End Function
+
+    ''' <summary>Punches (yyyy-MM-dd HH:mm) of the employee at the branch.</summary>
+    Protected Shared Sub SeedPunches(ByVal empId As Integer, ByVal branchId As Integer, ParamArray stamps As String())
+        For Each stamp As String In stamps
+            Exec("INSERT INTO tblAttendanceLog (Emp_Id, DUID, Branch_Id, TimeStamp, VerifyMode) VALUES (@p0, @p0, @p1, @p2, 'FP')", empId, branchId, stamp)
+        Next
+    End Sub
 End Class
