@@ -21,12 +21,8 @@ Public MustInherit Class DbTest
         Exec(IO.File.ReadAllText(IO.Path.Combine(RepoDir(), "src", "Database", "02_fixed_rows.sql")))
     End Sub
 
-    Private Shared Function RepoDir() As String
-        Dim dir As String = AppContext.BaseDirectory
-        Do Until IO.Directory.Exists(IO.Path.Combine(dir, "src", "Database"))
-            dir = IO.Path.GetDirectoryName(dir.TrimEnd(IO.Path.DirectorySeparatorChar))
-        Loop
-        Return dir
+    Private Shared Function RepoDir(<Runtime.CompilerServices.CallerFilePath> Optional ByVal sourceFile As String = "") As String
+        Return IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(sourceFile))
     End Function
 
     Private Shared Function Command(ByVal cn As MySqlConnection, ByVal sql As String, ByVal args As Object()) As MySqlCommand

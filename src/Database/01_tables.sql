@@ -212,7 +212,7 @@ CREATE TABLE IF NOT EXISTS tblAttendanceRegister (
   Attendance_Date   DATE NOT NULL,
   AttStatus         INT NOT NULL,                            -- tblAttendanceStatus.Id
   Branch_Id         INT NOT NULL,
-  Late_Early_Status INT NOT NULL DEFAULT 0,
+  Late_Early_Status INT NULL DEFAULT 0,
   IsAux             INT NOT NULL DEFAULT 0,                  -- written for an aux branch
   CreatedOn         DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
   KEY ix_ar_emp (Employee_ID, Attendance_Date)
