@@ -199,9 +199,9 @@ Partial Public Class clsShiftTotalHoursProcess
                         'check whether last record Branch id is equal to current branch id
                         If vPreBrId = vBranchId Then
                             'Same branch record calculate variarbles
-                            vWorkedHour = CalulateHours(vInTime, vOutTime)
+                            vWorkedHour = vWorkedHour + CalulateHours(vInTime, vOutTime)
                             If vShiftNme <> "Variable" Then
-                                vDedHour = CalulateHours(vInTime, vOutTime)
+                                vDedHour = vDedHour + CalulateHours(vInTime, vOutTime)
                                 For Each bRow As DataRow In tblBranchTR.Rows
                                     Dim vBOutTime As Date = Convert.ToDateTime(bRow("BOutTime")).ToString("yyyy-MM-dd HH:mm")
                                     Dim vBInTime As Date = Convert.ToDateTime(bRow("BInTime")).ToString("yyyy-MM-dd HH:mm")
@@ -243,10 +243,10 @@ Partial Public Class clsShiftTotalHoursProcess
                                 ' Values are added by position and must follow the column order of
                                 ' tblEmployeeHour: AttRegId, BranchId, TotalHours, LateDeMin,
                                 ' EarlyDeMin, DeductionHour, BreakHours, IsDefault, JobRoleId,
-                                ' IgnorBreak.
-                                tblEmployeeHour.Rows.Add(AttRegId, vPreBrId, vTotalHours, vTotalLateDedMin, vTotalEaDedMin, vTotalDedHour, vTotalBreaks, vTTISdef, vJobRoleId, vIgnorBreak)
+                                ' IgnorBreak, MBFlag, MBreakmin (no manual-break rule here: 0, 0).
+                                tblEmployeeHour.Rows.Add(AttRegId, vPreBrId, vTotalHours, vTotalLateDedMin, vTotalEaDedMin, vTotalDedHour, vTotalBreaks, vTTISdef, vJobRoleId, vIgnorBreak, 0, 0)
                             Else
-                                tblEmployeeHour.Rows.Add(AttRegId, vPreBrId, vWorkedHour, vLateDeMin, vEalyDeMin, vDedHour, vBreakMin, vIsDefault, vJobRoleId, vIgnorBreak)
+                                tblEmployeeHour.Rows.Add(AttRegId, vPreBrId, vWorkedHour, vLateDeMin, vEalyDeMin, vDedHour, vBreakMin, vIsDefault, vJobRoleId, vIgnorBreak, 0, 0)
 
                             End If
                             'Reinitialize variable 
@@ -303,9 +303,9 @@ Partial Public Class clsShiftTotalHoursProcess
                             Dim vTotalDedHour As Integer = vDedHour + vTTDedHour
                             Dim vTotalBreaks As Integer = vBreakMin + vTTBreak
 
-                            tblEmployeeHour.Rows.Add(AttRegId, vBranchId, vTotalHours, vTotalLateDedMin, vTotalEaDedMin, vTotalDedHour, vTotalBreaks, vTTISdef, vJobRoleId, vIgnorBreak)
+                            tblEmployeeHour.Rows.Add(AttRegId, vBranchId, vTotalHours, vTotalLateDedMin, vTotalEaDedMin, vTotalDedHour, vTotalBreaks, vTTISdef, vJobRoleId, vIgnorBreak, 0, 0)
                         Else
-                            tblEmployeeHour.Rows.Add(AttRegId, vBranchId, vWorkedHour, vLateDeMin, vEalyDeMin, vDedHour, vBreakMin, vIsDefault, vJobRoleId, vIgnorBreak)
+                            tblEmployeeHour.Rows.Add(AttRegId, vBranchId, vWorkedHour, vLateDeMin, vEalyDeMin, vDedHour, vBreakMin, vIsDefault, vJobRoleId, vIgnorBreak, 0, 0)
                         End If
                     End If
 
