@@ -406,14 +406,6 @@ CREATE TABLE IF NOT EXISTS tblWeekWiseDayCalc (
   KEY ix_wwdc (Emp_Id, Leave_Id, WeekEnd)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
-CREATE TABLE IF NOT EXISTS tblEmpTotalDayCalc (
-  Id             INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-  Emp_Id         INT NOT NULL,
-  Leave_Id       INT NOT NULL,
-  Allocated_Days DOUBLE NOT NULL DEFAULT 0,
-  KEY ix_etdc (Emp_Id, Leave_Id)
-) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
-
 -- Earned-leave system per branch: percentage and working hours for a period.
 CREATE TABLE IF NOT EXISTS tblEarnLeaveSystem (
   Id                   INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
