@@ -448,6 +448,7 @@ Partial Public Class FENROTODataHelper
                 .Columns.Add("Remark")
                 .Columns.Add("ValidEntry").DataType = GetType(Integer)
                 .Columns.Add("ChangeStatusId").DataType = GetType(Integer)
+                .Columns.Add("BranchId").DataType = GetType(Integer)
             End With
             sSQL = "EXEC spgetProcessedRecordsForProcess '" & CStr(EmpID) & "','" & LastProcessTimeStamp.ToString("yyyy-MM-dd") & "'"
             cn = objSql.OpenDatabaseConnection
@@ -456,7 +457,7 @@ Partial Public Class FENROTODataHelper
                 ' Date is formatted without a time, so it is stored at midnight, while InTime and
                 ' OutTime keep seconds. A null in any of these date columns makes
                 ' Convert.ToDateTime throw, and the whole call then returns Nothing.
-                dt.Rows.Add(dr("id"), dr("Shift_id"), Convert.ToDateTime(dr("Date")).ToString("yyyy-MM-dd"), Convert.ToDateTime(dr("InTime")).ToString("yyyy-MM-dd HH:mm:ss"), Convert.ToDateTime(dr("OutTime")).ToString("yyyy-MM-dd HH:mm:ss"), dr("Defaulter"), dr("Approved"), dr("Remark"), dr("Valid_Entry"), dr("ChangeStatus_Id"))
+                dt.Rows.Add(dr("id"), dr("Shift_id"), Convert.ToDateTime(dr("Date")).ToString("yyyy-MM-dd"), Convert.ToDateTime(dr("InTime")).ToString("yyyy-MM-dd HH:mm:ss"), Convert.ToDateTime(dr("OutTime")).ToString("yyyy-MM-dd HH:mm:ss"), dr("Defaulter"), dr("Approved"), dr("Remark"), dr("Valid_Entry"), dr("ChangeStatus_Id"), dr("Branch_ID"))
             Loop
             dr.Close()
             Return dt

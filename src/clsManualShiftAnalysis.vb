@@ -241,7 +241,7 @@ Public Class clsManualShiftAnalysis
                 Return False
             End If
             Dim StatusSR As Boolean = objFenrotoDataHalper.DeleteSTRByAttRegId(VattRegId)
-            If Status = False Then
+            If StatusSR = False Then
                 If objFenrotoDataHalper.ErrorFlag = True Then
                     vErrorFlag = True
                     vErrorLog = objFenrotoDataHalper.ErrorLog
@@ -373,7 +373,7 @@ Public Class clsManualShiftAnalysis
                 Return False
             End If
             Dim StatusSR As Boolean = objFenrotoDataHalper.DeleteSTRByAttRegId(VattRegId)
-            If Status = False Then
+            If StatusSR = False Then
                 If objFenrotoDataHalper.ErrorFlag = True Then
                     vErrorFlag = True
                     vErrorLog = objFenrotoDataHalper.ErrorLog

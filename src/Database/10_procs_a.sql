@@ -503,7 +503,7 @@ DROP PROCEDURE IF EXISTS spgetProcessedRecordsForProcess$$
 CREATE PROCEDURE spgetProcessedRecordsForProcess(IN pEmpId INT, IN pDate DATE)
 BEGIN
   SELECT id, Shift_id, Date, InTime, OutTime, Defaulter, Approved, Remark,
-         Valid_Entry, ChangeStatus_Id
+         Valid_Entry, ChangeStatus_Id, Branch_ID
     FROM tblTimeRecord
    WHERE Employee_id = pEmpId AND Date = pDate AND ChangeStatus_Id NOT IN (3, 4)
    ORDER BY InTime, id;
