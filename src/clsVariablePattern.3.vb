@@ -436,7 +436,7 @@ Partial Public Class clsVariablePattern
                             vStartDate = CurrentProcessDate.Date
                             vEndDate = CurrentProcessDate.Date.AddDays(6)
                         Case Else
-                            Dim vHoliday As Integer = GetDayIndex(WeekHoliday)
+                            Dim vHoliday As Integer = GetReDayIndex(WeekHoliday)
                             ' On any other day the week start comes from GetEndDateOfWeek, and the
                             ' range still spans 7 days. Day calculation runs from the processed
                             ' date, not the week start, to vEndDate.

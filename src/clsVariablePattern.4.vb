@@ -258,7 +258,7 @@ Partial Public Class clsVariablePattern
 
                 Else
 
-                    Dim iDayIndex = GetDayIndex(str47Day)
+                    Dim iDayIndex = GetReDayIndex(str47Day)
 
                     SevenDayStartDate = GetEndDateOfWeek(iDayIndex, CurrentProcessDate.Date)
                     SevenDayEndDate = SevenDayStartDate.AddDays(6)
