@@ -241,6 +241,7 @@ Partial Public Class cls24HoursSimpleProcess
                         If GetTimeLogForAxBranchFP(CurrentProcessDate.Date, vBranchId, DUID) = False Then Return False
                     End If
                 End If
+                getProcessedRecords(CurrentProcessDate.Date)
                 processDate(CurrentProcessDate.Date, BranchPWOSFlag)
                 CurrentProcessDate = CurrentProcessDate.Date.AddDays(1)
             End While
@@ -313,7 +314,6 @@ Partial Public Class cls24HoursSimpleProcess
 
 
                 ' This runs before each day's time log is read, here and in StartMultiDevice.
-                ' AuxBranchStart reads the log without it.
                 getProcessedRecords(CurrentProcessDate.Date)
                 If HWapproveStatus = 1 Then
                     If PWDapproveStatus = 1 Then

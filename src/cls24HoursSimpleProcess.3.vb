@@ -323,7 +323,7 @@ Partial Public Class cls24HoursSimpleProcess
 
                     Else
                         Dim vDayInd As Integer
-                        vDayInd = GetDayIndex(vStrDayOfWeek)
+                        vDayInd = GetReDayIndex(vStrDayOfWeek)
                         FromDate = GetEndDateOfWeek(vDayInd, CurrentProcessDate.Date)
                         ' Weeks are always seven days: ToDate is six days after FromDate.
                         ToDate = FromDate.AddDays(6)

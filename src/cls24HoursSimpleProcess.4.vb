@@ -279,7 +279,7 @@ Partial Public Class cls24HoursSimpleProcess
                     WeekStartDate = CurrentProcessDate.Date
                     WeekendDate = CurrentProcessDate.Date.AddDays(6)
                 Else
-                    Dim day As Integer = GetDayIndex(WeekStartDay)
+                    Dim day As Integer = GetReDayIndex(WeekStartDay)
 
                     ' The returned date is used as the start of the week. The end of the week is
                     ' six days after it.

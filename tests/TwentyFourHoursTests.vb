@@ -1,0 +1,339 @@
+''' <summary>
+''' cls24HoursSimpleProcess: punches of visibility-status-1 branches (and every branch of account 226) paired
+''' across midnight. The standard day: a 22:00-06:00 shift from 2 March, punches 2 March 22:05 and 3 March 05:55.
+''' </summary>
+Public Class TwentyFourHoursTests
+    Inherits DbTest
+
+    Private Const Account As Integer = 226
+
+    ''' <summary>Settings (round mode on, so hours are counted), a visibility-1 branch last processed on 2 March, an employee on the night shift.</summary>
+    Private Shared Function NightShift(ByRef br As Integer, Optional ByVal lastProcessed As String = "2026-03-02") As Integer
+        SeedSettings()
+        Exec("UPDATE tblAccountSettings SET Round_Status = 1")
+        br = SeedBranch(1)
+        Exec("UPDATE tblBranch SET VisibilityHours = 12, LastDownloadTimeStamp = '2026-03-04 12:00', LastProcessedTimeStamp = @p1 WHERE Id = @p0", br, lastProcessed)
+        Dim emp As Integer = SeedEmployee(br)
+        SeedShift(br, emp, "22:00", "06:00", "2026-03-02", "2026-03-31")
+        Return emp
+    End Function
+
+    Private Shared Function Standard(ByRef br As Integer) As Integer
+        Dim emp As Integer = NightShift(br)
+        SeedPunches(emp, br, "2026-03-02 22:05", "2026-03-03 05:55")
+        Return emp
+    End Function
+
+    ''' <summary>Live time records: "date in-out" with times as dd HH:mm, ordered by in time.</summary>
+    Private Shared Function Pairs(ByVal emp As Integer) As String
+        Dim parts As New List(Of String)
+        For Each r As DataRow In Rows("SELECT Date, InTime, OutTime FROM tblTimeRecord WHERE Employee_id = @p0 AND ChangeStatus_Id NOT IN (3, 4) ORDER BY InTime", emp).Rows
+            parts.Add(CDate(r(0)).ToString("MM-dd") & " " & CDate(r(1)).ToString("dd HH:mm") & "-" & CDate(r(2)).ToString("dd HH:mm"))
+        Next
+        Return String.Join("; ", parts)
+    End Function
+
+    ''' <summary>Register rows as "MM-dd:status".</summary>
+    Private Shared Function Register(ByVal emp As Integer) As String
+        Dim parts As New List(Of String)
+        For Each r As DataRow In Rows("SELECT Attendance_Date, AttStatus FROM tblAttendanceRegister WHERE Employee_ID = @p0 ORDER BY Attendance_Date, id", emp).Rows
+            parts.Add(CDate(r(0)).ToString("MM-dd") & ":" & r(1).ToString())
+        Next
+        Return String.Join(" ", parts)
+    End Function
+
+    ''' <summary>Minutes counted for the register row of that date.</summary>
+    Private Shared Function Minutes(ByVal emp As Integer, ByVal day As String) As Double
+        Return CDbl(Scalar("SELECT h.ActualHours FROM tblShAttTotalHours h JOIN tblAttendanceRegister a ON a.id = h.AttReg_Id WHERE a.Employee_ID = @p0 AND a.Attendance_Date = @p1 ORDER BY h.id DESC LIMIT 1", emp, day))
+    End Function
+
+    Private Shared Sub AssertStandardDay(ByVal emp As Integer)
+        Assert.Equal("03-02 02 22:05-03 05:55", Pairs(emp))
+        Assert.StartsWith("03-02:1", Register(emp))
+        Assert.Equal(470.0, Minutes(emp, "2026-03-02"))
+    End Sub
+
+    ' ------------------------------------------------------------------ one test a job
+
+    <Fact>
+    Public Sub Start_PairsNightShiftAcrossMidnight()
+        Dim br As Integer
+        Dim emp As Integer = Standard(br)
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Dim ok As Boolean = p.Start(CULng(emp), #3/3/2026#, br)
+        Assert.True(ok, p.ErrorLog)
+        AssertStandardDay(emp)
+        Assert.Equal("03-02:1 03-03:3", Register(emp))
+    End Sub
+
+    <Fact>
+    Public Sub ReStart_RebuildsTheRange()
+        Dim br As Integer
+        Dim emp As Integer = Standard(br)
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Dim ok As Boolean = p.ReStart(CULng(emp), #3/2/2026#, #3/3/2026#, br)
+        Assert.True(ok, p.ErrorLog)
+        AssertStandardDay(emp)
+    End Sub
+
+    <Fact>
+    Public Sub LeaveStart_RewritesProcessedDayAsLeave()
+        Dim br As Integer
+        Dim emp As Integer = Standard(br)
+        Assert.True(New cls24HoursSimpleProcess(Account).Start(CULng(emp), #3/3/2026#, br))
+        Dim lt As Long = Exec("INSERT INTO tblLeaveType (Name) VALUES ('Annual')")
+        Exec("INSERT INTO tblLeaveApplication (Employee_id, Leave_id, FromDate, ToDate) VALUES (@p0, @p1, '2026-03-03', '2026-03-03')", emp, lt)
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Dim ok As Boolean = p.LeaveStart(CULng(emp), #3/2/2026#, #3/3/2026#, br)
+        Assert.True(ok, p.ErrorLog)
+        AssertStandardDay(emp)
+        Assert.Equal("03-02:1 03-03:5", Register(emp))
+    End Sub
+
+    <Fact>
+    Public Sub TransferStart_ProcessesTheNewBranch()
+        Dim br As Integer
+        Dim emp As Integer = Standard(br)
+        Exec("INSERT INTO tblEmpTransfer (EmpId, Transfer_Date, Old_BranchId, New_BranchId) VALUES (@p0, '2026-03-02', 99, @p1)", emp, br)
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Dim ok As Boolean = p.TransferStart(CULng(emp), #3/2/2026#, #3/3/2026#, br)
+        Assert.True(ok, p.ErrorLog)
+        AssertStandardDay(emp)
+    End Sub
+
+    <Fact>
+    Public Sub AddStart_ProcessesGivenDays()
+        Dim br As Integer
+        Dim emp As Integer = Standard(br)
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Dim ok As Boolean = p.AddStart(emp, #3/2/2026#, #3/2/2026#, br)
+        Assert.True(ok, p.ErrorLog)
+        AssertStandardDay(emp)
+    End Sub
+
+    <Fact>
+    Public Sub AuxBranchStart_ReadsPunchesByDeviceUserAtAuxBranch()
+        Dim br As Integer
+        Dim emp As Integer = NightShift(br)
+        Dim aux As Integer = SeedBranch(1)
+        Exec("UPDATE tblBranch SET VisibilityHours = 12, LastDownloadTimeStamp = '2026-03-04 12:00', LastProcessedTimeStamp = '2026-03-01' WHERE Id = @p0", aux)
+        Exec("UPDATE tblShift SET Branch_Id = @p0", aux)
+        Exec("INSERT INTO tblEmpMultiBranch (Emp_Id, Branch_Id, DUID, FromDate, ToDate) VALUES (@p0, @p1, 77, '2026-03-01', '2100-01-01')", emp, aux)
+        Exec("INSERT INTO tblAttendanceLog (Emp_Id, DUID, Branch_Id, TimeStamp, VerifyMode) VALUES (NULL, 77, @p0, '2026-03-02 22:05', 'FP'), (NULL, 77, @p0, '2026-03-03 05:55', 'FP')", aux)
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Dim ok As Boolean = p.AuxBranchStart(CULng(emp), #3/3/2026#, 77, aux)
+        Assert.True(ok, p.ErrorLog)
+        Assert.Equal("03-02 02 22:05-03 05:55", Pairs(emp))
+        Assert.Equal("03-02:1", Register(emp))
+    End Sub
+
+    <Fact>
+    Public Sub StartMultiDevice_PairsPunchesFromTwoDevices()
+        Dim br As Integer
+        Dim emp As Integer = NightShift(br)
+        Exec("INSERT INTO tblAttendanceLog (Emp_Id, DUID, Branch_Id, Device_Id, TimeStamp, VerifyMode) VALUES (@p0, @p0, @p1, 1, '2026-03-02 22:05', 'FP'), (@p0, @p0, @p1, 2, '2026-03-03 05:55', 'FP')", emp, br)
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Dim ok As Boolean = p.StartMultiDevice(CULng(emp), #3/3/2026#, br)
+        Assert.True(ok, p.ErrorLog)
+        AssertStandardDay(emp)
+    End Sub
+
+    <Fact>
+    Public Sub ReStartMultiDevice_RebuildsTheRange()
+        Dim br As Integer
+        Dim emp As Integer = Standard(br)
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Dim ok As Boolean = p.ReStartMultiDevice(CULng(emp), #3/2/2026#, #3/3/2026#, br)
+        Assert.True(ok, p.ErrorLog)
+        AssertStandardDay(emp)
+    End Sub
+
+    <Fact>
+    Public Sub MobileProcess_PairsMobilePunches()
+        Dim br As Integer
+        Dim emp As Integer = NightShift(br)
+        Exec("INSERT INTO tblMobileLog (Emp_Id, TimeStamp, Mode) VALUES (@p0, '2026-03-02 22:05', 'In'), (@p0, '2026-03-02 23:50', 'Out')", emp)
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Dim ok As Boolean = p.MobileProcess(emp, #3/2/2026#)
+        Assert.True(ok, p.ErrorLog)
+        Assert.Equal("03-02 02 22:05-02 23:50", Pairs(emp))
+        Assert.Equal("03-02:1", Register(emp))
+    End Sub
+
+    <Fact>
+    Public Sub GetEmpAuxBranchDetails_LoadsTheAllocations()
+        Dim br As Integer
+        Dim emp As Integer = NightShift(br)
+        Exec("INSERT INTO tblEmpMultiBranch (Emp_Id, Branch_Id, DUID, FromDate, ToDate) VALUES (@p0, @p1, 77, '2026-03-01', '2100-01-01')", emp, br)
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Assert.True(p.GetEmpAuxBranchDetails(emp), p.ErrorLog)
+        ' ReStart selects on these columns (EmpId, BranchId, ToDate) of the loaded allocations.
+        Dim t As DataTable = CType(GetType(cls24HoursSimpleProcess).GetField("tblEmpMultiBranch", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(p), DataTable)
+        Assert.Single(t.Select("EmpId='" & emp & "' And BranchId='" & br & "' And ToDate='2100-01-01 00:00:00'"))
+    End Sub
+
+    <Fact>
+    Public Sub GetNotify_StoresNotificationAndAction()
+        Dim br As Integer
+        Dim emp As Integer = NightShift(br)
+        Dim reg As Integer = CInt(Exec("INSERT INTO tblAttendanceRegister (Employee_ID, Attendance_Date, AttStatus, Branch_Id) VALUES (@p0, '2026-03-02', 1, @p1)", emp, br))
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Dim ok As Boolean = p.getNotify(reg, 500, "Ann Lee", "E1", "Head Office", "B1", #3/2/2026#, "ALEFlagReq", emp, 11, br)
+        Assert.True(ok, p.ErrorLog)
+        Dim n As DataTable = Rows("SELECT URL, Message, REmpId, EmpId FROM tblNotification")
+        Assert.Single(n.Rows)
+        Assert.Equal("Attendance/LateEarlyFlagRequest.aspx&EmpId=" & emp & "&Bid=" & br & "&AttDate=02-03-2026", CStr(n.Rows(0)("URL")))
+        Assert.Equal("Ann Lee(E1) From Head Office(B1) has clocked in without Shift 02-03-2026", CStr(n.Rows(0)("Message")))
+        Dim a As DataTable = Rows("SELECT AttRegId, AttFlag, RequestFor FROM tblLateEarlyAction")
+        Assert.Single(a.Rows)
+        Assert.Equal(New Integer() {reg, 11, 500}, New Integer() {CInt(a.Rows(0)(0)), CInt(a.Rows(0)(1)), CInt(a.Rows(0)(2))})
+        ' Called again for the same register, recipient and flag: nothing is added.
+        Assert.True(p.getNotify(reg, 500, "Ann Lee", "E1", "Head Office", "B1", #3/2/2026#, "ALEFlagReq", emp, 11, br))
+        Assert.Equal(1L, CLng(Scalar("SELECT COUNT(*) FROM tblNotification")))
+    End Sub
+
+    ' ------------------------------------------------------------------ through FENROTO
+
+    <Theory>
+    <InlineData("Start", 226, 0)>
+    <InlineData("Start", 300, 1)>
+    <InlineData("ReStart", 226, 0)>
+    <InlineData("ReStart", 300, 1)>
+    <InlineData("LeaveStart", 226, 0)>
+    <InlineData("LeaveStart", 300, 1)>
+    <InlineData("TransferStart", 226, 0)>
+    <InlineData("TransferStart", 300, 1)>
+    <InlineData("AddStart", 226, 0)>
+    <InlineData("AddStart", 300, 1)>
+    <InlineData("ShiftChangeReStart", 226, 0)>
+    <InlineData("ShiftChangeReStart", 300, 1)>
+    Public Sub Fenroto_DispatchesToTwentyFourHours(ByVal job As String, ByVal accountId As Integer, ByVal visibility As Integer)
+        Dim br As Integer
+        Dim emp As Integer = Standard(br)
+        Exec("UPDATE tblBranch SET VisibilityStatus = @p0", visibility)
+        Dim f As New FENROTO(accountId)
+        ' LeaveStart rewrites days already processed, so Start runs first.
+        If job = "LeaveStart" Then Assert.True(f.Start(CULng(emp), #3/3/2026#, br))
+        Dim ok As Boolean
+        Select Case job
+            Case "Start" : ok = f.Start(CULng(emp), #3/3/2026#, br)
+            Case "ReStart" : ok = f.ReStart(CULng(emp), #3/2/2026#, #3/3/2026#, br)
+            Case "LeaveStart" : ok = f.LeaveStart(CULng(emp), #3/2/2026#, #3/3/2026#, br)
+            Case "TransferStart" : ok = f.TransferStart(CULng(emp), #3/2/2026#, #3/3/2026#, br)
+            Case "AddStart" : ok = f.AddStart(emp, #3/2/2026#, #3/2/2026#, br)
+            Case "ShiftChangeReStart" : ok = f.ShiftChangeReStart(CULng(emp), #3/2/2026#, #3/3/2026#, br)
+        End Select
+        Assert.True(ok, f.ErrorLog)
+        AssertStandardDay(emp)
+    End Sub
+
+    ' ------------------------------------------------------------------ rules
+
+    <Fact>
+    Public Sub MissingOutPunch_KeepsOpenRecordAsDefaulter()
+        Dim br As Integer
+        Dim emp As Integer = NightShift(br)
+        SeedPunches(emp, br, "2026-03-02 22:05")
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Assert.True(p.Start(CULng(emp), #3/3/2026#, br), p.ErrorLog)
+        Assert.Equal("03-02 02 22:05-01 00:00", Pairs(emp))
+        Assert.Equal(9, CInt(Scalar("SELECT Defaulter FROM tblTimeRecord")))
+        Assert.StartsWith("03-02:1", Register(emp))
+    End Sub
+
+    <Fact>
+    Public Sub DayWithoutPunches_IsStoredAsWorkOff()
+        Dim br As Integer
+        Dim emp As Integer = NightShift(br)
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Assert.True(p.Start(CULng(emp), #3/3/2026#, br), p.ErrorLog)
+        Assert.Equal("", Pairs(emp))
+        Assert.Equal("03-02:3 03-03:3", Register(emp))
+    End Sub
+    <Fact>
+    Public Sub PunchesWithoutShift_UnderPwos_MarksDayAndNotifiesApprover()
+        Dim br As Integer
+        SeedSettings()
+        br = SeedBranch(1)
+        Exec("UPDATE tblBranch SET PWOSFlag = 1, VisibilityHours = 12, LastDownloadTimeStamp = '2026-03-04 12:00', LastProcessedTimeStamp = '2026-03-02' WHERE Id = @p0", br)
+        Exec("INSERT INTO tblShift (Name, Branch_Id, InTime, OutTime, PlusDay) VALUES ('Night', @p0, '1900-01-01 22:00', '1900-01-01 06:00', 1)", br)
+        Dim emp As Integer = SeedEmployee(br)
+        Dim boss As Integer = SeedEmployee(br)
+        Exec("UPDATE tblEmployee SET Designation_Id = IF(Id = @p0, 1, 2) WHERE Id IN (@p0, @p1)", emp, boss)
+        Exec("INSERT INTO tblNotiApprovalRule (Designation_Id, AppDesignation_Id) VALUES (1, 2)")
+        SeedPunches(emp, br, "2026-03-02 22:05", "2026-03-03 05:55")
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Assert.True(p.Start(CULng(emp), #3/2/2026#, br), p.ErrorLog)
+        Assert.Equal("", Pairs(emp))
+        Assert.Equal("3|11", String.Join("|", Rows("SELECT AttStatus, Late_Early_Status FROM tblAttendanceRegister WHERE Employee_ID = @p0", emp).Rows(0).ItemArray))
+        Dim n As DataTable = Rows("SELECT REmpId, EmpId, Message FROM tblNotification")
+        Assert.Single(n.Rows)
+        Assert.Equal(emp & "|" & boss & "|Ann Lee(E1) From Head Office(B1) has clocked in without Shift 02-03-2026", String.Join("|", n.Rows(0).ItemArray))
+    End Sub
+
+    <Theory>
+    <InlineData(1, 6)>
+    <InlineData(0, 1)>
+    Public Sub PunchesOnHoliday_StatusFollowsHolidayShowFlag(ByVal showFlag As Integer, ByVal status As Integer)
+        Dim br As Integer
+        Dim emp As Integer = Standard(br)
+        Exec("UPDATE tblAccountSettings SET HolidayShowFlag = @p0", showFlag)
+        Exec("INSERT INTO tblHoliday (HolidayDate, Name) VALUES ('2026-03-02', 'Bank holiday')")
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Assert.True(p.Start(CULng(emp), #3/2/2026#, br), p.ErrorLog)
+        Assert.Equal("03-02 02 22:05-03 05:55", Pairs(emp))
+        Assert.Equal("03-02:" & status, Register(emp))
+    End Sub
+
+    <Theory>
+    <InlineData(0, 0, "02 22:05-01 00:00")>
+    <InlineData(1, 0, "02 22:05-03 05:55")>
+    <InlineData(0, 1, "02 22:05-01 00:00")>
+    <InlineData(1, 1, "02 22:05-03 05:55")>
+    Public Sub ApprovalFlags_PickWhichPunchModesCount(ByVal hw As Integer, ByVal pwd As Integer, ByVal pair As String)
+        Dim br As Integer
+        Dim emp As Integer = NightShift(br)
+        Exec("UPDATE tblEmployee SET HWApproveStatus = @p0, PWDApproveStatus = @p1", hw, pwd)
+        Exec("INSERT INTO tblAttendanceLog (Emp_Id, DUID, Branch_Id, TimeStamp, VerifyMode) VALUES (@p0, @p0, @p1, '2026-03-02 22:05', 'FP'), (@p0, @p0, @p1, '2026-03-03 05:55', 'HW')", emp, br)
+        ' FP and FP+PWD loaders leave the HW out-punch aside; FP+HW takes it on 2 March (its window runs to
+        ' the next day's end); all modes read one day only, so 3 March's pass closes the open record.
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Assert.True(p.Start(CULng(emp), #3/3/2026#, br), p.ErrorLog)
+        Assert.Equal("03-02 " & pair, Pairs(emp))
+    End Sub
+    <Theory>
+    <InlineData(12, True, "03-02 02 22:05-03 05:55")>
+    <InlineData(6, True, "03-02 02 22:05-01 00:00; 03-02 03 05:55-01 00:00")>
+    <InlineData(0, False, "03-02 02 22:05-01 00:00")>
+    Public Sub OpenRecord_IsClosedNextDayWithinVisibilityHours(ByVal visibilityHours As Integer, ByVal ok As Boolean, ByVal pair As String)
+        Dim br As Integer
+        Dim emp As Integer = Standard(br)
+        ' All punch modes are read one day at a time, so 2 March leaves 22:05 open.
+        Exec("UPDATE tblEmployee SET HWApproveStatus = 1, PWDApproveStatus = 1")
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Assert.True(p.Start(CULng(emp), #3/2/2026#, br), p.ErrorLog)
+        Exec("UPDATE tblBranch SET VisibilityHours = @p0, LastProcessedTimeStamp = '2026-03-03'", visibilityHours)
+        ' Beyond the visibility hours the out-punch opens a record of its own; without them the run stops.
+        Assert.Equal(ok, New cls24HoursSimpleProcess(Account).Start(CULng(emp), #3/3/2026#, br))
+        Assert.Equal(pair, Pairs(emp))
+    End Sub
+    <Theory>
+    <InlineData("Start")>
+    <InlineData("AddStart")>
+    Public Sub WorkedTuesday_AddsLeaveDayValueToMondayToSundayWeek(ByVal job As String)
+        Dim br As Integer
+        Dim emp As Integer = NightShift(br, "2026-03-03")
+        Exec("UPDATE tblShiftAllocation SET StartDate = '2026-03-03'")
+        Dim lt As Long = Exec("INSERT INTO tblLeaveType (Name) VALUES ('Annual')")
+        Exec("INSERT INTO tblEmployeeLeave (Emp_Id, Leave_Id, Allocated_Days) VALUES (@p0, @p1, 20)", emp, lt)
+        Exec("INSERT INTO tblLeaveCalculation (Leave_Id, Calc_Percentage, EffectiveFrom) VALUES (@p0, 10, '2026-01-01')", lt)
+        SeedPunches(emp, br, "2026-03-03 22:05", "2026-03-04 05:55")
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Dim ok As Boolean = If(job = "Start", p.Start(CULng(emp), #3/3/2026#, br), p.AddStart(emp, #3/3/2026#, #3/3/2026#, br))
+        Assert.True(ok, p.ErrorLog)
+        Assert.Equal("03-03 03 22:05-04 05:55", Pairs(emp))
+        Dim w As DataRow = Rows("SELECT WeekEnd, WeekValue FROM tblWeekWiseDayCalc WHERE Emp_Id = @p0", emp).Rows(0)
+        Assert.Equal(#3/8/2026#, CDate(w("WeekEnd")))
+        Assert.Equal(0.1, CDbl(w("WeekValue")))
+    End Sub
+End Class
