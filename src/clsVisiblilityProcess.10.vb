@@ -332,6 +332,7 @@ Partial Public Class clsVisiblilityProcess
                                 End If
                             End If
                         End If
+                        getProcessedRecords(CurrentProcessDate.Date)
                         processDate(CurrentProcessDate.Date)
                     End If
 

@@ -420,7 +420,7 @@ Partial Public Class clsVisiblilityProcess
                         dtWeekStartDate = CurrentProcessDate.Date
                         dtWeekEndDate = CurrentProcessDate.Date.AddDays(6)
                     Else
-                        Dim WeekStartDayOfWeek As Integer = GetDayIndex(strWeekstartDay)
+                        Dim WeekStartDayOfWeek As Integer = GetReDayIndex(strWeekstartDay)
                         ' The result of GetEndDateOfWeek is used as the week start, and the week
                         ' end is always six days after it.
                         dtWeekStartDate = GetEndDateOfWeek(WeekStartDayOfWeek, CurrentProcessDate.Date)

@@ -333,7 +333,7 @@ Partial Public Class clsVisiblilityProcess
 
                 Else
 
-                    Dim index As Integer = GetDayIndex(DayOfWeek)
+                    Dim index As Integer = GetReDayIndex(DayOfWeek)
 
                     SD = GetEndDateOfWeek(index, CurrentProcessDate.Date)
                     ED = SD.AddDays(6)

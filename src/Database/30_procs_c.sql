@@ -163,7 +163,8 @@ END$$
 
 -- =============================================================================== time records (11)
 
--- GetEmpLastTimeRecord: the employee's time records of the day, oldest first (the caller keeps the
+-- GetEmpLastTimeRecord: the employee's current time records of the day (rows reset by a reprocess, 3/4,
+-- and deleted ones, 8, left out), oldest first (the caller keeps the
 -- last row). An open record has OutTime 1900-01-01 00:00:00, never NULL (the caller converts it).
 DROP PROCEDURE IF EXISTS spGetEmpLastTimeRecord$$
 CREATE PROCEDURE spGetEmpLastTimeRecord(IN p_EmpId INT, IN p_ProDate DATE)
@@ -173,7 +174,7 @@ BEGIN
     FROM tblTimeRecord t
    WHERE t.Employee_id = p_EmpId
      AND t.Date = p_ProDate
-     AND t.ChangeStatus_Id <> 8
+     AND t.ChangeStatus_Id NOT IN (3, 4, 8)
    ORDER BY t.InTime, t.id;
 END$$
 
