@@ -110,7 +110,7 @@ Partial Public Class clsShiftTotalHoursProcess
 #Region "ROund IN"
     '24-08-2017
     Public Function RoundInTime_268_CustomIn2(ByVal vTInTime As Date, ByVal vSInTime As Date, ByVal vT6Time As Date, ByVal vT624Time As Date, ByVal BranchId As Integer, _
-                                              ByVal vT7Time As Date, ByVal vInTimeRoundOff As Integer, ByVal vInTimeROStatus As String, ByVal vLateFlag As Boolean, ByVal vLateTime As Date) As Date
+                                              ByVal vT7Time As Date, ByVal vInTimeRoundOff As Integer, ByVal vInTimeROStatus As String, ByRef vLateFlag As Boolean, ByRef vLateTime As Date) As Date
         Try
             ' Branch 11 checks its two fixed windows before the grace rule, so a punch inside
             ' either window ignores the shift start.
