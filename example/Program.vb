@@ -1,5 +1,3 @@
-Imports TimeManager.AttendanceProcess
-
 ''' <summary>
 ''' Runs one FENROTO job: Example JOB ACCOUNT EMPLOYEE FROMDATE [TODATE] BRANCH, dates as yyyy-MM-dd.
 ''' JOB is Start (one date), ReStart, LeaveStart, TransferStart, AddStart or ShiftChangeReStart.

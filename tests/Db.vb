@@ -1,5 +1,3 @@
-Imports MySqlConnector
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>

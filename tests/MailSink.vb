@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
-
 ''' <summary>
 ''' A one-message SMTP sink on 127.0.0.1 for the mail that getNotify sends; it points the library's
 ''' SMTP settings at itself and keeps the message text it receives.

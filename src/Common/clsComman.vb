@@ -1,6 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.Globalization
-Imports System.Net.Mail
 Namespace Global.Common
     ''' <summary>
     ''' Shared helpers of one account: action URLs, date and time text from the screens, and the

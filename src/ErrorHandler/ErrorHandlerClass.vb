@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Namespace Global.ErrorHandler
     ''' <summary>
     ''' Records an error message with its account and time in the error log table, where it can be

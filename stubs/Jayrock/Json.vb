@@ -1,9 +1,5 @@
 ' Stand-in for the Jayrock JSON library (not served by any registry here): only the members that
 ' clsManualShiftAnalysis calls. Parsing and writing hand on to System.Text.Json.
-Imports System.Collections
-Imports System.IO
-Imports System.Text
-Imports System.Text.Json
 
 Namespace Jayrock.Json
     ''' <summary>A JSON number, kept as the text it was read from.</summary>

@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Namespace Global.TimeManager.Core
     ''' <summary>
     ''' Opens connections and runs commands for one account. The connection string is read from

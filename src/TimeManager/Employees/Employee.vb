@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Namespace Global.TimeManager.Employees
     ''' <summary>Employee lists of one account.</summary>
     Public Class Employee

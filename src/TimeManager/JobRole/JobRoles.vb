@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Namespace Global.TimeManager.JobRole
     ''' <summary>Job role rules of one account.</summary>
     Public Class JobRoles

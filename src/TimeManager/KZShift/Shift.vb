@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Namespace Global.TimeManager.KZShift
     ''' <summary>Shift details of one account.</summary>
     Public Class Shift

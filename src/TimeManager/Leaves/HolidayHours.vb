@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Namespace Global.TimeManager.Leaves
     ''' <summary>Earned holiday rules of one account.</summary>
     Public Class HolidayHours

@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Namespace Global.TimeManager.Notifications
     ''' <summary>The notifications of one account: adds a notification and finds its id again.</summary>
     Public Class Notification
