@@ -613,7 +613,7 @@ Public Class RecalculateEarnedHoursTests
     Public Sub ReCalculate_StoresContractedEarnedHoursForTheRegionsLeaveAndOffDays()
         SeedSettings()
         Exec("UPDATE tblLeaveYearStart SET StartDate = @p0", Date.Today.AddDays(-100).ToString("yyyy-MM-dd"))
-        Dim region As Integer = CInt(Exec("INSERT INTO tblRegion (Name) VALUES ('North')"))
+        Dim region As Integer = 4
         Dim branch As Integer = SeedBranch()
         Exec("UPDATE tblBranch SET Region_Id = @p0 WHERE Id = @p1", region, branch)
         Dim emp As Integer = SeedEmployee(branch)

@@ -44,11 +44,6 @@ CREATE TABLE IF NOT EXISTS tblAttendanceStatus (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 -- ---------------------------------------------------------------- branches and people
-CREATE TABLE IF NOT EXISTS tblRegion (
-  Id   INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-  Name VARCHAR(100) NOT NULL DEFAULT ''
-) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
-
 CREATE TABLE IF NOT EXISTS tblBranch (
   Id                     INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   Branch_Code            VARCHAR(50)  NOT NULL DEFAULT '',
