@@ -246,91 +246,81 @@ END$$
 -- Every reader returns TimeStamp in time order. Plain readers take every VerifyMode;
 -- FPPWD readers FP and PWD only.
 
+-- The punch reader behind every punch-log procedure: punches in the window (both ends included), of the
+-- employee or of the device user id (DUID), at the branch when one is given, of the verify modes listed
+-- ('FP,PWD', ...) when a list is given.
+DROP PROCEDURE IF EXISTS spReadPunches$$
+CREATE PROCEDURE spReadPunches(IN pEmpId INT, IN pDUID INT, IN pBranchId INT, IN pFrom DATETIME, IN pTo DATETIME,
+                               IN pModes VARCHAR(20))
+BEGIN
+  SELECT TimeStamp FROM tblAttendanceLog
+   WHERE (pEmpId IS NULL OR Emp_Id = pEmpId) AND (pDUID IS NULL OR DUID = pDUID)
+     AND (pBranchId IS NULL OR Branch_Id = pBranchId)
+     AND TimeStamp BETWEEN pFrom AND pTo
+     AND (pModes IS NULL OR FIND_IN_SET(VerifyMode, pModes) > 0)
+   ORDER BY TimeStamp, Id;
+END$$
+
 DROP PROCEDURE IF EXISTS spGetEmpAttLogByDate$$
 CREATE PROCEDURE spGetEmpAttLogByDate(IN pEmpId INT, IN pFrom DATETIME, IN pTo DATETIME)
 BEGIN
-  SELECT TimeStamp FROM tblAttendanceLog
-   WHERE Emp_Id = pEmpId AND TimeStamp BETWEEN pFrom AND pTo
-   ORDER BY TimeStamp;
+  CALL spReadPunches(pEmpId, NULL, NULL, pFrom, pTo, NULL);
 END$$
 
 DROP PROCEDURE IF EXISTS spGetEmpAttLogByDateFPPWD$$
 CREATE PROCEDURE spGetEmpAttLogByDateFPPWD(IN pEmpId INT, IN pFrom DATETIME, IN pTo DATETIME)
 BEGIN
-  SELECT TimeStamp FROM tblAttendanceLog
-   WHERE Emp_Id = pEmpId AND TimeStamp BETWEEN pFrom AND pTo
-     AND VerifyMode IN ('FP', 'PWD')
-   ORDER BY TimeStamp;
+  CALL spReadPunches(pEmpId, NULL, NULL, pFrom, pTo, 'FP,PWD');
 END$$
 
 DROP PROCEDURE IF EXISTS spGetEmpAttLogLastTr$$
 CREATE PROCEDURE spGetEmpAttLogLastTr(IN pEmpId INT, IN pFrom DATETIME, IN pTo DATETIME)
 BEGIN
-  SELECT TimeStamp FROM tblAttendanceLog
-   WHERE Emp_Id = pEmpId AND TimeStamp BETWEEN pFrom AND pTo
-   ORDER BY TimeStamp;
+  CALL spReadPunches(pEmpId, NULL, NULL, pFrom, pTo, NULL);
 END$$
 
 DROP PROCEDURE IF EXISTS spGetEmpAttLogFPPWDLastTr$$
 CREATE PROCEDURE spGetEmpAttLogFPPWDLastTr(IN pEmpId INT, IN pFrom DATETIME, IN pTo DATETIME)
 BEGIN
-  SELECT TimeStamp FROM tblAttendanceLog
-   WHERE Emp_Id = pEmpId AND TimeStamp BETWEEN pFrom AND pTo
-     AND VerifyMode IN ('FP', 'PWD')
-   ORDER BY TimeStamp;
+  CALL spReadPunches(pEmpId, NULL, NULL, pFrom, pTo, 'FP,PWD');
 END$$
 
 -- Punches of the employee at one branch.
 DROP PROCEDURE IF EXISTS spGetEmpAttLogForTra$$
 CREATE PROCEDURE spGetEmpAttLogForTra(IN pEmpId INT, IN pFrom DATETIME, IN pTo DATETIME, IN pBranchId INT)
 BEGIN
-  SELECT TimeStamp FROM tblAttendanceLog
-   WHERE Emp_Id = pEmpId AND Branch_Id = pBranchId AND TimeStamp BETWEEN pFrom AND pTo
-   ORDER BY TimeStamp;
+  CALL spReadPunches(pEmpId, NULL, pBranchId, pFrom, pTo, NULL);
 END$$
 
 DROP PROCEDURE IF EXISTS spGetEmpAttLogForTraFPPWD$$
 CREATE PROCEDURE spGetEmpAttLogForTraFPPWD(IN pEmpId INT, IN pFrom DATETIME, IN pTo DATETIME, IN pBranchId INT)
 BEGIN
-  SELECT TimeStamp FROM tblAttendanceLog
-   WHERE Emp_Id = pEmpId AND Branch_Id = pBranchId AND TimeStamp BETWEEN pFrom AND pTo
-     AND VerifyMode IN ('FP', 'PWD')
-   ORDER BY TimeStamp;
+  CALL spReadPunches(pEmpId, NULL, pBranchId, pFrom, pTo, 'FP,PWD');
 END$$
 
 -- Punches at an aux branch, by the employee's user id on that branch's devices (DUID).
 DROP PROCEDURE IF EXISTS spGetTimeLogForAxBranch$$
 CREATE PROCEDURE spGetTimeLogForAxBranch(IN pDUID INT, IN pFrom DATETIME, IN pTo DATETIME, IN pBranchId INT)
 BEGIN
-  SELECT TimeStamp FROM tblAttendanceLog
-   WHERE DUID = pDUID AND Branch_Id = pBranchId AND TimeStamp BETWEEN pFrom AND pTo
-   ORDER BY TimeStamp;
+  CALL spReadPunches(NULL, pDUID, pBranchId, pFrom, pTo, NULL);
 END$$
 
 DROP PROCEDURE IF EXISTS spGetTimeLogForAxBranchFPPWD$$
 CREATE PROCEDURE spGetTimeLogForAxBranchFPPWD(IN pDUID INT, IN pFrom DATETIME, IN pTo DATETIME, IN pBranchId INT)
 BEGIN
-  SELECT TimeStamp FROM tblAttendanceLog
-   WHERE DUID = pDUID AND Branch_Id = pBranchId AND TimeStamp BETWEEN pFrom AND pTo
-     AND VerifyMode IN ('FP', 'PWD')
-   ORDER BY TimeStamp;
+  CALL spReadPunches(NULL, pDUID, pBranchId, pFrom, pTo, 'FP,PWD');
 END$$
 
 DROP PROCEDURE IF EXISTS spGetTimeLogForAxBranchLastTR$$
 CREATE PROCEDURE spGetTimeLogForAxBranchLastTR(IN pDUID INT, IN pFrom DATETIME, IN pTo DATETIME, IN pBranchId INT)
 BEGIN
-  SELECT TimeStamp FROM tblAttendanceLog
-   WHERE DUID = pDUID AND Branch_Id = pBranchId AND TimeStamp BETWEEN pFrom AND pTo
-   ORDER BY TimeStamp;
+  CALL spReadPunches(NULL, pDUID, pBranchId, pFrom, pTo, NULL);
 END$$
 
 DROP PROCEDURE IF EXISTS spGetTimeLogForAxBranchFPPWDLastTR$$
 CREATE PROCEDURE spGetTimeLogForAxBranchFPPWDLastTR(IN pDUID INT, IN pFrom DATETIME, IN pTo DATETIME, IN pBranchId INT)
 BEGIN
-  SELECT TimeStamp FROM tblAttendanceLog
-   WHERE DUID = pDUID AND Branch_Id = pBranchId AND TimeStamp BETWEEN pFrom AND pTo
-     AND VerifyMode IN ('FP', 'PWD')
-   ORDER BY TimeStamp;
+  CALL spReadPunches(NULL, pDUID, pBranchId, pFrom, pTo, 'FP,PWD');
 END$$
 
 -- ============================================================ attendance register

@@ -517,33 +517,21 @@ END$$
 DROP PROCEDURE IF EXISTS spGetEmpTimeLogFP$$
 CREATE PROCEDURE spGetEmpTimeLogFP(IN p_EmpId INT, IN p_FromDate DATETIME, IN p_ToDate DATETIME)
 BEGIN
-  SELECT TimeStamp
-    FROM tblAttendanceLog
-   WHERE Emp_Id = p_EmpId AND TimeStamp BETWEEN p_FromDate AND p_ToDate
-     AND VerifyMode = 'FP'
-   ORDER BY TimeStamp, Id;
+  CALL spReadPunches(p_EmpId, NULL, NULL, p_FromDate, p_ToDate, 'FP');
 END$$
 
 -- GetEmpTimeLogFPHW: the employee's fingerprint and hardware (card) punches in the window.
 DROP PROCEDURE IF EXISTS spGetEmpTimeLogFPHW$$
 CREATE PROCEDURE spGetEmpTimeLogFPHW(IN p_EmpId INT, IN p_FromDate DATETIME, IN p_ToDate DATETIME)
 BEGIN
-  SELECT TimeStamp
-    FROM tblAttendanceLog
-   WHERE Emp_Id = p_EmpId AND TimeStamp BETWEEN p_FromDate AND p_ToDate
-     AND VerifyMode IN ('FP', 'HW')
-   ORDER BY TimeStamp, Id;
+  CALL spReadPunches(p_EmpId, NULL, NULL, p_FromDate, p_ToDate, 'FP,HW');
 END$$
 
 -- GetEmpTimeLogFPLastTr: fingerprint punches from the exact last processed moment on.
 DROP PROCEDURE IF EXISTS spGetEmpTimeLogFPLastTr$$
 CREATE PROCEDURE spGetEmpTimeLogFPLastTr(IN p_EmpId INT, IN p_FromDate DATETIME, IN p_ToDate DATETIME)
 BEGIN
-  SELECT TimeStamp
-    FROM tblAttendanceLog
-   WHERE Emp_Id = p_EmpId AND TimeStamp BETWEEN p_FromDate AND p_ToDate
-     AND VerifyMode = 'FP'
-   ORDER BY TimeStamp, Id;
+  CALL spReadPunches(p_EmpId, NULL, NULL, p_FromDate, p_ToDate, 'FP');
 END$$
 
 -- GetUniqueBrIDTS: the branches the employee punched at in the window.

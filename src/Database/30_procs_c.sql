@@ -23,64 +23,35 @@ DELIMITER $$
 DROP PROCEDURE IF EXISTS spGetEmpTimeLogFPHWLastTr$$
 CREATE PROCEDURE spGetEmpTimeLogFPHWLastTr(IN p_EmpId INT, IN p_FromDate DATETIME, IN p_ToDate DATETIME)
 BEGIN
-  SELECT l.TimeStamp
-    FROM tblAttendanceLog l
-   WHERE l.Emp_Id = p_EmpId
-     AND l.TimeStamp BETWEEN p_FromDate AND p_ToDate
-     AND l.VerifyMode IN ('FP', 'HW')
-   ORDER BY l.TimeStamp;
+  CALL spReadPunches(p_EmpId, NULL, NULL, p_FromDate, p_ToDate, 'FP,HW');
 END$$
 
 -- GetEmpTimeLogByDateTraFP: the employee's FP punches at one branch.
 DROP PROCEDURE IF EXISTS spGetEmpAttLogForTraFP$$
 CREATE PROCEDURE spGetEmpAttLogForTraFP(IN p_EmpId INT, IN p_FromDate DATETIME, IN p_ToDate DATETIME, IN p_BranchId INT)
 BEGIN
-  SELECT l.TimeStamp
-    FROM tblAttendanceLog l
-   WHERE l.Emp_Id = p_EmpId
-     AND l.Branch_Id = p_BranchId
-     AND l.TimeStamp BETWEEN p_FromDate AND p_ToDate
-     AND l.VerifyMode = 'FP'
-   ORDER BY l.TimeStamp;
+  CALL spReadPunches(p_EmpId, NULL, p_BranchId, p_FromDate, p_ToDate, 'FP');
 END$$
 
 -- GetEmpTimeLogByDateTraFPHW: the employee's FP and HW punches at one branch.
 DROP PROCEDURE IF EXISTS spGetEmpAttLogForTraFPHW$$
 CREATE PROCEDURE spGetEmpAttLogForTraFPHW(IN p_EmpId INT, IN p_FromDate DATETIME, IN p_ToDate DATETIME, IN p_BranchId INT)
 BEGIN
-  SELECT l.TimeStamp
-    FROM tblAttendanceLog l
-   WHERE l.Emp_Id = p_EmpId
-     AND l.Branch_Id = p_BranchId
-     AND l.TimeStamp BETWEEN p_FromDate AND p_ToDate
-     AND l.VerifyMode IN ('FP', 'HW')
-   ORDER BY l.TimeStamp;
+  CALL spReadPunches(p_EmpId, NULL, p_BranchId, p_FromDate, p_ToDate, 'FP,HW');
 END$$
 
 -- GetTimeLogForAxBranchFP: FP punches of device user p_DUID at an aux branch.
 DROP PROCEDURE IF EXISTS spGetTimeLogForAxBranchFP$$
 CREATE PROCEDURE spGetTimeLogForAxBranchFP(IN p_DUID INT, IN p_FromDate DATETIME, IN p_ToDate DATETIME, IN p_BranchId INT)
 BEGIN
-  SELECT l.TimeStamp
-    FROM tblAttendanceLog l
-   WHERE l.DUID = p_DUID
-     AND l.Branch_Id = p_BranchId
-     AND l.TimeStamp BETWEEN p_FromDate AND p_ToDate
-     AND l.VerifyMode = 'FP'
-   ORDER BY l.TimeStamp;
+  CALL spReadPunches(NULL, p_DUID, p_BranchId, p_FromDate, p_ToDate, 'FP');
 END$$
 
 -- GetTimeLogForAxBranchFPHW: FP and HW punches of device user p_DUID at an aux branch.
 DROP PROCEDURE IF EXISTS spGetTimeLogForAxBranchFPHW$$
 CREATE PROCEDURE spGetTimeLogForAxBranchFPHW(IN p_DUID INT, IN p_FromDate DATETIME, IN p_ToDate DATETIME, IN p_BranchId INT)
 BEGIN
-  SELECT l.TimeStamp
-    FROM tblAttendanceLog l
-   WHERE l.DUID = p_DUID
-     AND l.Branch_Id = p_BranchId
-     AND l.TimeStamp BETWEEN p_FromDate AND p_ToDate
-     AND l.VerifyMode IN ('FP', 'HW')
-   ORDER BY l.TimeStamp;
+  CALL spReadPunches(NULL, p_DUID, p_BranchId, p_FromDate, p_ToDate, 'FP,HW');
 END$$
 
 -- GetTimeLogForAxBranchFPLastTR: as spGetTimeLogForAxBranchFP; the caller starts the window at the
@@ -88,77 +59,42 @@ END$$
 DROP PROCEDURE IF EXISTS spGetTimeLogForAxBranchFPLastTR$$
 CREATE PROCEDURE spGetTimeLogForAxBranchFPLastTR(IN p_DUID INT, IN p_FromDate DATETIME, IN p_ToDate DATETIME, IN p_BranchId INT)
 BEGIN
-  SELECT l.TimeStamp
-    FROM tblAttendanceLog l
-   WHERE l.DUID = p_DUID
-     AND l.Branch_Id = p_BranchId
-     AND l.TimeStamp BETWEEN p_FromDate AND p_ToDate
-     AND l.VerifyMode = 'FP'
-   ORDER BY l.TimeStamp;
+  CALL spReadPunches(NULL, p_DUID, p_BranchId, p_FromDate, p_ToDate, 'FP');
 END$$
 
 -- GetTimeLogForAxBranchFPHWLastTR
 DROP PROCEDURE IF EXISTS spGetTimeLogForAxBranchFPHWLastTR$$
 CREATE PROCEDURE spGetTimeLogForAxBranchFPHWLastTR(IN p_DUID INT, IN p_FromDate DATETIME, IN p_ToDate DATETIME, IN p_BranchId INT)
 BEGIN
-  SELECT l.TimeStamp
-    FROM tblAttendanceLog l
-   WHERE l.DUID = p_DUID
-     AND l.Branch_Id = p_BranchId
-     AND l.TimeStamp BETWEEN p_FromDate AND p_ToDate
-     AND l.VerifyMode IN ('FP', 'HW')
-   ORDER BY l.TimeStamp;
+  CALL spReadPunches(NULL, p_DUID, p_BranchId, p_FromDate, p_ToDate, 'FP,HW');
 END$$
 
 -- GetEmpTimeLogForLastTR: the employee's punches (every mode) at one branch from the last processed time.
 DROP PROCEDURE IF EXISTS spGetEmpTimeLogForLastTR$$
 CREATE PROCEDURE spGetEmpTimeLogForLastTR(IN p_EmpId INT, IN p_FromDate DATETIME, IN p_ToDate DATETIME, IN p_BranchId INT)
 BEGIN
-  SELECT l.TimeStamp
-    FROM tblAttendanceLog l
-   WHERE l.Emp_Id = p_EmpId
-     AND l.Branch_Id = p_BranchId
-     AND l.TimeStamp BETWEEN p_FromDate AND p_ToDate
-   ORDER BY l.TimeStamp;
+  CALL spReadPunches(p_EmpId, NULL, p_BranchId, p_FromDate, p_ToDate, NULL);
 END$$
 
 -- GetEmpTimeLogForLastTRFPPWD
 DROP PROCEDURE IF EXISTS spGetEmpTimeLogForLastTRFPPWD$$
 CREATE PROCEDURE spGetEmpTimeLogForLastTRFPPWD(IN p_EmpId INT, IN p_FromDate DATETIME, IN p_ToDate DATETIME, IN p_BranchId INT)
 BEGIN
-  SELECT l.TimeStamp
-    FROM tblAttendanceLog l
-   WHERE l.Emp_Id = p_EmpId
-     AND l.Branch_Id = p_BranchId
-     AND l.TimeStamp BETWEEN p_FromDate AND p_ToDate
-     AND l.VerifyMode IN ('FP', 'PWD')
-   ORDER BY l.TimeStamp;
+  CALL spReadPunches(p_EmpId, NULL, p_BranchId, p_FromDate, p_ToDate, 'FP,PWD');
 END$$
 
 -- GetEmpTimeLogForLastTRFP
 DROP PROCEDURE IF EXISTS spGetEmpTimeLogForLastTRFP$$
 CREATE PROCEDURE spGetEmpTimeLogForLastTRFP(IN p_EmpId INT, IN p_FromDate DATETIME, IN p_ToDate DATETIME, IN p_BranchId INT)
 BEGIN
-  SELECT l.TimeStamp
-    FROM tblAttendanceLog l
-   WHERE l.Emp_Id = p_EmpId
-     AND l.Branch_Id = p_BranchId
-     AND l.TimeStamp BETWEEN p_FromDate AND p_ToDate
-     AND l.VerifyMode = 'FP'
-   ORDER BY l.TimeStamp;
+  CALL spReadPunches(p_EmpId, NULL, p_BranchId, p_FromDate, p_ToDate, 'FP');
 END$$
 
 -- GetEmpTimeLogForLastTRFPHW
 DROP PROCEDURE IF EXISTS spGetEmpTimeLogForLastTRFPHW$$
 CREATE PROCEDURE spGetEmpTimeLogForLastTRFPHW(IN p_EmpId INT, IN p_FromDate DATETIME, IN p_ToDate DATETIME, IN p_BranchId INT)
 BEGIN
-  SELECT l.TimeStamp
-    FROM tblAttendanceLog l
-   WHERE l.Emp_Id = p_EmpId
-     AND l.Branch_Id = p_BranchId
-     AND l.TimeStamp BETWEEN p_FromDate AND p_ToDate
-     AND l.VerifyMode IN ('FP', 'HW')
-   ORDER BY l.TimeStamp;
+  CALL spReadPunches(p_EmpId, NULL, p_BranchId, p_FromDate, p_ToDate, 'FP,HW');
 END$$
 
 -- =============================================================================== time records (11)
@@ -356,60 +292,46 @@ BEGIN
 END$$
 
 -- The five "already flagged or approved" checks: a row when the employee's register row of the day
--- carries the flag (or its approved state), or holds an action with it.
-DROP PROCEDURE IF EXISTS spCheckEmpLateORApp$$
-CREATE PROCEDURE spCheckEmpLateORApp(IN p_EmpId INT, IN p_AttDate DATE)
+-- carries the flag or its approved state (flag + 1), or holds an action with either.
+DROP PROCEDURE IF EXISTS spCheckEmpFlagOrApp$$
+CREATE PROCEDURE spCheckEmpFlagOrApp(IN p_EmpId INT, IN p_AttDate DATE, IN p_Flag INT)
 BEGIN
   SELECT ar.id, ar.Late_Early_Status
     FROM tblAttendanceRegister ar
    WHERE ar.Employee_ID = p_EmpId
      AND ar.Attendance_Date = p_AttDate
-     AND (ar.Late_Early_Status IN (1, 2)
-          OR EXISTS (SELECT 1 FROM tblLateEarlyAction a WHERE a.AttRegId = ar.id AND a.AttFlag IN (1, 2)));
+     AND (ar.Late_Early_Status IN (p_Flag, p_Flag + 1)
+          OR EXISTS (SELECT 1 FROM tblLateEarlyAction a WHERE a.AttRegId = ar.id AND a.AttFlag IN (p_Flag, p_Flag + 1)));
+END$$
+
+DROP PROCEDURE IF EXISTS spCheckEmpLateORApp$$
+CREATE PROCEDURE spCheckEmpLateORApp(IN p_EmpId INT, IN p_AttDate DATE)
+BEGIN
+  CALL spCheckEmpFlagOrApp(p_EmpId, p_AttDate, 1);
 END$$
 
 DROP PROCEDURE IF EXISTS spCheckEmpEarlyOrApp$$
 CREATE PROCEDURE spCheckEmpEarlyOrApp(IN p_EmpId INT, IN p_AttDate DATE)
 BEGIN
-  SELECT ar.id, ar.Late_Early_Status
-    FROM tblAttendanceRegister ar
-   WHERE ar.Employee_ID = p_EmpId
-     AND ar.Attendance_Date = p_AttDate
-     AND (ar.Late_Early_Status IN (3, 4)
-          OR EXISTS (SELECT 1 FROM tblLateEarlyAction a WHERE a.AttRegId = ar.id AND a.AttFlag IN (3, 4)));
+  CALL spCheckEmpFlagOrApp(p_EmpId, p_AttDate, 3);
 END$$
 
 DROP PROCEDURE IF EXISTS spCheckEmpClockInEarlyOrApp$$
 CREATE PROCEDURE spCheckEmpClockInEarlyOrApp(IN p_EmpId INT, IN p_AttDate DATE)
 BEGIN
-  SELECT ar.id, ar.Late_Early_Status
-    FROM tblAttendanceRegister ar
-   WHERE ar.Employee_ID = p_EmpId
-     AND ar.Attendance_Date = p_AttDate
-     AND (ar.Late_Early_Status IN (7, 8)
-          OR EXISTS (SELECT 1 FROM tblLateEarlyAction a WHERE a.AttRegId = ar.id AND a.AttFlag IN (7, 8)));
+  CALL spCheckEmpFlagOrApp(p_EmpId, p_AttDate, 7);
 END$$
 
 DROP PROCEDURE IF EXISTS spCheckEmpClockOutLateOrAPP$$
 CREATE PROCEDURE spCheckEmpClockOutLateOrAPP(IN p_EmpId INT, IN p_AttDate DATE)
 BEGIN
-  SELECT ar.id, ar.Late_Early_Status
-    FROM tblAttendanceRegister ar
-   WHERE ar.Employee_ID = p_EmpId
-     AND ar.Attendance_Date = p_AttDate
-     AND (ar.Late_Early_Status IN (9, 10)
-          OR EXISTS (SELECT 1 FROM tblLateEarlyAction a WHERE a.AttRegId = ar.id AND a.AttFlag IN (9, 10)));
+  CALL spCheckEmpFlagOrApp(p_EmpId, p_AttDate, 9);
 END$$
 
 DROP PROCEDURE IF EXISTS spCheckPresentWOShiftorApp$$
 CREATE PROCEDURE spCheckPresentWOShiftorApp(IN p_EmpId INT, IN p_AttDate DATE)
 BEGIN
-  SELECT ar.id, ar.Late_Early_Status
-    FROM tblAttendanceRegister ar
-   WHERE ar.Employee_ID = p_EmpId
-     AND ar.Attendance_Date = p_AttDate
-     AND (ar.Late_Early_Status IN (11, 12)
-          OR EXISTS (SELECT 1 FROM tblLateEarlyAction a WHERE a.AttRegId = ar.id AND a.AttFlag IN (11, 12)));
+  CALL spCheckEmpFlagOrApp(p_EmpId, p_AttDate, 11);
 END$$
 
 -- =============================================================================== approvers and employee (9, 10)
