@@ -15,18 +15,12 @@ Namespace Global.TimeManager.Employees
         End Property
 
         Private Function GetTable(ByVal vProc As String, ByVal vParam As SqlParameter) As DataTable
-            Dim cn As SqlConnection = Nothing
             Try
                 vErrorLog = String.Empty
-                cn = objSql.OpenDatabaseConnection()
-                Dim dt As New DataTable
-                dt.Load(objSql.ExecuteReader(cn, CommandType.StoredProcedure, vProc, New SqlParameter() {vParam}))
-                Return dt
+                Return objSql.ExecuteDataTable(CommandType.StoredProcedure, vProc, New SqlParameter() {vParam})
             Catch ex As Exception
                 vErrorLog = vProc & " : " & ex.Message
                 Return Nothing
-            Finally
-                objSql.CloseDatabaseConncetion(cn)
             End Try
         End Function
 
