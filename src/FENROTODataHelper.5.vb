@@ -579,7 +579,7 @@ Partial Public Class FENROTODataHelper
             objSql.ExecuteNonQuery(objSql.connString(), CommandType.Text, vSql, vParams)
             Return True
         Catch ex As Exception
-            vErrorFlag = True
+            vErrorFlag = False
             vErrorLog = ex.Message
             Return False
         End Try

@@ -80,8 +80,8 @@ Partial Public Class clsShiftTotalHoursProcess
             ' A rule id of 0 means the shift has no rule of its own, and the default deduction
             ' rule is used instead.
             If vDeductionRuleId = 0 Then
-                If objFenrotoDataHalper.ErrorFlag = True Then
-                    vErrorFlag = True : vErrorLog = objFenrotoDataHalper.ErrorLog
+                If vErrorFlag = True Then
+                    vErrorLog = objFenrotoDataHalper.ErrorLog
                     Return Nothing
                 Else
                     tblDeductionRule = objFenrotoDataHalper.GetDefaultDeRule()

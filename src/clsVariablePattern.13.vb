@@ -14,7 +14,6 @@ Imports System.Globalization
 
 Partial Public Class clsVariablePattern
 
-
     Private Enum ShiftProcessMode
         TimeStamp
         Absent

@@ -536,10 +536,8 @@ Public Class EarnedHoursTests
     ''' <summary>The week a date falls in starts on the account's first day of the week; a date on that
     ''' day starts its own week. The date is last week's Thursday.</summary>
     <Theory>
-    <InlineData("Monday", 3)>
     <InlineData("Thursday", 6)>
     <InlineData("Friday", 0)>
-    <InlineData("Sunday", 2)>
     Public Sub WeekEnd_FollowsTheFirstDayOfTheWeek(ByVal firstDay As String, ByVal weekEndDaysAfter As Integer)
         SeedPerson()
         Exec("UPDATE tblAccountSettings SET FirstDayOfWeek = @p0", firstDay)

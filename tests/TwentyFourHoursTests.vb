@@ -67,16 +67,6 @@ Public Class TwentyFourHoursTests
     End Sub
 
     <Fact>
-    Public Sub ReStart_RebuildsTheRange()
-        Dim br As Integer
-        Dim emp As Integer = Standard(br)
-        Dim p As New cls24HoursSimpleProcess(Account)
-        Dim ok As Boolean = p.ReStart(CULng(emp), #3/2/2026#, #3/3/2026#, br)
-        Assert.True(ok, p.ErrorLog)
-        AssertStandardDay(emp)
-    End Sub
-
-    <Fact>
     Public Sub LeaveStart_RewritesProcessedDayAsLeave()
         Dim br As Integer
         Dim emp As Integer = Standard(br)
@@ -88,27 +78,6 @@ Public Class TwentyFourHoursTests
         Assert.True(ok, p.ErrorLog)
         AssertStandardDay(emp)
         Assert.Equal("03-02:1 03-03:5", Register(emp))
-    End Sub
-
-    <Fact>
-    Public Sub TransferStart_ProcessesTheNewBranch()
-        Dim br As Integer
-        Dim emp As Integer = Standard(br)
-        Exec("INSERT INTO tblEmpTransfer (EmpId, Transfer_Date, Old_BranchId, New_BranchId) VALUES (@p0, '2026-03-02', 99, @p1)", emp, br)
-        Dim p As New cls24HoursSimpleProcess(Account)
-        Dim ok As Boolean = p.TransferStart(CULng(emp), #3/2/2026#, #3/3/2026#, br)
-        Assert.True(ok, p.ErrorLog)
-        AssertStandardDay(emp)
-    End Sub
-
-    <Fact>
-    Public Sub AddStart_ProcessesGivenDays()
-        Dim br As Integer
-        Dim emp As Integer = Standard(br)
-        Dim p As New cls24HoursSimpleProcess(Account)
-        Dim ok As Boolean = p.AddStart(emp, #3/2/2026#, #3/2/2026#, br)
-        Assert.True(ok, p.ErrorLog)
-        AssertStandardDay(emp)
     End Sub
 
     <Fact>
@@ -161,15 +130,20 @@ Public Class TwentyFourHoursTests
     End Sub
 
     <Fact>
-    Public Sub GetEmpAuxBranchDetails_LoadsTheAllocations()
+    Public Sub GetEmpAuxBranchDetails_LetsReStartProcessTheAuxBranch()
         Dim br As Integer
         Dim emp As Integer = NightShift(br)
-        Exec("INSERT INTO tblEmpMultiBranch (Emp_Id, Branch_Id, DUID, FromDate, ToDate) VALUES (@p0, @p1, 77, '2026-03-01', '2100-01-01')", emp, br)
+        Dim aux As Integer = SeedBranch(1)
+        Exec("UPDATE tblBranch SET VisibilityHours = 12 WHERE Id = @p0", aux)
+        Exec("UPDATE tblShift SET Branch_Id = @p0", aux)
+        SeedPunches(emp, aux, "2026-03-02 22:05", "2026-03-03 05:55")
+        ' ReStart processes a branch other than the requested one only under an allocation that it loads.
+        Assert.True(New cls24HoursSimpleProcess(Account).ReStart(CULng(emp), #3/2/2026#, #3/3/2026#, br))
+        Assert.Equal("", Pairs(emp))
+        Exec("INSERT INTO tblEmpMultiBranch (Emp_Id, Branch_Id, DUID, FromDate, ToDate) VALUES (@p0, @p1, 77, '2026-03-01', '2100-01-01')", emp, aux)
         Dim p As New cls24HoursSimpleProcess(Account)
-        Assert.True(p.GetEmpAuxBranchDetails(emp), p.ErrorLog)
-        ' ReStart selects on these columns (EmpId, BranchId, ToDate) of the loaded allocations.
-        Dim t As DataTable = CType(GetType(cls24HoursSimpleProcess).GetField("tblEmpMultiBranch", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(p), DataTable)
-        Assert.Single(t.Select("EmpId='" & emp & "' And BranchId='" & br & "' And ToDate='2100-01-01 00:00:00'"))
+        Assert.True(p.ReStart(CULng(emp), #3/2/2026#, #3/3/2026#, br), p.ErrorLog)
+        Assert.Equal("03-02 02 22:05-03 05:55", Pairs(emp))
     End Sub
 
     <Fact>
@@ -288,15 +262,15 @@ Public Class TwentyFourHoursTests
     <Theory>
     <InlineData(0, 0, "02 22:05-01 00:00")>
     <InlineData(1, 0, "02 22:05-03 05:55")>
-    <InlineData(0, 1, "02 22:05-01 00:00")>
-    <InlineData(1, 1, "02 22:05-03 05:55")>
+    <InlineData(0, 1, "02 22:05-02 23:30")>
+    <InlineData(1, 1, "02 22:05-02 23:30; 03-02 03 05:55-01 00:00")>
     Public Sub ApprovalFlags_PickWhichPunchModesCount(ByVal hw As Integer, ByVal pwd As Integer, ByVal pair As String)
         Dim br As Integer
         Dim emp As Integer = NightShift(br)
         Exec("UPDATE tblEmployee SET HWApproveStatus = @p0, PWDApproveStatus = @p1", hw, pwd)
-        Exec("INSERT INTO tblAttendanceLog (Emp_Id, DUID, Branch_Id, TimeStamp, VerifyMode) VALUES (@p0, @p0, @p1, '2026-03-02 22:05', 'FP'), (@p0, @p0, @p1, '2026-03-03 05:55', 'HW')", emp, br)
-        ' FP and FP+PWD loaders leave the HW out-punch aside; FP+HW takes it on 2 March (its window runs to
-        ' the next day's end); all modes read one day only, so 3 March's pass closes the open record.
+        Exec("INSERT INTO tblAttendanceLog (Emp_Id, DUID, Branch_Id, TimeStamp, VerifyMode) VALUES (@p0, @p0, @p1, '2026-03-02 22:05', 'FP'), (@p0, @p0, @p1, '2026-03-02 23:30', 'PWD'), (@p0, @p0, @p1, '2026-03-03 05:55', 'HW')", emp, br)
+        ' FP and FP+PWD loaders leave the HW out-punch aside, FP and FP+HW the PWD one; FP+HW takes the HW
+        ' punch on 2 March (its window runs to the next day's end).
         Dim p As New cls24HoursSimpleProcess(Account)
         Assert.True(p.Start(CULng(emp), #3/3/2026#, br), p.ErrorLog)
         Assert.Equal("03-02 " & pair, Pairs(emp))

@@ -240,7 +240,7 @@ Public Class VisibilityProcessTests
     <InlineData(True, False, True, False, 0, 1, "12-01 09:00-17:00")>
     <InlineData(True, False, True, False, 1, 6, "12-01 09:00-17:00")>
     <InlineData(True, False, False, True, 0, 1, "12-01 09:00-17:00")>
-    Public Sub Start_StatusOfTheDay(ByVal punches As Boolean, ByVal onLeave As Boolean, ByVal holiday As Boolean, ByVal weekOff As Boolean, ByVal holidayShow As Integer, ByVal expected As Integer, ByVal pairs As String)
+    Public Sub Start_StatusOfTheDay(ByVal punches As Boolean, ByVal onLeave As Boolean, ByVal holiday As Boolean, ByVal weekOff As Boolean, ByVal holidayShow As Integer, ByVal expected As Integer, ByVal expectedPairs As String)
         Arrange(holidayShow)
         If punches Then SeedPunches(E, B, "2026-12-01 09:00", "2026-12-01 17:00")
         If onLeave Then SeedLeave("2026-12-01", "2026-12-01")
@@ -251,7 +251,7 @@ Public Class VisibilityProcessTests
         Assert.True(p.Start(CULng(E), D("2026-12-01"), B), p.ErrorLog)
 
         Assert.Equal(expected, Status("2026-12-01"))
-        Assert.Equal(pairs, Me.Pairs())
+        Assert.Equal(expectedPairs, Pairs())
     End Sub
 
     ''' <summary>Where Start begins: the branch's creation, a transfer in, the (re)joining date or the last process date.</summary>
@@ -278,14 +278,14 @@ Public Class VisibilityProcessTests
     <Theory>
     <InlineData(16, "12-01 22:00-06:00")>
     <InlineData(6, "12-01 22:00-open, 12-02 06:00-open")>
-    Public Sub Start_NightPairClosesWithinVisibilityHours(ByVal visHours As Integer, ByVal pairs As String)
+    Public Sub Start_NightPairClosesWithinVisibilityHours(ByVal visHours As Integer, ByVal expectedPairs As String)
         Arrange(visHours:=visHours)
         SeedPunches(E, B, "2026-12-01 22:00", "2026-12-02 06:00")
         Dim p As clsVisiblilityProcess = Visibility()
 
         Assert.True(p.Start(CULng(E), D("2026-12-02"), B), p.ErrorLog)
 
-        Assert.Equal(pairs, Me.Pairs())
+        Assert.Equal(expectedPairs, Pairs())
     End Sub
 
     ''' <summary>Start ends False: a start after the processing date (error), nothing new downloaded, no visibility hours.</summary>

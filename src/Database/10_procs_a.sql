@@ -355,13 +355,12 @@ BEGIN
 END$$
 
 -- Register id by employee, date, status and branch (read right after the status was written).
--- A row of the branch with another status is returned when none has the status.
 DROP PROCEDURE IF EXISTS spgetRegAttId$$
 CREATE PROCEDURE spgetRegAttId(IN pEmpId INT, IN pDate DATE, IN pStatus INT, IN pBranchId INT)
 BEGIN
   SELECT id FROM tblAttendanceRegister
-   WHERE Employee_ID = pEmpId AND Attendance_Date = pDate AND Branch_Id = pBranchId
-   ORDER BY (AttStatus = pStatus) DESC, id
+   WHERE Employee_ID = pEmpId AND Attendance_Date = pDate AND AttStatus = pStatus AND Branch_Id = pBranchId
+   ORDER BY id
    LIMIT 1;
 END$$
 

@@ -570,14 +570,13 @@ BEGIN
    ORDER BY Leave_Id, Id;
 END$$
 
--- GetLeaveCalulation: per leave type (returned as id) the percentage in force, older rows first so
+-- GetLeaveCalulation: per leave type (returned as id) its percentages, older rows first so
 -- that the caller's last match is the latest.
 DROP PROCEDURE IF EXISTS spGetLeaveCalulation$$
 CREATE PROCEDURE spGetLeaveCalulation()
 BEGIN
   SELECT Leave_Id AS id, Calc_Percentage, EffectiveFrom
     FROM tblLeaveCalculation
-   WHERE EffectiveFrom <= CURDATE()
    ORDER BY Leave_Id, EffectiveFrom, id;
 END$$
 

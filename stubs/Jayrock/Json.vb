@@ -81,7 +81,7 @@ Namespace Jayrock.Json.Conversion
             End Select
         End Function
 
-        ''' <summary>A value (dictionaries, lists, strings, numbers, booleans, dates) as JSON text.</summary>
+        ''' <summary>A value (dictionaries, lists, strings, numbers, booleans) as JSON text.</summary>
         Public Shared Function ExportToString(ByVal value As Object) As String
             Using stream As New MemoryStream()
                 Using writer As New Utf8JsonWriter(stream)
@@ -92,16 +92,14 @@ Namespace Jayrock.Json.Conversion
         End Function
 
         Private Shared Sub WriteValue(ByVal writer As Utf8JsonWriter, ByVal value As Object)
-            If value Is Nothing OrElse TypeOf value Is DBNull Then
+            If value Is Nothing Then
                 writer.WriteNullValue()
-            ElseIf TypeOf value Is String OrElse TypeOf value Is Char Then
+            ElseIf TypeOf value Is String Then
                 writer.WriteStringValue(value.ToString())
             ElseIf TypeOf value Is Boolean Then
                 writer.WriteBooleanValue(CBool(value))
             ElseIf TypeOf value Is JsonNumber Then
                 writer.WriteRawValue(value.ToString())
-            ElseIf TypeOf value Is Date Then
-                writer.WriteStringValue(CDate(value).ToString("yyyy-MM-ddTHH:mm:ss"))
             ElseIf TypeOf value Is IDictionary Then
                 writer.WriteStartObject()
                 For Each entry As DictionaryEntry In CType(value, IDictionary)

@@ -8,7 +8,6 @@ Friend Module Tds
     Public Const PacketRpc As Byte = 3
     Public Const PacketReply As Byte = 4
     Public Const PacketAttention As Byte = 6
-    Public Const PacketTransaction As Byte = 14
     Public Const PacketLogin7 As Byte = &H10
     Public Const PacketPrelogin As Byte = &H12
 
@@ -147,10 +146,6 @@ Friend Class TdsReader
         Return Ucs(U8())
     End Function
 
-    Public Function USVarChar() As String
-        Return Ucs(U16())
-    End Function
-
     ''' <summary>Skips ALL_HEADERS (transaction descriptor etc.), which SQL batches and RPCs start with.</summary>
     Public Sub SkipAllHeaders()
         If d.Length - Pos >= 4 Then
@@ -175,66 +170,28 @@ Friend Class TdsReader
 
     ''' <summary>
     ''' Reads a TYPE_INFO followed by a value, as an RPC parameter carries them, and returns the value as a
-    ''' .NET object (DBNull.Value for NULL).
+    ''' .NET object (DBNull.Value for NULL): the types that the library's parameters are sent as.
     ''' </summary>
     Public Function TypedValue() As Object
         Dim type = U8()
         Select Case type
-            Case &H1F ' NULLTYPE
-                Return DBNull.Value
-            Case &H30, &H32, &H34, &H38, &H7F, &H3B, &H3E, &H3D, &H3A, &H3C, &H7A ' fixed-length types
-                Dim size = FixedSize(type)
-                Return Scalar(type, Bytes(size))
-            Case &H26, &H68, &H6D, &H6E, &H6F, &H24 ' INTN BITN FLTN MONEYN DATETIMN GUID
+            Case &H26, &H6D, &H6F ' INTN FLTN DATETIMN
                 U8() ' maximum length
                 Dim n = U8()
                 If n = 0 Then Return DBNull.Value
                 Return Scalar(type, Bytes(n))
-            Case &H6A, &H6C ' DECIMALN NUMERICN
-                U8()
-                U8() ' precision
-                Dim scale = U8()
-                Dim n = U8()
-                If n = 0 Then Return DBNull.Value
-                Return DecimalValue(Bytes(n), scale)
-            Case &H28 ' DATEN
-                Dim n = U8()
-                If n = 0 Then Return DBNull.Value
-                Return DateOf(Bytes(3), 0)
-            Case &H29, &H2A, &H2B ' TIMEN DATETIME2N DATETIMEOFFSETN
-                Dim scale = U8()
-                Dim n = U8()
-                If n = 0 Then Return DBNull.Value
-                Return TimeBased(type, scale, Bytes(n))
-            Case &HA7, &HAF, &HE7, &HEF ' BIGVARCHAR BIGCHAR NVARCHAR NCHAR
+            Case &HA7, &HE7 ' BIGVARCHAR NVARCHAR
                 Dim maxLength = U16()
                 Dim collation = Bytes(5)
-                Dim enc = If(type = &HE7 OrElse type = &HEF, Encoding.Unicode, EncodingOf(collation))
+                Dim enc = If(type = &HE7, Encoding.Unicode, EncodingOf(collation))
                 Dim raw = If(maxLength = &HFFFF, Plp(), ShortLenBytes())
                 If raw Is Nothing Then Return DBNull.Value
                 Return enc.GetString(raw)
-            Case &HA5, &HAD ' BIGVARBINARY BIGBINARY
-                Dim maxLength = U16()
-                Dim raw = If(maxLength = &HFFFF, Plp(), ShortLenBytes())
-                If raw Is Nothing Then Return DBNull.Value
-                Return raw
-            Case &HF1 ' XML
-                If U8() <> 0 Then ' schema present: database, owning schema, schema collection
-                    BVarChar()
-                    BVarChar()
-                    USVarChar()
-                End If
+            Case &HF1 ' XML, sent without a schema collection
+                U8()
                 Dim raw = Plp()
                 If raw Is Nothing Then Return DBNull.Value
                 Return Encoding.Unicode.GetString(raw).TrimStart(ChrW(&HFEFF))
-            Case &H23, &H63, &H22 ' TEXT NTEXT IMAGE
-                I32()
-                Dim collation = If(type = &H22, Nothing, Bytes(5))
-                Dim n = I32()
-                If n = -1 Then Return DBNull.Value
-                Dim raw = Bytes(n)
-                If type = &H22 Then Return raw
-                Return If(type = &H63, Encoding.Unicode, EncodingOf(collation)).GetString(raw)
             Case Else
                 Throw New NotSupportedException(String.Format("The stand-in cannot read parameters of TDS type 0x{0:X2}.", type))
         End Select
@@ -246,73 +203,26 @@ Friend Class TdsReader
         Return Bytes(n)
     End Function
 
-    Private Shared Function FixedSize(type As Byte) As Integer
-        Select Case type
-            Case &H30, &H32 : Return 1
-            Case &H34 : Return 2
-            Case &H38, &H3B, &H3A, &H7A : Return 4
-            Case Else : Return 8
-        End Select
-    End Function
-
-    ''' <summary>Integer, bit, float, money, datetime and GUID values from their bytes.</summary>
+    ''' <summary>Integer, float and datetime values from their bytes.</summary>
     Private Shared Function Scalar(type As Byte, b As Byte()) As Object
         Select Case type
-            Case &H30, &H34, &H38, &H7F, &H26
+            Case &H26
                 Select Case b.Length
                     Case 1 : Return b(0)
                     Case 2 : Return BitConverter.ToInt16(b, 0)
                     Case 4 : Return BitConverter.ToInt32(b, 0)
                     Case Else : Return BitConverter.ToInt64(b, 0)
                 End Select
-            Case &H32, &H68
-                Return b(0) <> 0
-            Case &H3B, &H3E, &H6D
+            Case &H6D
                 If b.Length = 4 Then Return CDbl(BitConverter.ToSingle(b, 0))
                 Return BitConverter.ToDouble(b, 0)
-            Case &H3C, &H7A, &H6E
-                If b.Length = 4 Then Return BitConverter.ToInt32(b, 0) / 10000D
-                Return ((CLng(BitConverter.ToInt32(b, 0)) << 32) Or BitConverter.ToUInt32(b, 4)) / 10000D
-            Case &H3D, &H3A, &H6F
+            Case Else ' DATETIMN
                 If b.Length = 4 Then
                     Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(b, 0)).AddMinutes(BitConverter.ToUInt16(b, 2))
                 End If
                 Dim ticks300 = BitConverter.ToUInt32(b, 4)
                 Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(Math.Round(ticks300 * 10 / 3.0))
-            Case Else ' GUID
-                Return New Guid(b).ToString()
         End Select
-    End Function
-
-    ''' <summary>DECIMALN/NUMERICN: a sign byte (1 = positive) then the unsigned integer, little-endian.</summary>
-    Private Shared Function DecimalValue(b As Byte(), scale As Integer) As Object
-        Dim magnitude As New BigInteger(b.Skip(1).Concat({CByte(0)}).ToArray())
-        If magnitude <= New BigInteger(Decimal.MaxValue) AndAlso scale <= 28 Then
-            Dim m(15) As Byte
-            magnitude.ToByteArray().CopyTo(m, 0)
-            Return New Decimal(BitConverter.ToInt32(m, 0), BitConverter.ToInt32(m, 4), BitConverter.ToInt32(m, 8), b(0) = 0, CByte(scale))
-        End If
-        Return If(b(0) = 0, -1, 1) * CDbl(magnitude) / 10 ^ scale
-    End Function
-
-    Private Shared Function DateOf(b As Byte(), offset As Integer) As DateTime
-        Dim days = b(offset) Or (CInt(b(offset + 1)) << 8) Or (CInt(b(offset + 2)) << 16)
-        Return New DateTime(1, 1, 1).AddDays(days)
-    End Function
-
-    ''' <summary>TIME, DATETIME2 and DATETIMEOFFSET: a time in 10^-scale seconds, then a date, then an offset.</summary>
-    Private Shared Function TimeBased(type As Byte, scale As Integer, b As Byte()) As Object
-        Dim timeLength = If(scale <= 2, 3, If(scale <= 4, 4, 5))
-        Dim units As Long = 0
-        For i = timeLength - 1 To 0 Step -1
-            units = (units << 8) Or b(i)
-        Next
-        Dim time = TimeSpan.FromTicks(units * CLng(10 ^ (7 - scale)))
-        If type = &H29 Then Return time
-        Dim value = DateOf(b, timeLength).Add(time)
-        If type = &H2A Then Return value
-        Dim offsetMinutes = BitConverter.ToInt16(b, timeLength + 3)
-        Return value.AddMinutes(offsetMinutes) ' stored as UTC; pass the client's local clock time on
     End Function
 End Class
 
