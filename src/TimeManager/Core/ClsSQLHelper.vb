@@ -37,15 +37,6 @@ Namespace Global.TimeManager.Core
             Return CreateCommand(cn, cmdType, cmdText, params).ExecuteReader()
         End Function
 
-        ''' <summary>The first result set of a command as a table; the connection is closed again.</summary>
-        Friend Function ExecuteDataTable(ByVal cmdType As CommandType, ByVal cmdText As String, ByVal params As SqlParameter()) As DataTable
-            Using cn As SqlConnection = OpenDatabaseConnection()
-                Dim dt As New DataTable
-                dt.Load(ExecuteReader(cn, cmdType, cmdText, params))
-                Return dt
-            End Using
-        End Function
-
         Public Function ExecuteScalar(ByVal connectionString As String, ByVal cmdType As CommandType, ByVal cmdText As String, Optional ByVal params As SqlParameter() = Nothing) As Object
             Using cn As New SqlConnection(connectionString)
                 cn.Open()

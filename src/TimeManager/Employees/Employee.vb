@@ -15,12 +15,18 @@ Namespace Global.TimeManager.Employees
         End Property
 
         Private Function GetTable(ByVal vProc As String, ByVal vParam As SqlParameter) As DataTable
+            Dim cn As SqlConnection = Nothing
             Try
                 vErrorLog = String.Empty
-                Return objSql.ExecuteDataTable(CommandType.StoredProcedure, vProc, New SqlParameter() {vParam})
+                cn = objSql.OpenDatabaseConnection()
+                Dim dt As New DataTable
+                dt.Load(objSql.ExecuteReader(cn, CommandType.StoredProcedure, vProc, New SqlParameter() {vParam}))
+                Return dt
             Catch ex As Exception
                 vErrorLog = vProc & " : " & ex.Message
                 Return Nothing
+            Finally
+                objSql.CloseDatabaseConncetion(cn)
             End Try
         End Function
 

@@ -16,12 +16,18 @@ Namespace Global.TimeManager.KZShift
 
         ''' <summary>The shift's row (id, Name, InTime, OutTime, PlusDay); Nothing on error.</summary>
         Public Function GetShiftInfo(ByVal vShiftId As Integer) As DataTable
+            Dim cn As SqlConnection = Nothing
             Try
                 vErrorLog = String.Empty
-                Return objSql.ExecuteDataTable(CommandType.StoredProcedure, "spGetShiftInfo", New SqlParameter() {New SqlParameter("@ShiftId", vShiftId)})
+                cn = objSql.OpenDatabaseConnection()
+                Dim dt As New DataTable
+                dt.Load(objSql.ExecuteReader(cn, CommandType.StoredProcedure, "spGetShiftInfo", New SqlParameter() {New SqlParameter("@ShiftId", vShiftId)}))
+                Return dt
             Catch ex As Exception
                 vErrorLog = "GetShiftInfo : " & ex.Message
                 Return Nothing
+            Finally
+                objSql.CloseDatabaseConncetion(cn)
             End Try
         End Function
     End Class

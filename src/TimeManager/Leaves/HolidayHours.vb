@@ -16,12 +16,18 @@ Namespace Global.TimeManager.Leaves
 
         ''' <summary>EarnLeavePersentage, WorkingHours and FromDate of the branch's region; Nothing on error.</summary>
         Public Function GetRegionELPByBranch(ByVal vBranchId As Integer) As DataTable
+            Dim cn As SqlConnection = Nothing
             Try
                 vErrorLog = String.Empty
-                Return objSql.ExecuteDataTable(CommandType.StoredProcedure, "spGetRegionELPByBranch", New SqlParameter() {New SqlParameter("@BranchId", vBranchId)})
+                cn = objSql.OpenDatabaseConnection()
+                Dim dt As New DataTable
+                dt.Load(objSql.ExecuteReader(cn, CommandType.StoredProcedure, "spGetRegionELPByBranch", New SqlParameter() {New SqlParameter("@BranchId", vBranchId)}))
+                Return dt
             Catch ex As Exception
                 vErrorLog = "GetRegionELPByBranch : " & ex.Message
                 Return Nothing
+            Finally
+                objSql.CloseDatabaseConncetion(cn)
             End Try
         End Function
     End Class
