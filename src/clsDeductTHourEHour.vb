@@ -54,8 +54,8 @@ Public Class clsDeductTHourEHour
     ''' <summary>
     ''' Reverses one shift attendance entry. It subtracts the entry's minutes from the weekly total
     ''' for the week holding vProcDate, deletes the shift total-hour rows, and in YeRePro mode
-    ''' deletes the week-end row. Earned hours are not touched here, unlike in
-    ''' DeductVariTotalHoursEarnHour.
+    ''' deletes the week-end row. Earned hours are reversed only in ReCalc mode, through
+    ''' DeductEarnHours.
     ''' </summary>
     Public Function DeductTotalHoursEarnHour(ByVal vEmpId As Int32, ByVal vAttRegId As Integer, ByVal vProcDate As DateTime, ByVal vReMode As String) As Boolean
         Try
@@ -126,6 +126,7 @@ Public Class clsDeductTHourEHour
                 End If
                 Return False
             End If
+            If vReMode = "ReCalc" AndAlso DeductEarnHours(vEmpId, CDate(vProcDate.ToString("yyyy-MM-dd")), CDate(WeekEndDate.ToString("yyyy-MM-dd")), vReMode) = False Then Return False
             ' YeRePro also removes this week's week-end row.
             If vReMode = "YeRePro" Then
                 Dim vReturnW = objFenrotoDataHalper.DeleteWeekEnd(vEmpId, CDate(WeekEndDate.ToString("yyyy-MM-dd")))
@@ -1173,8 +1174,8 @@ Public Class clsDeductTHourEHour
                     If rt = False Then Throw New Exception(objFenrotoDataHalper.ErrorLog)
                     ' An existing row is overwritten with vDayEarn, and the totals are increased
                     ' only in ReCalc mode. In any other mode a rerun for the same date leaves the
-                    ' totals unchanged. In ReCalc mode the totals are right only if the old value
-                    ' was subtracted beforehand, as DeductEarnHours does in that mode.
+                    ' totals unchanged. In ReCalc mode the old value was subtracted beforehand by
+                    ' DeductEarnHours, which DeductTotalHoursEarnHour runs in that mode.
                     If vReMode = "ReCalc" Then vStored = True
                 End If
                 If vStored Then

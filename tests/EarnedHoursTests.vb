@@ -625,9 +625,13 @@ Public Class RecalculateEarnedHoursTests
         For Each d As Object() In {New Object() {emp, 1, 5}, New Object() {emp, 2, 3}, New Object() {other, 1, 5}}
             Exec("INSERT INTO tblAttendanceRegister (Employee_ID, Attendance_Date, AttStatus, Branch_Id) VALUES (@p0, @p1, @p2, @p3)", d(0), mon.AddDays(CInt(d(1))).ToString("yyyy-MM-dd"), d(2), branch)
         Next
-        Exec("INSERT INTO tblEmpWeekTotal (Emp_Id, WeekEnd, TotalHour, TotalEarnHours, ConEarnHour) VALUES (@p0, @p1, 0, 0, 0)", emp, mon.AddDays(6).ToString("yyyy-MM-dd"))
+        ' Both days hold an old 0.5, already counted in the week and the balance.
+        Exec("INSERT INTO tblEmpEarnHour (Emp_Id, AttDate, EarnedHour, ConEarnHours) VALUES (@p0, @p1, 0, 0.5), (@p0, @p2, 0, 0.5)", emp, mon.AddDays(1).ToString("yyyy-MM-dd"), mon.AddDays(2).ToString("yyyy-MM-dd"))
+        Exec("INSERT INTO tblEmpWeekTotal (Emp_Id, WeekEnd, TotalHour, TotalEarnHours, ConEarnHour) VALUES (@p0, @p1, 0, 0, 1)", emp, mon.AddDays(6).ToString("yyyy-MM-dd"))
+        Exec("INSERT INTO tblEmpEarnLeave (Emp_Id, TotalEarns_Hours, TotalConEarn_Hours) VALUES (@p0, 0, 1)", emp)
         Dim job As New clsReCalculateEL(1)
 
+        Assert.True(job.ReCalculate(region), job.ErrorLog)
         Assert.True(job.ReCalculate(region), job.ErrorLog)
 
         Dim days As DataTable = Rows("SELECT AttDate, ConEarnHours FROM tblEmpEarnHour WHERE Emp_Id = @p0 ORDER BY AttDate", emp)
