@@ -382,10 +382,12 @@ Partial Public Class cls24HoursSimpleProcess
                         vOutSlot = Convert.ToInt32(drs("OutSlot"))
                     Next
                     Dim vAttendanceRegID As Integer = objFenrotoDataHalper.GetAttendanceRegId(vEmpId, vDailyDate.ToString("yyyy/MM/dd"), cBranchId)
-                    ' Missing register and shift rows throw, and the Catch turns that into a False
-                    ' result.
+                    ' Zero without ErrorFlag means yesterday has no register row at this branch (as
+                    ' after a transfer), and nothing more is done for yesterday. A missing shift row
+                    ' throws, and the Catch turns that into a False result.
                     If vAttendanceRegID = 0 Then
-                        Throw New Exception(objFenrotoDataHalper.ErrorLog)
+                        If objFenrotoDataHalper.ErrorFlag Then Throw New Exception(objFenrotoDataHalper.ErrorLog)
+                        Return True
                     End If
 
                     Dim tblVariableshift As DataTable = objFenrotoDataHalper.GetVariableShiftBranchId(cBranchId)

@@ -81,6 +81,23 @@ Public Class TwentyFourHoursTests
     End Sub
 
     <Fact>
+    Public Sub TransferStart_AfterANightAtTheOldBranch_ProcessesTheNewBranch()
+        Dim br As Integer
+        Dim emp As Integer = NightShift(br)
+        Dim br2 As Integer = SeedBranch(1)
+        SeedShift(br, emp, "21:00", "07:00", "2026-11-01", "2026-11-10")
+        SeedShift(br2, emp, "22:00", "06:00", "2026-11-11", "2026-11-30")
+        Exec("INSERT INTO tblAttendanceRegister (Employee_ID, Attendance_Date, AttStatus, Branch_Id) VALUES (@p0, '2026-11-10', 1, @p1)", emp, br)
+        Exec("UPDATE tblEmployee SET Branch_Id = @p0", br2)
+        Exec("UPDATE tblBranch SET VisibilityHours = 12 WHERE Id = @p0", br2)
+        Exec("INSERT INTO tblEmpTransfer (EmpId, Transfer_Date, Old_BranchId, New_BranchId) VALUES (@p0, '2026-11-11', @p1, @p2)", emp, br, br2)
+        SeedPunches(emp, br2, "2026-11-11 22:04", "2026-11-12 05:57", "2026-11-12 22:01", "2026-11-13 05:50")
+        Dim f As New FENROTO(Account)
+        Assert.True(f.TransferStart(CULng(emp), #11/11/2026#, #11/13/2026#, br2), f.ErrorLog)
+        Assert.Equal(New Double() {473, 469}, New Double() {Minutes(emp, "2026-11-11"), Minutes(emp, "2026-11-12")})
+    End Sub
+
+    <Fact>
     Public Sub AuxBranchStart_ReadsPunchesByDeviceUserAtAuxBranch()
         Dim br As Integer
         Dim emp As Integer = NightShift(br)
