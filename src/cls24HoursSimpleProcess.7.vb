@@ -509,8 +509,9 @@ Partial Public Class cls24HoursSimpleProcess
                         End If
 
                     End If
-                    ' Shift analysis for yesterday runs even when no punch fell in the window.
-                    If ReProFlag <> 1 And LProFlag <> 1 Then
+                    ' Shift analysis for yesterday runs even when no punch fell in the window. AddStart,
+                    ' like the reprocess runs, has analysed yesterday already, so it redoes it in Reprocess mode.
+                    If ReProFlag <> 1 And LProFlag <> 1 And AddStartFlag <> 1 Then
                         Dim objShiftAnalysis As New clsShiftAnalysis(vAccountId, vEmpId, vDailyDate.ToString("yyyy/MM/dd"), BranchId, vAttendanceRegID, "", AuxLog)
                         Dim bCalResult1 As Boolean = objShiftAnalysis.ShiftAnalysisTM()
                         If bCalResult1 = False Then

@@ -98,6 +98,19 @@ Public Class TwentyFourHoursTests
     End Sub
 
     <Fact>
+    Public Sub AddStart_CountsEachNightOnce()
+        Dim br As Integer
+        Dim emp As Integer = NightShift(br)
+        Exec("UPDATE tblShift SET InTime = '1900-01-01 21:00', OutTime = '1900-01-01 07:00'")
+        Exec("UPDATE tblShiftAllocation SET StartDate = '2026-11-09', EndDate = '2026-11-30'")
+        SeedPunches(emp, br, "2026-11-09 21:02", "2026-11-10 06:58", "2026-11-10 21:10", "2026-11-11 06:40")
+        Dim f As New FENROTO(Account)
+        Assert.True(f.AddStart(emp, #11/9/2026#, #11/10/2026#, br), f.ErrorLog)
+        Dim week As Double = CDbl(Scalar("SELECT TotalHour FROM tblEmpWeekTotal WHERE Emp_Id = @p0 AND WeekEnd = '2026-11-15'", emp))
+        Assert.Equal(New Double() {596, 570, 1166}, New Double() {Minutes(emp, "2026-11-09"), Minutes(emp, "2026-11-10"), week})
+    End Sub
+
+    <Fact>
     Public Sub AuxBranchStart_ReadsPunchesByDeviceUserAtAuxBranch()
         Dim br As Integer
         Dim emp As Integer = NightShift(br)
