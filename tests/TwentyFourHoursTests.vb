@@ -66,18 +66,22 @@ Public Class TwentyFourHoursTests
         Assert.Equal("03-02:1 03-03:3", Register(emp))
     End Sub
 
-    <Fact>
-    Public Sub LeaveStart_RewritesProcessedDayAsLeave()
+    <Theory>
+    <InlineData("LeaveStart")>
+    <InlineData("ReStart")>
+    Public Sub LeaveStart_RewritesProcessedDaysAsLeave(ByVal job As String)
         Dim br As Integer
         Dim emp As Integer = Standard(br)
-        Assert.True(New cls24HoursSimpleProcess(Account).Start(CULng(emp), #3/3/2026#, br))
+        ' 4 March has no punches and is stored as 3.
+        Assert.True(New cls24HoursSimpleProcess(Account).Start(CULng(emp), #3/4/2026#, br))
         Dim lt As Long = Exec("INSERT INTO tblLeaveType (Name) VALUES ('Annual')")
-        Exec("INSERT INTO tblLeaveApplication (Employee_id, Leave_id, FromDate, ToDate) VALUES (@p0, @p1, '2026-03-03', '2026-03-03')", emp, lt)
+        Exec("INSERT INTO tblLeaveApplication (Employee_id, Leave_id, FromDate, ToDate) VALUES (@p0, @p1, '2026-03-03', '2026-03-04')", emp, lt)
         Dim p As New cls24HoursSimpleProcess(Account)
-        Dim ok As Boolean = p.LeaveStart(CULng(emp), #3/2/2026#, #3/3/2026#, br)
+        Dim ok As Boolean = If(job = "LeaveStart", p.LeaveStart(CULng(emp), #3/2/2026#, #3/4/2026#, br), p.ReStart(CULng(emp), #3/2/2026#, #3/4/2026#, br))
         Assert.True(ok, p.ErrorLog)
         AssertStandardDay(emp)
-        Assert.Equal("03-02:1 03-03:5", Register(emp))
+        ' ReStart also runs the day after the range.
+        Assert.StartsWith("03-02:1 03-03:5 03-04:5", Register(emp))
     End Sub
 
     <Fact>

@@ -100,17 +100,18 @@ Public Class VisibilityProcessTests
         Assert.Equal("480/60/420", Hours())
     End Sub
 
-    <Fact>
-    Public Sub LeaveStart_TurnsADayProcessedAsAbsentIntoLeave()
+    <Theory>
+    <InlineData("LeaveStart")>
+    <InlineData("ReStart")>
+    Public Sub LeaveStart_TurnsADayProcessedAsAbsentIntoLeave(ByVal job As String)
         Arrange()
         Assert.True(Visibility().Start(CULng(E), D("2026-12-01"), B))
         Assert.Equal(3, Status("2026-12-01"))
-        ' A late-downloaded single punch and the leave approved for the day.
-        SeedPunches(E, B, "2026-12-01 09:00")
+        ' The leave approved for the day, which has no punches.
         SeedLeave("2026-12-01", "2026-12-01")
         Dim p As clsVisiblilityProcess = Visibility()
 
-        Assert.True(p.LeaveStart(CULng(E), D("2026-12-01"), D("2026-12-01"), B), p.ErrorLog)
+        Assert.True(If(job = "LeaveStart", p.LeaveStart(CULng(E), D("2026-12-01"), D("2026-12-01"), B), p.ReStart(CULng(E), D("2026-12-01"), D("2026-12-01"), B)), p.ErrorLog)
 
         Assert.Equal(5, Status("2026-12-01"))
         Assert.Equal("", Pairs())

@@ -534,14 +534,16 @@ BEGIN
   CALL spReadPunches(p_EmpId, NULL, NULL, p_FromDate, p_ToDate, 'FP');
 END$$
 
--- GetUniqueBrIDTS: the branches the employee punched at in the window.
+-- GetUniqueBrIDTS: the employee's own branch, punches or not, and the branches the employee
+-- punched at in the window.
 DROP PROCEDURE IF EXISTS spGetUniqueBrIdTS$$
 CREATE PROCEDURE spGetUniqueBrIdTS(IN p_EmpId INT, IN p_FromDate DATETIME, IN p_ToDate DATETIME)
 BEGIN
   SELECT Branch_Id
-    FROM tblAttendanceLog
-   WHERE Emp_Id = p_EmpId AND TimeStamp BETWEEN p_FromDate AND p_ToDate
-     AND Branch_Id IS NOT NULL
+    FROM (SELECT Branch_Id, TimeStamp FROM tblAttendanceLog
+           WHERE Emp_Id = p_EmpId AND TimeStamp BETWEEN p_FromDate AND p_ToDate
+          UNION ALL SELECT Branch_Id, NULL FROM tblEmployee WHERE Id = p_EmpId) b
+   WHERE Branch_Id IS NOT NULL
    GROUP BY Branch_Id
    ORDER BY MIN(TimeStamp);
 END$$
