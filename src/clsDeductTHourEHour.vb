@@ -2564,7 +2564,7 @@ Public Class clsDeductTHourEHour
     ''' <summary>
     ''' Takes back what was credited for one date on each leave. The stored DayValue, when above 0,
     ''' is zeroed on the date and subtracted from the week and the leave total; both results are
-    ''' rounded to one decimal and clamped at 0.
+    ''' rounded to two decimals and clamped at 0.
     ''' </summary>
     Public Function DeductDayCalculation(ByVal vEmpId As Integer, ByVal vAttDate As DateTime) As Boolean
         Try
@@ -2613,10 +2613,9 @@ Public Class clsDeductTHourEHour
                                         vPursedWDay = Convert.ToDouble(drWDC("WeekValue"))
                                     Next
                                     Dim vWDay As Double = 0
-                                    ' Rounding is to one decimal: a week value of 0.36 less a
-                                    ' DayValue of 0.12 is 0.24 and is stored as 0.2. A week value
-                                    ' already at 0 or below is set to 0 without subtracting.
-                                    If vPursedWDay > 0 Then vWDay = Math.Round(vPursedWDay - vDWCal, 1)
+                                    ' A week value already at 0 or below is set to 0 without
+                                    ' subtracting.
+                                    If vPursedWDay > 0 Then vWDay = Math.Round(vPursedWDay - vDWCal, 2)
                                     If vWDay < 0 Then vWDay = 0
                                     Dim rtWD As Boolean = objFenrotoDataHalper.UpdateWeekWiseDayCalc(vEmpId, vLeaveId, CDate(vWeekEndDate.ToString("yyyy-MM-dd")), vWDay)
                                     If rtWD = False Then
@@ -2631,9 +2630,7 @@ Public Class clsDeductTHourEHour
                                             vATDay = Convert.ToDouble(drED("AvailDays"))
                                         Next
                                         Dim vTotalD As Double = 0
-                                        ' Same rounding as for the week: 1.36 available less 0.12
-                                        ' is 1.24, stored as 1.2.
-                                        If vATDay > 0 Then vTotalD = Math.Round(vATDay - vDWCal, 1)
+                                        If vATDay > 0 Then vTotalD = Math.Round(vATDay - vDWCal, 2)
                                         If vTotalD < 0 Then vTotalD = 0
 
                                         Dim rtTD = objFenrotoDataHalper.UpdateEmpTotalDayCalc(vEmpId, vLeaveId, vTotalD)

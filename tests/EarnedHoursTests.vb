@@ -383,8 +383,8 @@ Public Class EarnedHoursTests
         Assert.True(job.DeductDayCalculation(emp, d), job.ErrorLog)
 
         Assert.Equal(0.0, CDbl(DayValue(3, d)), 3)
-        Assert.Equal(0.2, CDbl(WeekValue(3, LastMonday().AddDays(6))), 3)
-        Assert.Equal(1.2, LeaveDays(3), 3)
+        Assert.Equal(0.24, CDbl(WeekValue(3, LastMonday().AddDays(6))), 3)
+        Assert.Equal(1.24, LeaveDays(3), 3)
     End Sub
 
     ''' <summary>A failing read after the date was zeroed: the zero stays (no transaction), the

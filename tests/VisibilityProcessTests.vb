@@ -322,4 +322,26 @@ Public Class VisibilityProcessTests
         Assert.Contains("Greater then currentdate", logged)
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblTimeRecord")))
     End Sub
+
+    '---------------------------------------------------------------- a stored day redone (week of Monday 12-07)
+
+    ''' <summary>Start stores Monday 12-07 and Tuesday 12-08 as present days: the week to Sunday 12-13 holds 0.24.</summary>
+    Private Sub StartTwoPresentDays()
+        Arrange()
+        SeedDayCalc()
+        Exec("UPDATE tblBranch SET CreatedTS = '2026-12-07', LastDownloadTimeStamp = '2026-12-08 23:00' WHERE Id = @p0", B)
+        SeedPunches(E, B, "2026-12-07 09:00", "2026-12-07 17:00", "2026-12-08 09:00", "2026-12-08 17:00")
+        Assert.True(Visibility().Start(CULng(E), D("2026-12-08"), B))
+        Assert.Equal("2026-12-13 0.24", WeekDayValue())
+    End Sub
+
+    <Fact>
+    Public Sub ReStart_TakesTheDayValueBackToTwoDecimals()
+        StartTwoPresentDays()
+        Dim p As clsVisiblilityProcess = Visibility()
+
+        Assert.True(p.ReStart(CULng(E), D("2026-12-08"), D("2026-12-08"), B), p.ErrorLog)
+
+        Assert.Equal("2026-12-13 0.24", WeekDayValue())
+    End Sub
 End Class
