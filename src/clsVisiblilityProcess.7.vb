@@ -306,7 +306,8 @@ Partial Public Class clsVisiblilityProcess
     ''' <summary>
     ''' Clears the results stored under one attendance register id: break records, ST records,
     ''' then the totals through DeductTotalHoursEarnHour. Only "NewPair" mode first updates the
-    ''' time record itself, and a failure there stops before anything is deleted.
+    ''' time record itself and takes back the day's day value, as ReStart does, and a failure there
+    ''' stops before anything is deleted.
     ''' </summary>
     Private Function DeductAllEntry(vEmpId As Integer, vAttRegId As Integer, vBranchId As Integer, vDeductDate As Date, vDMode As String) As Boolean
         Try
@@ -321,6 +322,7 @@ Partial Public Class clsVisiblilityProcess
                     End If
                     Return False
                 End If
+                If objDeduHour.DeductDayCalculation(vEmpId, vDeductDate) = False Then Return False
             End If
 
             ' A failed delete throws, so the Catch logs it and sets vErrorFlag, and the later

@@ -344,4 +344,20 @@ Public Class VisibilityProcessTests
 
         Assert.Equal("2026-12-13 0.24", WeekDayValue())
     End Sub
+
+    ''' <summary>A second device's punches on 12-08: the jobs that reset the day count its day value once.</summary>
+    <Theory>
+    <InlineData("StartMultiDevice")>
+    <InlineData("ReStartMultiDevice")>
+    Public Sub MultiDevice_CountsARedoneDaysValueOnce(ByVal job As String)
+        StartTwoPresentDays()
+        Exec("UPDATE tblBranch SET LastProcessedTimeStamp = '2026-12-08 18:00' WHERE Id = @p0", B)
+        Exec("INSERT INTO tblAttendanceLog (Emp_Id, DUID, Branch_Id, Device_Id, TimeStamp) VALUES (@p0, @p0, @p1, 2, '2026-12-08 12:30'), (@p0, @p0, @p1, 2, '2026-12-08 16:00')", E, B)
+        Dim p As clsVisiblilityProcess = Visibility()
+
+        Assert.True(If(job = "StartMultiDevice", p.StartMultiDevice(CULng(E), D("2026-12-08"), B), p.ReStartMultiDevice(CULng(E), D("2026-12-07"), D("2026-12-08"), B)), p.ErrorLog)
+
+        Assert.Equal("12-07 09:00-17:00, 12-08 09:00-12:30, 12-08 16:00-17:00", Pairs())
+        Assert.Equal("2026-12-13 0.24", WeekDayValue())
+    End Sub
 End Class
