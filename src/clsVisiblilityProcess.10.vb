@@ -138,6 +138,7 @@ Partial Public Class clsVisiblilityProcess
                                     End If
                                     ' Days already processed go through ProcessLastProcessDate,
                                     ' while new days in the main loop go through processDate.
+                                    If CheckTimeRecord(EmpID, FromDate.Date, BranchId) = False Then Return False
                                     ProcessLastProcessDate(FromDate.Date)
                                 End If
                                 FromDate = FromDate.Date.AddDays(1)
@@ -177,6 +178,7 @@ Partial Public Class clsVisiblilityProcess
                                         End If
                                     End If
                                 End If
+                                If CheckTimeRecord(EmpID, LastProcessTimeStamp.Date, BranchId) = False Then Return False
                                 ProcessLastProcessDate(LastProcessTimeStamp.Date)
                             End If
                         Else
@@ -233,6 +235,7 @@ Partial Public Class clsVisiblilityProcess
                                                     End If
                                                 End If
                                             End If
+                                            If CheckTimeRecord(EmpID, FromDate.Date, BranchId) = False Then Return False
                                             ProcessLastProcessDate(FromDate.Date)
 
                                         End If
@@ -276,6 +279,7 @@ Partial Public Class clsVisiblilityProcess
                                                 End If
                                             End If
                                         End If
+                                        If CheckTimeRecord(EmpID, LastProcessTimeStamp.Date, BranchId) = False Then Return False
                                         ProcessLastProcessDate(LastProcessTimeStamp.Date)
                                     End If
 

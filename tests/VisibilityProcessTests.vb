@@ -360,4 +360,22 @@ Public Class VisibilityProcessTests
         Assert.Equal("12-07 09:00-17:00, 12-08 09:00-12:30, 12-08 16:00-17:00", Pairs())
         Assert.Equal("2026-12-13 0.24", WeekDayValue())
     End Sub
+
+    <Fact>
+    Public Sub AuxBranchStart_NextRunRedoesTheLastDayWithoutReusingItsOutPunch()
+        Arrange()
+        Dim aux As Integer = SeedBranch(1, "2026-12-07")
+        Exec("UPDATE tblBranch SET VisibilityHours = 16, LastDownloadTimeStamp = '2026-12-08 23:00' WHERE Id = @p0", aux)
+        SeedShift(aux, E, "10:00", "14:00", "2026-11-01", "2026-12-31")
+        Exec("INSERT INTO tblAttendanceLog (DUID, Branch_Id, TimeStamp) VALUES (77, @p0, '2026-12-07 10:00'), (77, @p0, '2026-12-07 14:00'), (77, @p0, '2026-12-08 09:00'), (77, @p0, '2026-12-08 13:00')", aux)
+        Assert.True(Visibility().AuxBranchStart(CULng(E), D("2026-12-08"), 77, aux))
+        Assert.Equal("12-07 10:00-14:00, 12-08 09:00-13:00", Pairs(aux))
+        Exec("UPDATE tblBranch SET LastProcessedTimeStamp = '2026-12-08 20:00', LastDownloadTimeStamp = '2026-12-09 23:00' WHERE Id = @p0", aux)
+        Exec("INSERT INTO tblAttendanceLog (DUID, Branch_Id, TimeStamp) VALUES (77, @p0, '2026-12-08 13:30'), (77, @p0, '2026-12-08 15:00'), (77, @p0, '2026-12-09 09:00'), (77, @p0, '2026-12-09 13:00')", aux)
+        Dim p As clsVisiblilityProcess = Visibility()
+
+        Assert.True(p.AuxBranchStart(CULng(E), D("2026-12-09"), 77, aux), p.ErrorLog)
+
+        Assert.Equal("12-07 10:00-14:00, 12-08 09:00-13:00, 12-08 13:30-15:00, 12-09 09:00-13:00", Pairs(aux))
+    End Sub
 End Class
