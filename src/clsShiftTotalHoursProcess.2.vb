@@ -4308,10 +4308,7 @@ Partial Public Class clsShiftTotalHoursProcess
                     ' to tblEmployeeHour.
                     If RowCount = Count Then
 
-                        ' vLastBranchId still holds the previous record's branch because it is
-                        ' updated only after this block. The row below is added under BranchId_TR,
-                        ' and the two differ when the last record starts a new branch.
-                        Dim tblEH As DataRow() = tblEmployeeHour.Select("AttRegId='" & AttRegId & "' And BranchId='" & vLastBranchId & "'")
+                        Dim tblEH As DataRow() = tblEmployeeHour.Select("AttRegId='" & AttRegId & "' And BranchId='" & BranchId_TR & "'")
                         If tblEH.Count > 0 Then
                             Dim PHWorkHours_EH As Integer = 0
                             Dim PHLateHours_EH As Integer = 0

@@ -129,6 +129,21 @@ Public Class ShiftTotalHoursTests
     End Sub
 
     <Fact>
+    Public Sub ProcessEmployeeHours_KeepsARowForEachBranchOfTheDay()
+        Dim ids As Integer() = Setup()
+        Dim branch2 As Integer = SeedBranch()
+        Dim attRegId As Integer = SeedRegister(ids(1), ids(0))
+        SeedShTR(ids, attRegId, Day & " 08:00", Day & " 12:00")
+        SeedShTR({branch2, ids(1), ids(2)}, attRegId, Day & " 13:00", Day & " 17:00")
+
+        Dim process As New clsShiftTotalHoursProcess(1)
+        Assert.True(process.ProcessEmployeeHours(ids(1), attRegId, ids(0), D(Day), "Process", 0), process.ErrorLog)
+
+        Dim dt As DataTable = Rows("SELECT Branch_Id, ActualHours FROM tblShAttTotalHours WHERE AttReg_Id = @p0 ORDER BY Branch_Id", attRegId)
+        Assert.Equal({CDbl(ids(0)), 240, branch2, 240}, dt.Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray).Select(Function(v) Convert.ToDouble(v)).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub ProcessHoursRunning_ReturnsPaidAndUnpaidMinutes()
         Dim ids As Integer() = Setup()
         Exec("INSERT INTO tblBreakRule (FromEmpHourWork, ToEmpHourWork, Paid, UnPaid) VALUES (360, 600, 0, 30)")
