@@ -311,6 +311,7 @@ Public Class clsManualShiftAnalysis
                         If f = False Then Return False
                     End If
                 End If
+            Next
                 ' Only in Reprocess mode are the total and earned hours deducted, and that happens
                 ' before the hours are processed again.
                 If vProcMode = "Reprocess" Then
@@ -335,7 +336,6 @@ Public Class clsManualShiftAnalysis
                     End If
                     Return False
                 End If
-            Next
             Return True
         Catch ex As Exception
             vErrorFlag = True
@@ -431,6 +431,7 @@ Public Class clsManualShiftAnalysis
                         If f = False Then Return False
                     End If
                 End If
+            Next
                 If vProcMode = "Reprocess" Then
                     Dim objD As New clsDeductTHourEHour(vAccountId)
                     Dim DStatus As Boolean = objD.DeductTotalHoursEarnHour(vEmpId, VattRegId, vProDate.ToString("yyyy-MM-dd"), "")
@@ -453,7 +454,6 @@ Public Class clsManualShiftAnalysis
                     End If
                     Return False
                 End If
-            Next
             Return True
         Catch ex As Exception
             vErrorFlag = True

@@ -371,6 +371,26 @@ Public Class ManualShiftAnalysisTests
         Assert.Equal(495.0, CDbl(Hours(a).Rows(0)("ActualHours")))
     End Sub
 
+    ''' <summary>A day at two branches in Process mode stores each branch's own hours once.</summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub ManualShiftAnalysis_ProcessTwoBranchDay_StoresEachBranchOnce(ByVal byShift As Boolean)
+        Dim b, e As Integer
+        Setup(b, e, "09:00", "13:00")
+        Dim b2 As Integer = SeedBranch()
+        SeedShift(b2, e, "13:30", "16:30", "2026-01-01", "2027-01-31")
+        Dim a As Integer = SeedRegister(e, b)
+        SeedTimeRecord(e, a, b, "09:00", "13:00")
+        SeedTimeRecord(e, a, b2, "13:30", "16:30")
+
+        Dim m As New clsManualShiftAnalysis(1)
+        Assert.True(If(byShift, m.ManualShiftAnalysisTMShift(e, CDate(Day), b, a, "Process"), m.ManualShiftAnalysisTM(e, CDate(Day), b, a, "Process")), m.ErrorLog)
+
+        Dim h As DataTable = Rows("SELECT Branch_Id, ActualHours FROM tblShAttTotalHours WHERE AttReg_Id = @p0 ORDER BY Branch_Id", a)
+        Assert.Equal({CDbl(b), 240, b2, 180}, h.Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray).Select(Function(v) Convert.ToDouble(v)).ToArray())
+    End Sub
+
     <Fact>
     Public Sub AnalysisData_StoresRecordsLeftAfterManualAnalysis()
         Dim b, e As Integer
