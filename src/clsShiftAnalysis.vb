@@ -560,7 +560,7 @@ Public Class clsShiftAnalysis
                     If vDeBrShift = False Then
                         ' Looks up the shift time record for this shift, day and span so that
                         ' its breaks can be rebuilt.
-                        Dim ShiftTmId As Integer = objFenrotoDataHalper.GetShiftTimeRecordId(EmployeeId, AttRegId, vShift_ShiftId, CType(ProcessDate.ToString("yyyy-MM-dd"), Date), CType(dtMinInTime.ToString("yyyy-MM-dd HH:mm:ss"), Date), CType(dtMaxOutTime.ToString("yyyy-MM-dd HH:mm:ss"), Date), BranchId)
+                        Dim ShiftTmId As Integer = objFenrotoDataHalper.GetShiftTimeRecordId(EmployeeId, AttRegId, vShift_ShiftId, CType(ProcessDate.ToString("yyyy-MM-dd"), Date), CType(dtMinInTime.ToString("yyyy-MM-dd HH:mm:ss"), Date), CType(dtMaxOutTime.ToString("yyyy-MM-dd HH:mm:ss"), Date), Convert.ToInt32(tblShiftRows(0)("BranchId")))
                         If ShiftTmId = 0 Then
                             If objFenrotoDataHalper.ErrorFlag Then
                                 vErrorFlag = True

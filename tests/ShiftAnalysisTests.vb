@@ -294,6 +294,26 @@ Public Class ShiftAnalysisTests
         Assert.Equal("2013-07-01 17:00", CStr(st.Rows(0)("TOut")))
     End Sub
 
+    ''' <summary>Run for an aux branch, the shift record keeps the first punch's branch; its break is found and taken off.</summary>
+    <Fact>
+    Public Sub ShiftAnalysisTM_AuxBranchRun_StoresBreakOnTheShiftRecord()
+        SeedSettings()
+        Exec("UPDATE tblAccountSettings SET Deduction_Status = 1")
+        Dim b As Integer = SeedBranch()
+        Dim aux As Integer = SeedBranch()
+        Dim e As Integer = SeedEmployee(b)
+        SeedShift(b, e, "08:00", "16:00", "2026-03-01", "2026-03-31")
+        Dim a As Integer = SeedRegister(e, b)
+        SeedTimeRecord(e, a, b, "07:45", "11:30")
+        SeedTimeRecord(e, a, aux, "12:30", "16:20")
+
+        Dim sa As New clsShiftAnalysis(1, e, CDate(Day), aux, a, "Process", 0)
+        Assert.True(sa.ShiftAnalysisTM(), sa.ErrorLog)
+
+        Assert.Equal(Day & " 11:30-12:30", CStr(Scalar("SELECT CONCAT(DATE_FORMAT(BreakOut, '%Y-%m-%d %H:%i'), '-', DATE_FORMAT(BreakIn, '%H:%i')) FROM tblBreakTimeRecord WHERE ShiftTR_Id = @p0", ShiftRecords(a).Rows(0)("id"))))
+        Assert.Equal({515.0, 60, 455}, Hours(a).Rows(0).ItemArray.Select(Function(v) Convert.ToDouble(v)).ToArray())
+    End Sub
+
     <Fact>
     Public Sub ShiftAnalysisTM_UnknownEmployee_FailsAndLogsInvalidBranch()
         SeedSettings()
