@@ -628,9 +628,6 @@ BEGIN
   SELECT CASE WHEN InTime > '1900-01-01 00:00:00' THEN InTime ELSE TIMESTAMP(Date) END
     INTO vIn
     FROM tblShiftTimeRecord WHERE id = pShiftTRId;
-  IF vIn IS NULL THEN
-    SET vIn = TIMESTAMP(CURDATE());
-  END IF;
   SET vOut = TIMESTAMP(DATE(vIn), pBreakOut);
   IF vOut < vIn THEN
     SET vOut = vOut + INTERVAL 1 DAY;
