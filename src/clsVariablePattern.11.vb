@@ -208,8 +208,8 @@ Partial Public Class clsVariablePattern
                     While Not preProcessDate.Date.Equals(nextProcessDate.Date)
                         If preProcessDate.Date <= Now.Date Then
                             ' With a transfer date set, the first-day block only handles days
-                            ' before TRDate. Days on or after it are skipped without error.
-                            If preProcessDate < TRDate Then
+                            ' on or after TRDate. Days before it are skipped without error.
+                            If preProcessDate >= TRDate Then
                                 If preProcessDate.Date >= DOJDate.Date Then
                                     If vAccountId = 232 Then
                                         Dim dt232 As DataTable = objFenrotoDataHalper.GetEmployeeShiftByDate232(EmployeeID, CDate(preProcessDate.ToString("yyyy-MM-dd")))
@@ -261,7 +261,7 @@ Partial Public Class clsVariablePattern
                     End While
                 Else
                     If LastProcessTimeStamp.Date <= Now.Date Then
-                        If LastProcessTimeStamp.Date < TRDate.Date Then
+                        If LastProcessTimeStamp.Date >= TRDate.Date Then
                             If LastProcessTimeStamp.Date >= DOJDate.Date Then
                                 If vAccountId = 232 Then
                                     Dim dt232 As DataTable = objFenrotoDataHalper.GetEmployeeShiftByDate232(EmployeeID, CDate(LastProcessTimeStamp.ToString("yyyy-MM-dd")))
