@@ -86,6 +86,21 @@ Public Class VariablePatternTests
         Assert.Equal("", Errors())
     End Sub
 
+    ''' <summary>A branch with an early and a late variable shift: a day worked on either is found.</summary>
+    <Fact>
+    Public Sub Start_TwoVariableShifts_FindsPunchesOfTheEarlierShiftToo()
+        Seed(allocateShift:=False)
+        Exec("UPDATE tblBranch SET CreatedTS = '2026-12-08'")
+        SeedShift(BranchId, EmpId, "07:00", "15:00", "2026-11-01", "2026-12-31")
+        SeedShift(BranchId, EmpId, "15:00", "23:00", "2026-11-01", "2026-12-31")
+        SeedPunches(EmpId, BranchId, "2026-12-08 07:05", "2026-12-08 14:55", "2026-12-09 15:10", "2026-12-09 22:50")
+        Assert.True(New FENROTO(100).Start(CULng(EmpId), D("2026-12-09"), BranchId), Errors())
+        Assert.Equal({"07:05-14:55@" & BranchId}, Records("2026-12-08"))
+        Assert.Equal({"15:10-22:50@" & BranchId}, Records("2026-12-09"))
+        Assert.Equal(1, Status("2026-12-08"))
+        Assert.Equal("", Errors())
+    End Sub
+
     <Fact>
     Public Sub ReStart_RebuildsDay_ShiftRecordAndTotalHours()
         Seed()
