@@ -183,7 +183,7 @@ Partial Public Class clsVariablePattern
     ''' depending on the status. It returns False on any failure, and failures are logged per
     ''' employee.
     ''' </summary>
-    Private Function SaveTimeRecord(ByVal vStatus As String) As Boolean
+    Private Function SaveTimeRecord(ByVal vStatus As String, Optional ByVal vFirstShift As Boolean = True) As Boolean
         Try
             ClearErrors()
             ' Precedence is reprocess, then leave, then add-start. Each mode hands the whole save
@@ -195,7 +195,7 @@ Partial Public Class clsVariablePattern
                 Call LeaveSaveTimeRecord(vStatus)
                 Return True
             ElseIf AddStartFlag = 1 Then
-                Call AddSaveTimeRecord(vStatus)
+                Call AddSaveTimeRecord(vStatus, vFirstShift)
                 Return True
             End If
             If AuxLog = 1 Then
@@ -268,9 +268,9 @@ Partial Public Class clsVariablePattern
                 End If
                 Return False
             End If
-            ' Aux runs leave existing time records as they are and do not reset them to
-            ' NotRescheduled.
-            If AuxLog <> 1 Then
+            ' Aux runs, and the saves of a day's later shift rows, leave existing time records
+            ' as they are and do not reset them to NotRescheduled.
+            If AuxLog <> 1 And vFirstShift Then
                 Dim flag2 As Boolean = objFenrotoDataHalper.UpdateTimeRecordByAttRegId(vAttRegIdGet, TimeRecordStatus.NotRescheduled, intBranchId)
                 If flag2 = False Then
                     If objFenrotoDataHalper.ErrorFlag = True Then
@@ -284,8 +284,7 @@ Partial Public Class clsVariablePattern
             ' Work-off, holiday, leave and absent days store no punches. Instead they book
             ' contracted or leave hours and mark the register processed.
             If vStatus <> "OnWorkOff" And vStatus <> "OnHoliday" And vStatus <> "OnLeave" And vStatus <> "Absent" Then
-                ' The collected punch list takes priority. The single strucTimeRecord is saved
-                ' only when the list is empty.
+                ' A shift row with no pairs stores no time record.
                 If lstInOutTimes.Count > 0 Then
                     For Each objTimeRecord As PE2RETimeRecord In lstInOutTimes
                         Dim flag3 As Boolean = objFenrotoDataHalper.SaveTimeRecord(EmpID, vAttRegIdGet, objTimeRecord.Shift_id, objTimeRecord.RecDate, objTimeRecord.InTime, objTimeRecord.OutTime, objTimeRecord.Defaulter, objTimeRecord.Approved, BranchId)
@@ -298,16 +297,6 @@ Partial Public Class clsVariablePattern
                             Return False
                         End If
                     Next
-                Else
-                    Dim flag3 As Boolean = objFenrotoDataHalper.SaveTimeRecord(EmpID, vAttRegIdGet, strucTimeRecord.Shift_id, strucTimeRecord.RecDate, strucTimeRecord.InTime, strucTimeRecord.OutTime, strucTimeRecord.Defaulter, strucTimeRecord.Approved, BranchId)
-                    If flag3 = False Then
-                        If objFenrotoDataHalper.ErrorFlag = True Then
-                            vErrorFlag = True
-                            vErrorLog = objFenrotoDataHalper.ErrorLog
-                            objerr.GetErrorMessage("Variable Class : Function :SaveTimeRecord2  :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
-                        End If
-                        Return False
-                    End If
                 End If
 
                 ' Only account 249 runs shift analysis after punches are stored, and only when a

@@ -19,7 +19,7 @@ Partial Public Class clsVariablePattern
     ''' Returns True only when every step succeeds. vErrorFlag is set only when a helper
     ''' reported an error, so False can come with no logged cause.
     ''' </summary>
-    Private Function AddSaveTimeRecord(ByVal vStatus As String) As Boolean
+    Private Function AddSaveTimeRecord(ByVal vStatus As String, Optional ByVal vFirstShift As Boolean = True) As Boolean
         Try
             ' Resets the error state so the flags reflect this call only.
             ClearErrors()
@@ -96,11 +96,11 @@ Partial Public Class clsVariablePattern
                 Return False
 
             Else
-                If (AuxLog = 1) Then
+                If (AuxLog = 1 Or Not vFirstShift) Then
 
                 Else
                     ' Existing time records are marked FromNotDefault before the new ones are
-                    ' saved. In aux mode this step is skipped.
+                    ' saved. In aux mode, and for a day's later shift rows, this step is skipped.
                     Dim bReturnValue = objFenrotoDataHalper.UpdateTimeRecordByAttRegId(AttnRegId, FENROTOEnums.PEEnumerations.TimeRecordStatus.FromNotDefault, vBranchId)
                     If Not bReturnValue Then
                         If objFenrotoDataHalper.ErrorFlag Then
@@ -116,7 +116,7 @@ Partial Public Class clsVariablePattern
             ' Status strings are compared exactly and are case-sensitive. Any status other
             ' than these four is handled as a working day.
             If vStatus <> "OnWorkOff" And vStatus <> "OnHoliday" And vStatus <> "OnLeave" And vStatus <> "Absent" Then 'FOR PRESENT AND UP
-                ' An empty list falls back to saving the single strucTimeRecord.
+                ' A shift row with no pairs stores no time record.
                 If lstInOutTimes.Count > 0 Then
                     For Each objTime As PE2RETimeRecord In lstInOutTimes
                         Dim bReturnValue As Boolean = objFenrotoDataHalper.SaveTimeRecord(EmpID, AttnRegId, objTime.Shift_id, objTime.RecDate, objTime.InTime, objTime.OutTime, objTime.Defaulter, objTime.Approved, BranchId)
@@ -129,16 +129,6 @@ Partial Public Class clsVariablePattern
                             Return False
                         End If
                     Next
-                Else
-                    Dim bReturnValue As Boolean = objFenrotoDataHalper.SaveTimeRecord(EmpID, AttnRegId, strucTimeRecord.Shift_id, strucTimeRecord.RecDate, strucTimeRecord.InTime, strucTimeRecord.OutTime, strucTimeRecord.Defaulter, strucTimeRecord.Approved, BranchId)
-                    If Not bReturnValue Then
-                        If objFenrotoDataHalper.ErrorFlag Then
-                            vErrorFlag = True
-                            vErrorLog = objFenrotoDataHalper.ErrorLog
-                            objerr.GetErrorMessage("Variable Class : Function :AddSaveTimeRecord2  :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, vAccountId)
-                        End If
-                        Return False
-                    End If
                 End If
 
                 ' Shift analysis runs only after every time record has saved. Any save failure

@@ -202,7 +202,7 @@ Partial Public Class clsVariablePattern
                 lstInOutTimes.Clear()
                 TimeSorter(dDate, oDate, CurrentProcessDate)
 
-                SaveTimeRecord("Present")
+                SaveTimeRecord("Present", rowShift Is rowAvailableShifts(0))
             Next
 
         ElseIf Mode = ShiftProcessMode.Absent Then
@@ -293,7 +293,7 @@ Partial Public Class clsVariablePattern
                 lstInOutTimes = New List(Of PE2RETimeRecord)
                 TimeSorter(dDate, oDate, CurrentProcessDate)
 
-                SaveTimeRecord("PresentOnHoliday")
+                SaveTimeRecord("PresentOnHoliday", rowShift Is rowAvailableShifts(0))
             Next
 
         ElseIf Mode = ShiftProcessMode.PresentOnWorkOff Then
@@ -358,7 +358,7 @@ Partial Public Class clsVariablePattern
                 lstInOutTimes = New List(Of PE2RETimeRecord)
                 TimeSorter(dDate, oDate, CurrentProcessDate)
 
-                SaveTimeRecord("PresentOnWorkOff")
+                SaveTimeRecord("PresentOnWorkOff", rowShift Is rowAvailableShifts(0))
             Next
         ElseIf Mode = ShiftProcessMode.Defaulter Then
             Dim iHour As Integer

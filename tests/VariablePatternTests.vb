@@ -181,6 +181,19 @@ Public Class VariablePatternTests
         Assert.Equal("", Errors())
     End Sub
 
+    ''' <summary>A second shift allocated beside the day shift: each shift's save keeps the other's pairs.</summary>
+    <Fact>
+    Public Sub AddStart_TwoShiftsOnADay_KeepsThePairsOfBoth()
+        Seed()
+        Exec("UPDATE tblSystemParams SET InSlot = 5, OutSlot = 5")
+        Exec("UPDATE tblShift SET InTime = '1900-01-01 08:00', OutTime = '1900-01-01 16:00'")
+        SeedShift(BranchId, EmpId, "17:00", "21:00", "2026-12-11", "2026-12-11")
+        SeedPunches(EmpId, BranchId, "2026-12-11 07:58", "2026-12-11 16:02", "2026-12-11 17:01", "2026-12-11 20:59")
+        Assert.True(New FENROTO(Acc).AddStart(EmpId, D("2026-12-11"), D("2026-12-11"), BranchId), Errors())
+        Assert.Equal({"07:58-16:02@" & BranchId, "17:01-20:59@" & BranchId}, Records("2026-12-11"))
+        Assert.Equal("", Errors())
+    End Sub
+
     <Fact>
     Public Sub ShiftChangeReStart_UsesTheNewlyAllocatedShift()
         Seed()
