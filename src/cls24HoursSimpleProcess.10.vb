@@ -52,9 +52,9 @@ Partial Public Class cls24HoursSimpleProcess
                 End If
             End If
 
-            ' These are time records of the day before FromDate that reach into FromDate. Their
-            ' out time is reset and that earlier day's deductions are recalculated, so the first
-            ' reprocessed day does not overlap them.
+            ' These are time records of the day before FromDate whose out time is miss-punched: on
+            ' FromDate, beyond the branch's visibility hours. Their out time is reset and that
+            ' earlier day's deductions are recalculated; night pairs within those hours stay whole.
             Dim TblCurTSinPrevious As DataTable = objFenrotoDataHalper.GetTRCurrentTSInPrevious(EmpID, FromDate.AddDays(-1).ToString("yyyy-MM-dd"), FromDate.ToString("yyyy-MM-dd"), vBranchId)
             ' Nothing means the query failed. An empty table just means there is nothing to reset.
             If TblCurTSinPrevious Is Nothing Then

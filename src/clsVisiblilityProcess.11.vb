@@ -55,8 +55,8 @@ Partial Public Class clsVisiblilityProcess
 
             '' Change Status Of All Time Record IN Previous Date which is Not a Current Shift of that Date
             Dim tblTRL As DataTable
-            ' The window runs from the day before FromDate to FromDate. Pairs that started on the
-            ' previous day are closed before the range is rebuilt.
+            ' The window runs from the day before FromDate to FromDate. Pairs of the previous day
+            ' whose out is miss-punched (beyond the visibility hours) are closed first.
             tblTRL = objFenrotoDataHalper.GetTRCurrentTSInPrevious(EmpID, CDate(FromDate.AddDays(-1).ToString("yyyy-MM-dd")), CDate(FromDate.ToString("yyyy-MM-dd")), vBranchId)
 
             ' Nothing means the lookup failed. An empty table only means there were no such pairs.

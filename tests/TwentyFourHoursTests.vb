@@ -325,6 +325,41 @@ Public Class TwentyFourHoursTests
         Assert.Equal(ok, New cls24HoursSimpleProcess(Account).Start(CULng(emp), #3/3/2026#, br))
         Assert.Equal(pair, Pairs(emp))
     End Sub
+    ''' <summary>Nights 9-10 and 10-11 Nov (shift 21:00-07:00) stored by a first run keep their pairs and minutes through
+    ''' the next day's run and a reprocess of either day (of 10 Nov after its in-punch is corrected to 21:25).</summary>
+    <Theory>
+    <InlineData("Start", "10 21:10", 570)>
+    <InlineData("StartMultiDevice", "10 21:10", 570)>
+    <InlineData("ReStart10", "10 21:25", 555)>
+    <InlineData("ReStartMultiDevice10", "10 21:25", 555)>
+    <InlineData("ReStart11", "10 21:10", 570)>
+    Public Sub NextDayRun_KeepsBothNightPairs(ByVal job As String, ByVal secondIn As String, ByVal secondMinutes As Double)
+        SeedSettings()
+        Exec("UPDATE tblAccountSettings SET Round_Status = 1")
+        Dim br As Integer = SeedBranch(1)
+        Exec("UPDATE tblBranch SET VisibilityHours = 12, LastDownloadTimeStamp = '2026-11-12 12:00', LastProcessedTimeStamp = '2026-11-09'")
+        Dim emp As Integer = SeedEmployee(br)
+        SeedShift(br, emp, "21:00", "07:00", "2026-11-09", "2026-12-31")
+        SeedPunches(emp, br, "2026-11-09 21:02", "2026-11-10 06:58", "2026-11-10 21:10", "2026-11-11 06:40")
+        Dim f As New FENROTO(Account)
+        Assert.True(f.Start(CULng(emp), #11/10/2026#, br), f.ErrorLog)
+        Exec("UPDATE tblBranch SET LastProcessedTimeStamp = '2026-11-10 23:00'")
+        If job.EndsWith("10") Then Exec("UPDATE tblAttendanceLog SET TimeStamp = '2026-11-10 21:25' WHERE TimeStamp = '2026-11-10 21:10'")
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Dim ok As Boolean
+        Select Case job
+            Case "Start" : ok = f.Start(CULng(emp), #11/11/2026#, br)
+            Case "StartMultiDevice" : ok = p.StartMultiDevice(CULng(emp), #11/11/2026#, br)
+            Case "ReStart10" : ok = f.ReStart(CULng(emp), #11/10/2026#, #11/10/2026#, br)
+            Case "ReStartMultiDevice10" : ok = p.ReStartMultiDevice(CULng(emp), #11/10/2026#, #11/10/2026#, br)
+            Case "ReStart11" : ok = f.ReStart(CULng(emp), #11/11/2026#, #11/11/2026#, br)
+        End Select
+        Assert.True(ok, f.ErrorLog & p.ErrorLog)
+        Assert.Equal("11-09 09 21:02-10 06:58; 11-10 " & secondIn & "-11 06:40", Pairs(emp))
+        Assert.Equal(596.0, Minutes(emp, "2026-11-09"))
+        Assert.Equal(secondMinutes, Minutes(emp, "2026-11-10"))
+    End Sub
+
     <Theory>
     <InlineData("Start")>
     <InlineData("AddStart")>

@@ -289,6 +289,34 @@ Public Class VisibilityProcessTests
         Assert.Equal(expectedPairs, Pairs())
     End Sub
 
+    ''' <summary>Nights 8-9 and 9-10 Dec stored by a first run keep their pairs through the next day's run and a reprocess of either day.</summary>
+    <Theory>
+    <InlineData("Start")>
+    <InlineData("StartMultiDevice")>
+    <InlineData("ReStart9")>
+    <InlineData("ReStart10")>
+    <InlineData("ReStartMultiDevice")>
+    Public Sub NextDayRun_KeepsBothNightPairs(ByVal job As String)
+        Arrange(visHours:=10)
+        Exec("UPDATE tblBranch SET LastDownloadTimeStamp = '2026-12-11 23:00', LastProcessedTimeStamp = '2026-12-08' WHERE Id = @p0", B)
+        SeedPunches(E, B, "2026-12-08 22:00", "2026-12-09 06:00", "2026-12-09 21:30", "2026-12-10 06:15")
+        Dim f As New FENROTO(Account)
+        Assert.True(f.Start(CULng(E), D("2026-12-09"), B), f.ErrorLog)
+        Exec("UPDATE tblBranch SET LastProcessedTimeStamp = '2026-12-09 23:00' WHERE Id = @p0", B)
+        Dim p As clsVisiblilityProcess = Visibility()
+        Dim ok As Boolean
+        Select Case job
+            Case "Start" : ok = f.Start(CULng(E), D("2026-12-10"), B)
+            Case "StartMultiDevice" : ok = p.StartMultiDevice(CULng(E), D("2026-12-10"), B)
+            Case "ReStart9" : ok = f.ReStart(CULng(E), D("2026-12-09"), D("2026-12-09"), B)
+            Case "ReStart10" : ok = f.ReStart(CULng(E), D("2026-12-10"), D("2026-12-10"), B)
+            Case "ReStartMultiDevice" : ok = p.ReStartMultiDevice(CULng(E), D("2026-12-09"), D("2026-12-09"), B)
+        End Select
+
+        Assert.True(ok, f.ErrorLog & p.ErrorLog)
+        Assert.Equal("12-08 22:00-06:00, 12-09 21:30-06:15", Pairs())
+    End Sub
+
     ''' <summary>Start ends False: a start after the processing date (error), nothing new downloaded, no visibility hours.</summary>
     <Theory>
     <InlineData("2026-12-10", "2026-12-03 23:00", 16, "CurrentProcessDate is Greater then Lastprocdate")>
