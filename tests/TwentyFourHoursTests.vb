@@ -360,6 +360,23 @@ Public Class TwentyFourHoursTests
         Assert.Equal(secondMinutes, Minutes(emp, "2026-11-10"))
     End Sub
 
+    ''' <summary>ReStart of 3 March leaves a 2 March record lying within 3 March and stale (3) records as they are, and
+    ''' reprocesses 3 March though a stale manual record is dated that day.</summary>
+    <Fact>
+    Public Sub ReStart_LeavesCurrentDayAndStaleRecordsAlone()
+        Dim br As Integer
+        Dim emp As Integer = NightShift(br)
+        Exec("INSERT INTO tblTimeRecord (Employee_id, Date, InTime, OutTime, ChangeStatus_Id, Branch_ID, IsManual) VALUES
+              (@p0, '2026-03-02', '2026-03-03 01:00', '2026-03-03 14:00', 0, @p1, 0), (@p0, '2026-03-02', '2026-03-02 20:00', '2026-03-03 20:00', 3, @p1, 0),
+              (@p0, '2026-03-02', '2026-03-03 02:00', '2026-03-03 03:00', 3, @p1, 0), (@p0, '2026-03-03', '2026-03-03 09:00', '2026-03-03 10:00', 3, @p1, 1)", emp, br)
+        SeedPunches(emp, br, "2026-03-03 22:05", "2026-03-04 05:55")
+        Exec("INSERT INTO tblAttendanceRegister (Employee_ID, Attendance_Date, AttStatus, Branch_Id) VALUES (@p0, '2026-03-02', 1, @p1)", emp, br)
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Assert.True(p.ReStart(CULng(emp), #3/3/2026#, #3/3/2026#, br), p.ErrorLog)
+        Dim recs As DataTable = Rows("SELECT OutTime, ChangeStatus_Id FROM tblTimeRecord WHERE id <= 4 ORDER BY id")
+        Assert.Equal("14:00/0 20:00/3 03:00/3 10:00/3", String.Join(" ", recs.Rows.Cast(Of DataRow).Select(Function(r) CDate(r(0)).ToString("HH:mm") & "/" & r(1).ToString())))
+        Assert.Contains("03-03 03 22:05-04 05:55", Pairs(emp))
+    End Sub
     <Theory>
     <InlineData("Start")>
     <InlineData("AddStart")>

@@ -486,10 +486,10 @@ BEGIN
    WHERE id = p_AttRegId;
 END$$
 
--- GetTRCurrentTSInPrevious: the previous day's time records at the branch whose out time is
--- miss-punched: it falls on the current day (at or after p_CurrentDate 00:00:00) more than the
--- branch's visibility hours after the in; night pairs within those hours stay whole. Deleted
--- records (ChangeStatus_Id 8) are left out.
+-- GetTRCurrentTSInPrevious: the previous day's time records at the branch, in on the previous day,
+-- whose out time is miss-punched: it falls on the current day (at or after p_CurrentDate 00:00:00)
+-- more than the branch's visibility hours after the in; night pairs within those hours stay whole.
+-- Stale (3, 4) and deleted (8) records are left out.
 DROP PROCEDURE IF EXISTS spGetTRCurrentTSInPrevious$$
 CREATE PROCEDURE spGetTRCurrentTSInPrevious(IN p_EmpId INT, IN p_PreviousDate DATE,
                                             IN p_CurrentDate DATETIME, IN p_BranchId INT)
@@ -498,9 +498,9 @@ BEGIN
          IFNULL(InTime, TIMESTAMP'1900-01-01 00:00:00') AS InTime, OutTime
     FROM tblTimeRecord
    WHERE Employee_id = p_EmpId AND Date = p_PreviousDate AND Branch_ID = p_BranchId
-     AND OutTime IS NOT NULL AND OutTime >= p_CurrentDate
+     AND InTime < p_CurrentDate AND OutTime >= p_CurrentDate
      AND OutTime > InTime + INTERVAL (SELECT VisibilityHours FROM tblBranch WHERE Id = p_BranchId) HOUR
-     AND ChangeStatus_Id <> 8
+     AND ChangeStatus_Id NOT IN (3, 4, 8)
    ORDER BY InTime, id;
 END$$
 

@@ -114,8 +114,8 @@ BEGIN
    ORDER BY t.InTime, t.id;
 END$$
 
--- CheckEmployeeManualAtt: the employee's manually entered time records of the day (any row means the
--- day is left as entered).
+-- CheckEmployeeManualAtt: the employee's current manually entered time records of the day (any row
+-- means the day is left as entered); stale (3, 4) and deleted (8) records are left out.
 DROP PROCEDURE IF EXISTS spCheckEmployeeManualAtt$$
 CREATE PROCEDURE spCheckEmployeeManualAtt(IN p_EmpId INT, IN p_ProDate DATE)
 BEGIN
@@ -130,12 +130,13 @@ BEGIN
    WHERE t.Employee_id = p_EmpId
      AND t.Date = p_ProDate
      AND t.IsManual = 1
-     AND t.ChangeStatus_Id <> 8
+     AND t.ChangeStatus_Id NOT IN (3, 4, 8)
    ORDER BY t.InTime, t.id;
 END$$
 
 -- GetTRCurrentTSInOutPreviousDate: time records of the previous day (at the branch) whose in and out
--- stamps both fall on the current day or later, i.e. built from the current day's punches.
+-- stamps both fall on the current day or later, i.e. built from the current day's punches; stale
+-- (3, 4) and deleted (8) records are left out.
 DROP PROCEDURE IF EXISTS spGetTRCurrentTSInOutPreviousDate$$
 CREATE PROCEDURE spGetTRCurrentTSInOutPreviousDate(IN p_EmpId INT, IN p_PreviousDate DATE, IN p_CurrentDate DATETIME, IN p_BranchId INT)
 BEGIN
@@ -144,7 +145,7 @@ BEGIN
    WHERE t.Employee_id = p_EmpId
      AND t.Date = p_PreviousDate
      AND t.Branch_ID = p_BranchId
-     AND t.ChangeStatus_Id <> 8
+     AND t.ChangeStatus_Id NOT IN (3, 4, 8)
      AND t.InTime >= p_CurrentDate
      AND t.OutTime >= p_CurrentDate
    ORDER BY t.InTime, t.id;
