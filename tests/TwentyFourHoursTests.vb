@@ -334,12 +334,11 @@ Public Class TwentyFourHoursTests
     <InlineData("ReStartMultiDevice10", "10 21:25", 555)>
     <InlineData("ReStart11", "10 21:10", 570)>
     Public Sub NextDayRun_KeepsBothNightPairs(ByVal job As String, ByVal secondIn As String, ByVal secondMinutes As Double)
-        SeedSettings()
-        Exec("UPDATE tblAccountSettings SET Round_Status = 1")
-        Dim br As Integer = SeedBranch(1)
-        Exec("UPDATE tblBranch SET VisibilityHours = 12, LastDownloadTimeStamp = '2026-11-12 12:00', LastProcessedTimeStamp = '2026-11-09'")
-        Dim emp As Integer = SeedEmployee(br)
-        SeedShift(br, emp, "21:00", "07:00", "2026-11-09", "2026-12-31")
+        Dim br As Integer
+        Dim emp As Integer = NightShift(br, "2026-11-09")
+        Exec("UPDATE tblBranch SET LastDownloadTimeStamp = '2026-11-12 12:00'")
+        Exec("UPDATE tblShift SET InTime = '1900-01-01 21:00', OutTime = '1900-01-01 07:00'")
+        Exec("UPDATE tblShiftAllocation SET StartDate = '2026-11-09', EndDate = '2026-12-31'")
         SeedPunches(emp, br, "2026-11-09 21:02", "2026-11-10 06:58", "2026-11-10 21:10", "2026-11-11 06:40")
         Dim f As New FENROTO(Account)
         Assert.True(f.Start(CULng(emp), #11/10/2026#, br), f.ErrorLog)
