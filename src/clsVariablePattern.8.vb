@@ -49,6 +49,7 @@ Partial Public Class clsVariablePattern
                         EmpcurrentDateOutTime = EmpcurrentDateOutTime.AddHours(structCurrentShift.OutTime.Hour)
                         EmpcurrentDateOutTime = EmpcurrentDateOutTime.AddMinutes(structCurrentShift.OutTime.Minute)
                     End With
+                    WidenShiftWindow(EmpCurrentDateInTime, EmpcurrentDateOutTime)
                     ' A fresh list for each shift keeps punches from the previous shift row from
                     ' being saved again under this one.
                     lstInOutTimes.Clear()
@@ -106,6 +107,7 @@ Partial Public Class clsVariablePattern
                         EmpcurrentDateOutTime = EmpcurrentDateOutTime.AddHours(structCurrentShift.OutTime.Hour)
                         EmpcurrentDateOutTime = EmpcurrentDateOutTime.AddMinutes(structCurrentShift.OutTime.Minute)
                     End With
+                    WidenShiftWindow(EmpCurrentDateInTime, EmpcurrentDateOutTime)
                     lstInOutTimes.Clear()
                     lstInOutTimes = New List(Of PE2RETimeRecord)
                     TimeSorter(EmpCurrentDateInTime, EmpcurrentDateOutTime, LastProTS)
@@ -136,6 +138,7 @@ Partial Public Class clsVariablePattern
                         EmpcurrentDateOutTime = EmpcurrentDateOutTime.AddHours(structCurrentShift.OutTime.Hour)
                         EmpcurrentDateOutTime = EmpcurrentDateOutTime.AddMinutes(structCurrentShift.OutTime.Minute)
                     End With
+                    WidenShiftWindow(EmpCurrentDateInTime, EmpcurrentDateOutTime)
                     lstInOutTimes.Clear()
                     lstInOutTimes = New List(Of PE2RETimeRecord)
                     TimeSorter(EmpCurrentDateInTime, EmpcurrentDateOutTime, LastProTS)
@@ -148,6 +151,22 @@ Partial Public Class clsVariablePattern
             Me.vErrorLog = ex.Message
             objerr.GetErrorMessage("Variable Class : Function : ReprocessDate :-" & "EmployeeId='" & EmpID & "' Error :" & ex.Message, Convert.ToString(vAccountId))
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' For account 232 only, widens a shift window by InSlot minutes before its start and OutSlot
+    ''' minutes after its end, as FindTimeStamps and ProcessShifts do; the last parameter row wins.
+    ''' </summary>
+    Private Sub WidenShiftWindow(ByRef InTime As DateTime, ByRef OutTime As DateTime)
+        If vAccountId <> 232 Then Exit Sub
+        Dim iInSlot As Integer = 0
+        Dim iOutSlot As Integer = 0
+        For Each dr As DataRow In objFenrotoDataHalper.GetSysParams().Rows
+            iInSlot = Convert.ToInt32(dr("InSlot"))
+            iOutSlot = Convert.ToInt32(dr("OutSlot"))
+        Next
+        InTime = InTime.AddMinutes(-iInSlot)
+        OutTime = OutTime.AddMinutes(iOutSlot)
     End Sub
 
     ''' <summary>

@@ -135,7 +135,7 @@ Public Class VariablePatternTests
         Assert.Equal("", Errors())
     End Sub
 
-    ''' <summary>From the day before the transfer or from the transfer day itself: the transfer day is processed at the new branch, the day before is not.</summary>
+    ''' <summary>From the day before the transfer or from the transfer day itself: the transfer day is processed at the new branch, its punches paired in the shift window widened by the slots (60/60), the day before is not.</summary>
     <Theory>
     <InlineData("2026-12-01")>
     <InlineData("2026-12-02")>
@@ -145,11 +145,11 @@ Public Class VariablePatternTests
         Exec("UPDATE tblEmployee SET Branch_Id = @p0", br2)
         Exec("INSERT INTO tblEmpTransfer (EmpId, Transfer_Date, Old_BranchId, New_BranchId) VALUES (@p0, '2026-12-02', @p1, @p2)", EmpId, BranchId, br2)
         SeedPunches(EmpId, BranchId, "2026-12-02 07:00", "2026-12-02 08:00")
-        SeedPunches(EmpId, br2, "2026-12-02 09:00", "2026-12-02 17:00")
+        SeedPunches(EmpId, br2, "2026-12-02 08:40", "2026-12-02 17:20")
         Dim f As New FENROTO(Acc)
         Assert.True(f.TransferStart(CULng(EmpId), D(fromDate), D("2026-12-02"), br2), f.ErrorLog & Errors())
         Assert.Equal(0, Status("2026-12-01"))
-        Assert.Equal({"09:00-17:00@" & br2}, Records("2026-12-02"))
+        Assert.Equal({"08:40-17:20@" & br2}, Records("2026-12-02"))
         Assert.Equal(1, Status("2026-12-02"))
         Assert.Equal(br2, CInt(Scalar("SELECT Branch_Id FROM tblAttendanceRegister WHERE Attendance_Date = '2026-12-02'")))
         Assert.Equal("", Errors())
