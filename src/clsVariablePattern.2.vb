@@ -244,22 +244,47 @@ Partial Public Class clsVariablePattern
                     ' The window is built by adding the shift's hour and minute to pd, so pd must be
                     ' at midnight. Any time part in pd shifts the whole window by that amount.
                     InTimeRange = pd
-                    InTimeRange = InTimeRange.AddHours(ShInTime.Hour)
-                    InTimeRange = InTimeRange.AddMinutes(ShInTime.Minute)
-                    ' PlusDay 1 means the shift ends on the day after pd. Any other value keeps
-                    ' the end on pd itself.
-                    If ShPlusDay = 1 Then
-                        OutTimeRange = pd.AddDays(1)
-                    Else
-                        OutTimeRange = pd
-                    End If
-                    OutTimeRange = OutTimeRange.AddHours(ShOutTime.Hour)
-                    OutTimeRange = OutTimeRange.AddMinutes(ShOutTime.Minute)
                     ' Only for account 232, the shift window is widened by the InSlot and OutSlot
                     ' minutes from the system parameters. For example, InTime 09:30 with InSlot 15
                     ' opens the window at 09:15 on pd, and OutTime 06:00 with PlusDay 1 and OutSlot 30
                     ' closes it at 06:30 the next day.
-                    WidenShiftWindow(InTimeRange, OutTimeRange)
+                    If vAccountId = 232 Then
+                        Dim tblack As DataTable = objFenrotoDataHalper.GetSysParams()
+                        ' Both slots stay 0 when GetSysParams returns no rows, so the window is then
+                        ' not widened.
+                        Dim vInSlot As Integer = 0, vOutSlot As Integer = 0
+                        For Each rack As DataRow In tblack.Rows
+                            vInSlot = Convert.ToInt32(rack("InSlot"))
+                            vOutSlot = Convert.ToInt32(rack("OutSlot"))
+                        Next
+
+                        InTimeRange = InTimeRange.AddHours(ShInTime.Hour)
+                        InTimeRange = InTimeRange.AddMinutes(ShInTime.Minute)
+
+
+                        InTimeRange = InTimeRange.AddMinutes(-vInSlot)
+                        ' PlusDay 1 means the shift ends on the day after pd. Any other value keeps
+                        ' the end on pd itself.
+                        If ShPlusDay = 1 Then
+                            OutTimeRange = pd.AddDays(1)
+                        Else
+                            OutTimeRange = pd
+                        End If
+                        OutTimeRange = OutTimeRange.AddHours(ShOutTime.Hour)
+                        OutTimeRange = OutTimeRange.AddMinutes(ShOutTime.Minute)
+                        OutTimeRange = OutTimeRange.AddMinutes(vOutSlot)
+
+                    Else
+                        InTimeRange = InTimeRange.AddHours(ShInTime.Hour)
+                        InTimeRange = InTimeRange.AddMinutes(ShInTime.Minute)
+                        If ShPlusDay = 1 Then
+                            OutTimeRange = pd.AddDays(1)
+                        Else
+                            OutTimeRange = pd
+                        End If
+                        OutTimeRange = OutTimeRange.AddHours(ShOutTime.Hour)
+                        OutTimeRange = OutTimeRange.AddMinutes(ShOutTime.Minute)
+                    End If
                     'take inTime, OutTime and PulsDay into InTime Range,OutTime Range
                     'String format to For comparison
                     For Each vRow In tblTimeLog.Rows

@@ -153,22 +153,50 @@ Partial Public Class clsVariablePattern
                 ' CurrentProcessDate must hold no time of day. Seconds in InTime and OutTime are
                 ' ignored.
                 dDate = CurrentProcessDate
-                dDate = dDate.AddHours(structCurrentShift.InTime.Hour)
-                dDate = dDate.AddMinutes(structCurrentShift.InTime.Minute)
-
-                ' PlusDay 1 moves the end to the next day, so a 22:00–06:00 shift runs from
-                ' 22:00 on the process day to 06:00 the day after.
-                If structCurrentShift.PlusDay = 1 Then
-                    oDate = CurrentProcessDate.AddDays(1)
-                Else
-                    oDate = CurrentProcessDate
-                End If
-                oDate = oDate.AddHours(structCurrentShift.OutTime.Hour)
-                oDate = oDate.AddMinutes(structCurrentShift.OutTime.Minute)
                 ' For account 232 only, the window is widened by InSlot minutes before the start
                 ' and OutSlot minutes after the end. With InSlot 30 and OutSlot 60, a 09:00–18:00
                 ' shift reads punches from 08:30 to 19:00.
-                WidenShiftWindow(dDate, oDate)
+                If vAccountId = 232 Then
+                    Dim dtSysParam As DataTable
+                    dtSysParam = objFenrotoDataHalper.GetSysParams()
+                    If dtSysParam Is Nothing Then
+
+                    End If
+                    Dim iInSlot As Integer = 0
+                    Dim iOutSlot As Integer = 0
+                    ' If several parameter rows exist, the last row's values win.
+                    For Each dr As DataRow In dtSysParam.Rows
+                        iInSlot = Convert.ToInt32(dr("InSlot"))
+                        iOutSlot = Convert.ToInt32(dr("OutSlot"))
+                    Next
+                    dDate = dDate.AddHours(structCurrentShift.InTime.Hour)
+                    dDate = dDate.AddMinutes(structCurrentShift.InTime.Minute)
+                    dDate = dDate.AddMinutes(-iInSlot)
+
+                    ' PlusDay 1 moves the end to the next day, so a 22:00–06:00 shift runs from
+                    ' 22:00 on the process day to 06:00 the day after.
+                    If structCurrentShift.PlusDay = 1 Then
+                        oDate = CurrentProcessDate.AddDays(1)
+                    Else
+                        oDate = CurrentProcessDate
+                    End If
+                    oDate = oDate.AddHours(structCurrentShift.OutTime.Hour)
+                    oDate = oDate.AddMinutes(structCurrentShift.OutTime.Minute)
+                    oDate = oDate.AddMinutes(iOutSlot)
+
+                Else
+                    dDate = dDate.AddHours(structCurrentShift.InTime.Hour)
+                    dDate = dDate.AddMinutes(structCurrentShift.InTime.Minute)
+
+                    If structCurrentShift.PlusDay = 1 Then
+                        oDate = CurrentProcessDate.AddDays(1)
+                    Else
+                        oDate = CurrentProcessDate
+                    End If
+                    oDate = oDate.AddHours(structCurrentShift.OutTime.Hour)
+                    oDate = oDate.AddMinutes(structCurrentShift.OutTime.Minute)
+
+                End If
 
                 ' The list is emptied for each shift so each save sees only that shift's pairs.
                 lstInOutTimes.Clear()
