@@ -579,7 +579,7 @@ Partial Public Class FENROTODataHelper
             objSql.ExecuteNonQuery(objSql.connString(), CommandType.Text, vSql, vParams)
             Return True
         Catch ex As Exception
-            vErrorFlag = False
+            vErrorFlag = True
             vErrorLog = ex.Message
             Return False
         End Try
