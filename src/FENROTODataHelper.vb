@@ -182,7 +182,7 @@ Partial Public Class FENROTODataHelper
                 ' only because the yyyy/MM/dd HH:mm format puts the most significant part first.
                 ' Punches after the cutoff are kept to the minute and earlier ones keep their
                 ' seconds, so two later punches within one minute become equal values.
-                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00:00" Then
+                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00:00" Then
                     dt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                 Else
                     dt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))
