@@ -34,7 +34,7 @@ Partial Public Class cls24HoursSimpleProcess
             ' May, a request for 1–10 May runs 1–11 May. A request ending on 20 May stays at 20
             ' May. The loops below stop at ToDate + 1, exclusive.
             ToDate = ToDate.AddDays(1)
-            If (ToDate.Date > Now.Date) Then
+            If (ToDate.Date > vCurTimeUse.Date) Then
                 ToDate = ToDate.AddDays(-1)
             End If
 
@@ -135,7 +135,7 @@ Partial Public Class cls24HoursSimpleProcess
             ' This pass only recalculates deductions for every day in range. Full day processing
             ' happens in the second loop, after DOJ, branch and transfer details are loaded.
             Dim nextTSDate As Date = FromDate.Date
-            While nextTSDate.Date <> ToDate.AddDays(1).Date
+            While nextTSDate.Date < ToDate.AddDays(1).Date
                 Dim CheckEmployeeManualAtt As DataTable = objFenrotoDataHalper.CheckEmployeeManualAtt(EmployeeID, nextTSDate.ToString("yyyy-MM-dd"))
                 If (CheckEmployeeManualAtt Is Nothing) Then
                     Throw New Exception(objFenrotoDataHalper.ErrorLog)
