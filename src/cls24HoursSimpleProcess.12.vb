@@ -109,9 +109,9 @@ Partial Public Class cls24HoursSimpleProcess
             ' As per CR92823
             'Process from the from date till the to date
             Dim MainProcessDate As Date = FromDate.Date
-            ' The loop stops on equality with ToDate + 1, so ToDate is included. For example,
+            ' The loop runs while the date is not past ToDate, so ToDate is included. For example,
             ' FromDate day 1 and ToDate day 3 clear days 1, 2 and 3.
-            Do Until MainProcessDate.Date.Equals(ToDate.AddDays(1).Date)
+            Do While MainProcessDate.Date <= ToDate.Date
                 ' Get the attregid 
                 Dim AttRegID As Integer = objFenrotoDataHalper.GetAttendanceRegId(EmpID, MainProcessDate.ToString("yyyy-MM-dd"), vBranchId)
                 ' A zero ID without ErrorFlag means no attendance register exists for that day,
