@@ -403,9 +403,9 @@ Partial Public Class cls24HoursSimpleProcess
         Dim NewVal() As String
         Try
             nthdayname = getnthdays(vFromDate)
-            ' The "dddd" format uses the current culture. GetDayIndex only knows the English day
-            ' names and returns 0 for anything else, which then matches no entry.
-            vDayOfWeek = vFromDate.ToString("dddd")
+            ' The day name is the English DayOfWeek name, whatever the current culture, as
+            ' GetDayIndex compares English names.
+            vDayOfWeek = vFromDate.DayOfWeek.ToString()
             vDayIndex = GetDayIndex(vDayOfWeek)
 
             'Get the Weekday Holidays for the Branch 
@@ -413,10 +413,9 @@ Partial Public Class cls24HoursSimpleProcess
 
             'Check Weekday Holidays exist or not 
             If vholidayds <> "" Then
-                ' ReDim gives Length + 1 slots, so the last slot stays Nothing. Convert.ToInt32
-                ' turns Nothing into 0, which matches no day index. Any character that is not a
+                ' ReDim gives one slot per character. Any character that is not a
                 ' digit throws and ends up in the catch block.
-                ReDim NewVal(vholidayds.Length)
+                ReDim NewVal(vholidayds.Length - 1)
                 ' Each character is one weekly-off day in GetDayIndex numbering. Example: "17"
                 ' means Sunday (1) and Saturday (7).
                 For i As Integer = 0 To vholidayds.Length - 1
