@@ -318,7 +318,7 @@ Partial Public Class cls24HoursSimpleProcess
                 End If
 
             End If
-
+            Return True
         Catch ex As Exception
             vErrorFlag = True
             vErrorLog = ex.Message
@@ -423,7 +423,7 @@ Partial Public Class cls24HoursSimpleProcess
                 strucTimeRecord = Nothing
                 With strucTimeRecord
                     .Defaulter = Defaulter
-                    .Approved = 1
+                    .Approved = Approved
                     .InTime = objInTime.ToString("yyyy-MM-dd HH:mm:ss")
                     .OutTime = objOutTime.ToString("yyyy-MM-dd HH:mm:ss")
                     .LateTime = 0
