@@ -372,7 +372,7 @@ Partial Public Class cls24HoursSimpleProcess
                 If vEmpshiftPlusDayOutTime = 1 Then
                     Dim tblSys As DataTable = objFenrotoDataHalper.GetSysParams
                     If tblSys Is Nothing Then
-                        Return False
+                        Throw New Exception(objFenrotoDataHalper.ErrorLog)
                     End If
                     Dim vInSlot As Integer = 0
                     Dim vOutSlot As Integer = 0
@@ -430,7 +430,7 @@ Partial Public Class cls24HoursSimpleProcess
                             For Each dr As DataRow In drSelRows
                                 dtTimeStamp = Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy-MM-dd HH:mm:ss")
                             Next
-                            Dim blnTCRes As Boolean = objFenrotoDataHalper.SaveTimeRecord(vEmpId, vAttendanceRegID, vEmpshift, vDailyDate, dtTimeStamp, dtEmptyTimeStamp, 9, 1, BranchId)
+                            Dim blnTCRes As Boolean = objFenrotoDataHalper.SaveTimeRecord(vEmpId, vAttendanceRegID, vEmpshift, vDailyDate, dtTimeStamp, dtEmptyTimeStamp, 9, 0, BranchId)
                             If blnTCRes = False Then
                                 Throw New Exception(objFenrotoDataHalper.ErrorLog)
                             End If
@@ -494,7 +494,7 @@ Partial Public Class cls24HoursSimpleProcess
                                 End If
                                 ' An open record is saved with the 1900-01-01 out time and flags
                                 ' 9/0. A closed pair is saved with 0/1. The single-punch case
-                                ' above uses the same 9/1 argument order as this call.
+                                ' above uses the same 9/0 argument order as this call.
                                 Dim vaddDuty As Integer = 9
                                 Dim vAddMode As Integer = 0
                                 If vOutTime.ToString("yyyy-MM-dd HH:mm:ss") <> "1900-01-01 00:00:00" Then
