@@ -177,7 +177,7 @@ Partial Public Class cls24HoursSimpleProcess
                 End If
 
             End If
-
+            Return True
         Catch ex As Exception
             vErrorFlag = True
             vErrorLog = "SendNotification :" & ex.Message
@@ -263,7 +263,8 @@ Partial Public Class cls24HoursSimpleProcess
                 ' same timestamp string. GetNotiId finds the row just added by matching every
                 ' column, so any difference would return 0. For example, 14:05:33.742 becomes
                 ' 14:05:33.
-                Dim vNow As New Date(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, Now.Second)
+                Dim vClock As Date = Now
+                Dim vNow As New Date(vClock.Year, vClock.Month, vClock.Day, vClock.Hour, vClock.Minute, vClock.Second)
 
                 ' The parameters are appended with "&", not "?". AttDate is written as dd-MM-yyyy
                 ' here, while the data calls use yyyy-MM-dd.
@@ -461,7 +462,7 @@ Partial Public Class cls24HoursSimpleProcess
                 End If
             End If
         Catch ex As Exception
-            vErrorFlag = False
+            vErrorFlag = True
             vErrorLog = ex.Message
             objerr.GetErrorMessage("cls24HoursSimpleProcess : Function : getProcessedRecords" & " :-EmployeeId='" & EmpID & "'" & " Error :" & ex.Message, System.Convert.ToString(vAccountId))
         End Try
@@ -571,9 +572,9 @@ Partial Public Class cls24HoursSimpleProcess
                     ' PlusDay 1 moves the out-time to the next day. With a midnight LastProTS, a
                     ' 22:00–06:00 shift spans 22:00 to 06:00 the following day.
                     If structCurrentShift.PlusDay = 1 Then
-                        dtmShiftOutTime = LastProTS.AddDays(1)
+                        dtmShiftOutTime = LastProTS.Date.AddDays(1)
                     Else
-                        dtmShiftOutTime = LastProTS
+                        dtmShiftOutTime = LastProTS.Date
                     End If
                     dtmShiftOutTime = dtmShiftOutTime.AddHours(structCurrentShift.OutTime.Hour)
                     dtmShiftOutTime = dtmShiftOutTime.AddMinutes(structCurrentShift.OutTime.Minute)
@@ -629,9 +630,9 @@ Partial Public Class cls24HoursSimpleProcess
 
                     Dim dtmShiftOutTime As Date
                     If structCurrentShift.PlusDay = 1 Then
-                        dtmShiftOutTime = LastProTS.AddDays(1)
+                        dtmShiftOutTime = LastProTS.Date.AddDays(1)
                     Else
-                        dtmShiftOutTime = LastProTS
+                        dtmShiftOutTime = LastProTS.Date
                     End If
                     dtmShiftOutTime = dtmShiftOutTime.AddHours(structCurrentShift.OutTime.Hour)
                     dtmShiftOutTime = dtmShiftOutTime.AddMinutes(structCurrentShift.OutTime.Minute)
@@ -660,9 +661,9 @@ Partial Public Class cls24HoursSimpleProcess
 
                     Dim dtmShiftOutTime As Date
                     If structCurrentShift.PlusDay = 1 Then
-                        dtmShiftOutTime = LastProTS.AddDays(1)
+                        dtmShiftOutTime = LastProTS.Date.AddDays(1)
                     Else
-                        dtmShiftOutTime = LastProTS
+                        dtmShiftOutTime = LastProTS.Date
                     End If
                     dtmShiftOutTime = dtmShiftOutTime.AddHours(structCurrentShift.OutTime.Hour)
                     dtmShiftOutTime = dtmShiftOutTime.AddMinutes(structCurrentShift.OutTime.Minute)
@@ -680,7 +681,7 @@ Partial Public Class cls24HoursSimpleProcess
 
         Catch ex As Exception
 
-            vErrorFlag = False
+            vErrorFlag = True
             vErrorLog = ex.Message
             objerr.GetErrorMessage("cls24HoursSimpleProcess : Function : ReprocessDate" & " :-EmployeeId='" & EmpID & "'" & " Error :" & ex.Message, System.Convert.ToString(vAccountId))
         End Try
