@@ -208,6 +208,7 @@ Partial Public Class cls24HoursSimpleProcess
                 End If
             End If
 
+            Return True
         Catch ex As Exception
             vErrorFlag = True
             vErrorLog = ex.Message
