@@ -187,7 +187,7 @@ Partial Public Class cls24HoursSimpleProcess
                 If objFenrotoDataHalper.ErrorFlag = True Then
                     vErrorFlag = True
                     vErrorLog = objFenrotoDataHalper.ErrorLog
-                    objerr.GetErrorMessage("cls24HoursSimpleProcess : Function : GetBranchIdByEmpId DB:-EmployeeId='" & EmpID & "' Error :" & vErrorLog, vAccountId)
+                    objerr.GetErrorMessage("cls24HoursSimpleProcess : Function : GetBranchIdByEmpId DB:-EmployeeId='" & vEmpId & "' Error :" & vErrorLog, vAccountId)
                 End If
                 Return 0
             End If
