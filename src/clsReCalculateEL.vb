@@ -117,10 +117,9 @@ Public Class clsReCalculateEL
 
                     Dim FromDate As Date = EmpLeftDate.ToString("yyyy-MM-dd")
                     Dim ToDate As Date = Now.ToString("yyyy-MM-dd")
-                    ' The range includes today, because the loop stops only when FromDate reaches
-                    ' the day after today. The start date must not be later than today, or this
-                    ' equality is never met.
-                    While Not FromDate.Date.Equals(ToDate.AddDays(1).Date)
+                    ' The range includes today, because the loop stops once FromDate reaches
+                    ' the day after today. A start date later than today processes no days.
+                    While FromDate.Date < ToDate.AddDays(1).Date
 
                         Dim dtALLAttendance As DataTable = objPE.GetAttendanceRegisterId(lEmpId, FromDate.ToString("yyyy-MM-dd"))
                         If dtALLAttendance Is Nothing Then Throw New Exception(objPE.ErrorLog)
@@ -146,7 +145,7 @@ Public Class clsReCalculateEL
                     FromDate = EmpLeftDate.ToString("yyyy-MM-dd")
 
 
-                    While Not FromDate.Date.Equals(ToDate.AddDays(1).Date)
+                    While FromDate.Date < ToDate.AddDays(1).Date
 
                         Dim dtALLAttendance As DataTable = objPE.GetAttendanceRegisterId(lEmpId, FromDate.ToString("yyyy-MM-dd"))
                         If dtALLAttendance Is Nothing Then Throw New Exception(objPE.ErrorLog)
