@@ -94,7 +94,7 @@ Public Class clsShiftAnalysis
                 Return tbllogs
             End If
         Catch ex As Exception
-            vErrorFlag = False
+            vErrorFlag = True
             vErrorLog = ex.Message
             objerr.GetErrorMessage("clsShiftAnalysis Class : Function : getProcessedRecords ex:-EmployeeId='" & vEmpId & "' Error :" & ex.Message, vAccountId)
             Return Nothing
@@ -197,7 +197,7 @@ Public Class clsShiftAnalysis
                 Return tbllogs
             End If
         Catch ex As Exception
-            vErrorFlag = False
+            vErrorFlag = True
             vErrorLog = "clsShiftAnalysis --> getProcessedRecordsWithBranch " & ex.Message
             objerr.GetErrorMessage("clsShiftAnalysis Class : Function : getProcessedRecordsWithBranch ex:-EmployeeId='" & vEmpId & "' Error :" & ex.Message, vAccountId)
             Return Nothing
@@ -218,7 +218,7 @@ Public Class clsShiftAnalysis
                 Return tbllogs
             End If
         Catch ex As Exception
-            vErrorFlag = False
+            vErrorFlag = True
             vErrorLog = "clsShiftAnalysis --> getProcessedRecordsWithAttRegId " & ex.Message
             objerr.GetErrorMessage("clsShiftAnalysis Class : Function : getProcessedRecordsWithAttRegId ex:-EmployeeId='" & vEmpId & "' Error :" & ex.Message, vAccountId)
             Return Nothing
@@ -726,8 +726,8 @@ Public Class clsShiftAnalysis
             ' must not be empty, because CopyToDataTable throws on an empty source. The caller
             ' only calls this when at least one punch matched.
             tblTM = IRows.CopyToDataTable
-            For Each rowTr As DataRow In tblTM.Rows
-                If csInTime.Equals(Convert.ToDateTime(rowTr("InTime"))) < 0 Then
+            For Each rowTr As DataRow In tblTM.Select
+                If Convert.ToDateTime(rowTr("InTime")).CompareTo(csInTime) < 0 Then
                     For Each rowSh As DataRow In RowsArr
                         Dim nShiftInTime As Date
                         If rowSh("PlusDay") = 1 Then
@@ -741,8 +741,9 @@ Public Class clsShiftAnalysis
                         nShiftOutTime = ProcessDate
                         nShiftOutTime = nShiftOutTime.AddHours(Convert.ToDateTime(rowSh("SOutTime")).Hour)
                         nShiftOutTime = nShiftOutTime.AddMinutes(Convert.ToDateTime(rowSh("SOutTime")).Minute)
-                        If nShiftInTime.Equals(Convert.ToDateTime(rowTr("InTime"))) > 0 And nShiftOutTime.Equals(Convert.ToDateTime(rowTr("InTime"))) < 0 Then
+                        If nShiftInTime.CompareTo(Convert.ToDateTime(rowTr("InTime"))) <= 0 And nShiftOutTime.CompareTo(Convert.ToDateTime(rowTr("InTime"))) > 0 Then
                             tblTM.Rows.Remove(rowTr)
+                            Exit For
                         End If
                     Next
                 End If
