@@ -544,10 +544,8 @@ Partial Public Class clsShiftTotalHoursProcess
                 End If
                 ' This recursion moves one day at a time up to WEndDate. WStartDAte stays
                 ' fixed, so each call re-sums the whole week before its own day. The call's
-                ' result is not checked: this method returns True either way, and a failure
-                ' shows only in vErrorFlag and vErrorLog.
-                ReporcessAttDate(vEmpId, CDate(vWProcDate.ToString("yyyy-MM-dd")), vMode, CDate(vLastOutTime.ToString("yyyy-MM-dd HH:mm:ss")), CDate(WStartDAte.ToString("yyyy-MM-dd")), CDate(WEndDate.ToString("yyyy-MM-dd")), BranchId)
-                Return True
+                ' result is returned, so a failure on any later day returns False.
+                Return ReporcessAttDate(vEmpId, CDate(vWProcDate.ToString("yyyy-MM-dd")), vMode, CDate(vLastOutTime.ToString("yyyy-MM-dd HH:mm:ss")), CDate(WStartDAte.ToString("yyyy-MM-dd")), CDate(WEndDate.ToString("yyyy-MM-dd")), BranchId)
             End If
             ' This is reached only when the employee has their own contract hours, and this
             ' path stores nothing.
