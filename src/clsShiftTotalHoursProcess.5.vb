@@ -80,7 +80,8 @@ Partial Public Class clsShiftTotalHoursProcess
             ' A rule id of 0 means the shift has no rule of its own, and the default deduction
             ' rule is used instead.
             If vDeductionRuleId = 0 Then
-                If vErrorFlag = True Then
+                If objFenrotoDataHalper.ErrorFlag = True Then
+                    vErrorFlag = True
                     vErrorLog = objFenrotoDataHalper.ErrorLog
                     Return Nothing
                 Else
@@ -116,14 +117,14 @@ Partial Public Class clsShiftTotalHoursProcess
     Private Function StoreEmpTotalHours(ByVal tblEmpHours As Data.DataTable, ByVal vEmpId As Integer) As Boolean
         Try
             Dim tblDeductionRule = objFenrotoDataHalper.GetUnPaidBreak
-            ' Without an unpaid-break table nothing is stored, yet the method still reports
-            ' success.
+            ' Without an unpaid-break table nothing is stored, and the method reports
+            ' failure.
             If tblDeductionRule Is Nothing Then
                 If objFenrotoDataHalper.ErrorFlag = True Then
                     vErrorFlag = True
                     vErrorLog = objFenrotoDataHalper.ErrorLog
                 End If
-                Return True
+                Return False
             End If
 
             ' The running total is reset on each call and builds up over every row of this
@@ -429,7 +430,8 @@ Partial Public Class clsShiftTotalHoursProcess
                 ' The timestamp is built once without milliseconds, and the same string is passed
                 ' to both the add call and the lookup so the lookup can find the notification just
                 ' added.
-                Dim vCurDateTime As New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, Now.Second)
+                Dim vClock As Date = Now
+                Dim vCurDateTime As New DateTime(vClock.Year, vClock.Month, vClock.Day, vClock.Hour, vClock.Minute, vClock.Second)
                 vURL = vURL & "&EmpId=" & vREmpId & "&Bid=" & vBranchId & "&AttDate=" & vAttDate.ToString("dd-MM-yyyy")
                 Dim vRet = objNoty.AddNotifications(vURL, vMessage, vREmpId, vEmpID, 1, "RAttendance", vAttRegId, vCurDateTime.ToString("yyyy-MM-dd HH:mm:ss"))
                 If vRet = False Then
