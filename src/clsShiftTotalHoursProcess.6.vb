@@ -199,6 +199,7 @@ Partial Public Class clsShiftTotalHoursProcess
                                     ' matches nothing from that band. If several bands match, the
                                     ' last selected row's DeductionMins is used.
                                     Dim dr() As DataRow = GetDeductionDet.Select("UpFrom < '" & DL & "' And UpTo >'" & DL & "' And RuleType='Late'")
+                                    DedLate = 0
                                     For Each row As DataRow In dr
                                         DedLate = CInt(row("DeductionMins"))
                                     Next
@@ -217,6 +218,7 @@ Partial Public Class clsShiftTotalHoursProcess
                                 Dim DG As Integer = CalulateHours(vShOutTime, shOutTime)
                                 If DG > 0 Then
                                     Dim dr() As DataRow = GetDeductionDet.Select("UpFrom < '" & DG & "' And UpTo >'" & DG & "' And RuleType='Early'")
+                                    DedEarly = 0
                                     For Each row As DataRow In dr
                                         DedEarly = CInt(row("DeductionMins"))
                                     Next
