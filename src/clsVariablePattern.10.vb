@@ -16,6 +16,7 @@ Partial Public Class clsVariablePattern
     ''' passed to objerr. The one exception is for account 249, covered in the Catch block.
     ''' </summary>
     Public Function ReStart(ByVal EmployeeID As ULong, ByVal FromDate As Date, ByVal ToDate As Date, ByVal vBranchId As Integer) As Boolean
+        Dim blnMarkPending As Boolean = False
         Try
             ReProFlag = 1
             BranchId = vBranchId
@@ -116,14 +117,15 @@ Partial Public Class clsVariablePattern
                         ' This method includes the joining day itself.
                         If (CDate(CurrentProcessDate.Date) >= CDate(DOJDate.Date)) Then 'update only if cdate >= dateofjoin
                             ' Account 249 marks the employee and day before processing. The
-                            ' mark is deleted after each branch pass and again in the Catch
-                            ' block.
+                            ' mark is deleted after each branch pass, at the end of the day if
+                            ' still present, and in the Catch and Finally blocks.
                             If vAccountId = 249 Then
                                 If objFenrotoDataHalper.StoreProcessEmployee(EmployeeID, CurrentProcessDate.ToString("yyyy-MM-dd")) = False Then
                                     If objFenrotoDataHalper.ErrorFlag = True Then
                                         Throw New Exception(objFenrotoDataHalper.ErrorLog)
                                     End If
                                 End If
+                                blnMarkPending = True
                             End If
                             Dim dtManual As DataTable
                             ' Nothing means the query failed. Any rows mean manual attendance
@@ -241,8 +243,17 @@ Partial Public Class clsVariablePattern
                                                 Throw New Exception(objFenrotoDataHalper.ErrorLog)
                                             End If
                                         End If
+                                        blnMarkPending = False
                                     End If
                                 Next
+                            End If
+                            If blnMarkPending Then
+                                If objFenrotoDataHalper.DeleteProcessEmployee(EmployeeID, CurrentProcessDate.ToString("yyyy-MM-dd")) = False Then
+                                    If objFenrotoDataHalper.ErrorFlag = True Then
+                                        Throw New Exception(objFenrotoDataHalper.ErrorLog)
+                                    End If
+                                End If
+                                blnMarkPending = False
                             End If
                         End If
                         CurrentProcessDate = CurrentProcessDate.Date.AddDays(1)
@@ -259,6 +270,7 @@ Partial Public Class clsVariablePattern
             ' The mark is removed for CurrentProcessDate, the day that failed. If removing it
             ' fails, a new exception escapes this Catch block. The caller then gets an
             ' exception instead of False, and the original error is not logged.
+            blnMarkPending = False
             If vAccountId = 249 Then
                 If objFenrotoDataHalper.DeleteProcessEmployee(EmployeeID, CurrentProcessDate.ToString("yyyy-MM-dd")) = False Then
                     If objFenrotoDataHalper.ErrorFlag = True Then
@@ -271,6 +283,9 @@ Partial Public Class clsVariablePattern
             objerr.GetErrorMessage("Variable Class : Function : ReStart :-EmployeeId='" & EmpID & "' Error :" + ex.Message, Convert.ToString(vAccountId))
             Return False
         Finally
+            If blnMarkPending Then
+                objFenrotoDataHalper.DeleteProcessEmployee(EmployeeID, CurrentProcessDate.ToString("yyyy-MM-dd"))
+            End If
         End Try
     End Function
 
@@ -280,6 +295,7 @@ Partial Public Class clsVariablePattern
     ''' CheckTimeRecord. The joining day is excluded. Branch filtering uses different rules.
     ''' </summary>
     Public Function LeaveStart(ByVal EmployeeID As ULong, ByVal FromDate As Date, ByVal ToDate As Date, ByVal vBranchId As Integer) As Boolean
+        Dim blnMarkPending As Boolean = False
         Try
             ' Set on entry and not cleared here, so it stays 1 for later calls on this
             ' instance.
@@ -371,6 +387,7 @@ Partial Public Class clsVariablePattern
                                         Throw New Exception(objFenrotoDataHalper.ErrorLog)
                                     End If
                                 End If
+                                blnMarkPending = True
                             End If
                             ' The return value is ignored, as in ReStart.
                             getProcessedRecords(CurrentProcessDate.Date)
@@ -444,6 +461,7 @@ Partial Public Class clsVariablePattern
                                             Throw New Exception(objFenrotoDataHalper.ErrorLog)
                                         End If
                                     End If
+                                    blnMarkPending = False
                                 End If
                             Next
                         End If
@@ -461,6 +479,7 @@ Partial Public Class clsVariablePattern
         Catch ex As Exception
             ' Same cleanup as in ReStart. A failure here escapes as an exception rather than
             ' returning False.
+            blnMarkPending = False
             If vAccountId = 249 Then
                 If objFenrotoDataHalper.DeleteProcessEmployee(EmployeeID, CurrentProcessDate.ToString("yyyy-MM-dd")) = False Then
                     If objFenrotoDataHalper.ErrorFlag = True Then
@@ -473,6 +492,9 @@ Partial Public Class clsVariablePattern
             objerr.GetErrorMessage("Variable Class : Function : LeaveStart :-EmployeeId='" & EmpID & "' Error :" + ex.Message, Convert.ToString(vAccountId))
             Return False
         Finally
+            If blnMarkPending Then
+                objFenrotoDataHalper.DeleteProcessEmployee(EmployeeID, CurrentProcessDate.ToString("yyyy-MM-dd"))
+            End If
         End Try
     End Function
 
