@@ -148,7 +148,7 @@ Partial Public Class clsVariablePattern
                                     ' The home branch is never skipped; only other branches go
                                     ' through the date-range filter below.
                                     If vBranchId <> vMultiBranchId Then
-                                        Dim vRecord As DataRow() = tblEmpMultiBranch.Select("EmpId='" & EmpID & "' And BranchId='" & vMultiBranchId & "' And ToDate<='" & "2100-01-01 00:00:00" & "'")
+                                        Dim vRecord As DataRow() = tblEmpMultiBranch.Select("EmpId='" & EmpID & "' And BranchId='" & vMultiBranchId & "' And ToDate='" & "2100-01-01 00:00:00" & "'")
                                         If vRecord.Length = 0 Then
                                             Dim vRecord1 As DataRow() = tblEmpMultiBranch.Select("EmpId='" & EmpID & "' And BranchId='" & vMultiBranchId & "' And ToDate<'" & CurrentProcessDate.ToString("yyyy-MM-dd") & "'")
                                             If vRecord1.Length > 0 Then
@@ -158,8 +158,8 @@ Partial Public Class clsVariablePattern
                                     End If
 
                                     ' The BranchId field is overwritten for each branch and not
-                                    ' restored, so later steps, later days and the shift analysis
-                                    ' in the manual-attendance path read the last branch set here.
+                                    ' restored, so later steps and later days read the last branch
+                                    ' set here.
                                     BranchId = vMultiBranchId
                                     ' This account takes the employee's shift for the date and
                                     ' falls back to the branch's day shift when none is found.
@@ -251,7 +251,7 @@ Partial Public Class clsVariablePattern
                                 End If
 
 
-                                Dim clsshiftanalysisobj As New clsShiftAnalysis(vAccountId, EmpID, CurrentProcessDate.ToString("yyyy/MM/dd"), BranchId, vAttRegId, "Reprocess", 0)
+                                Dim clsshiftanalysisobj As New clsShiftAnalysis(vAccountId, EmpID, CurrentProcessDate.ToString("yyyy/MM/dd"), vBranchId, vAttRegId, "Reprocess", 0)
                                 Dim mResult As Boolean
                                 mResult = clsshiftanalysisobj.ShiftAnalysisTM()
                                 If mResult = False Then
