@@ -373,9 +373,9 @@ Partial Public Class clsVariablePattern
         Dim vheading As String = String.Empty
         Try
             Dim vnth As String = getnthdays(vFromDate)
-            ' The day name is formatted in the current culture. GetDayIndex only matches English
-            ' names, and any other name gives 0, which matches no holiday code.
-            Dim vdYofWk As String = vFromDate.ToString("dddd")
+            ' The day name is the English DayOfWeek name, whatever the current culture, as
+            ' GetDayIndex compares English names.
+            Dim vdYofWk As String = vFromDate.DayOfWeek.ToString()
             Dim vCurrent As Integer = GetDayIndex(vdYofWk)
             Dim vHolData As String = objFenrotoDataHalper.CheckWeekdayHoliday(vBranchId)
             ' An empty code string returns False both on a database error and when the branch has
@@ -395,7 +395,7 @@ Partial Public Class clsVariablePattern
             ' vHolData is read one character per weekday code, numbered 1 for Sunday through 7 for
             ' Saturday as in GetDayIndex. For example, "17" makes Sunday and Saturday weekly offs.
             ' A non-digit character throws, which is logged and returns False.
-            Dim aryspit(vHolData.Length) As String
+            Dim aryspit(vHolData.Length - 1) As String
             For t As Integer = 0 To vHolData.Length - 1
                 aryspit(t) = vHolData.Substring(t, 1)
             Next
