@@ -125,10 +125,8 @@ Partial Public Class clsVariablePattern
                                 For Each dr1 As DataRow In drRecord
 
                                     Dim vId As Integer = dr1("id")
-                                    ' A DBNull remark cannot convert to String. The exception
-                                    ' reaches the outer Catch, and the whole save returns
-                                    ' False.
-                                    Dim vRemark As String = dr1("Remark")
+                                    ' A DBNull remark is read as an empty string.
+                                    Dim vRemark As String = Convert.ToString(dr1("Remark"))
                                     If vIsDeleted = False Then
                                         ' Only the remarks "Delete" and "Reprocess" are
                                         ' cleared, through UpdateTMRecStatusRemark with an
@@ -305,12 +303,17 @@ Partial Public Class clsVariablePattern
                         If vStatus = "OnLeave" Then
                             ' Account 218 stores earned hours on leave directly. Every other
                             ' account stores contracted earned hours only when Check47Week
-                            ' holds for the join date. Failures here return False without
-                            ' setting vErrorFlag or writing a log entry.
+                            ' holds for the join date. Failures here return False; a helper
+                            ' error sets vErrorFlag and writes a log entry.
                             If vAccountId = 218 Then
                                 Dim objDEH As New clsDeductTHourEHour(vAccountId)
                                 Dim vResult As Boolean = objDEH.StoreEarnHoursOnLeave(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId)
                                 If vResult = False Then
+                                    If objDEH.ErrorFlag Then
+                                        vErrorFlag = True
+                                        vErrorLog = objDEH.ErrorLog
+                                        objerr.GetErrorMessage("Variable Class : Function :ReSaveTimeRecord StoreEarnHoursOnLeave  :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
+                                    End If
                                     Return False
                                 End If
                             Else
@@ -321,6 +324,11 @@ Partial Public Class clsVariablePattern
                                     Dim objT47E35 As New clsDeductTHourEHour(vAccountId)
                                     Dim vResult As Boolean = objT47E35.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId, "")
                                     If vResult = False Then
+                                        If objT47E35.ErrorFlag Then
+                                            vErrorFlag = True
+                                            vErrorLog = objT47E35.ErrorLog
+                                            objerr.GetErrorMessage("Variable Class : Function :ReSaveTimeRecord StoreContractedEarnHours  :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
+                                        End If
                                         Return False
                                     End If
                                 Else
