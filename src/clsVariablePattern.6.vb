@@ -160,7 +160,7 @@ Partial Public Class clsVariablePattern
                     Dim dtSysParam As DataTable
                     dtSysParam = objFenrotoDataHalper.GetSysParams()
                     If dtSysParam Is Nothing Then
-
+                        Throw New Exception(objFenrotoDataHalper.ErrorLog)
                     End If
                     Dim iInSlot As Integer = 0
                     Dim iOutSlot As Integer = 0
@@ -253,7 +253,7 @@ Partial Public Class clsVariablePattern
                     Dim dtSysParam As DataTable
                     dtSysParam = objFenrotoDataHalper.GetSysParams()
                     If dtSysParam Is Nothing Then
-
+                        Throw New Exception(objFenrotoDataHalper.ErrorLog)
                     End If
                     Dim iInSlot As Integer = 0
                     Dim iOutSlot As Integer = 0
@@ -318,7 +318,7 @@ Partial Public Class clsVariablePattern
                     Dim dtSysParam As DataTable
                     dtSysParam = objFenrotoDataHalper.GetSysParams()
                     If dtSysParam Is Nothing Then
-
+                        Throw New Exception(objFenrotoDataHalper.ErrorLog)
                     End If
                     Dim iInSlot As Integer = 0
                     Dim iOutSlot As Integer = 0
@@ -375,7 +375,7 @@ Partial Public Class clsVariablePattern
                 Dim dtSysParam As DataTable
                 dtSysParam = objFenrotoDataHalper.GetSysParams()
                 If dtSysParam Is Nothing Then
-
+                    Throw New Exception(objFenrotoDataHalper.ErrorLog)
                 End If
                 Dim iInSlot As Integer = 0
                 Dim iOutSlot As Integer = 0
