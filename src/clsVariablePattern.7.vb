@@ -424,6 +424,8 @@ Partial Public Class clsVariablePattern
             End If
 
 
+            Return True
+
         Catch ex As Exception
             vErrorFlag = True
             vErrorLog = "SendNotification :" & ex.Message
@@ -497,7 +499,8 @@ Partial Public Class clsVariablePattern
 
                 'Add CurrentDate AND Time
 
-                Dim vCToday As New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, Now.Second)
+                Dim vClock As Date = Now
+                Dim vCToday As New DateTime(vClock.Year, vClock.Month, vClock.Day, vClock.Hour, vClock.Minute, vClock.Second)
 
                 ''3.Add Notification
                 NotiURL = NotiURL & "&EmpId=" & vREmpId & "&Bid=" & vBranchId & "&AttDate=" & vAttDate.ToString("dd-MM-yyyy")
