@@ -42,9 +42,9 @@ Partial Public Class clsVariablePattern
                         ' PlusDay 1 moves the out time to the next day. With LastProTS at midnight
                         ' of day D, a 22:00 to 06:00 shift gives D 22:00 to D+1 06:00.
                         If structCurrentShift.PlusDay = 1 Then
-                            EmpcurrentDateOutTime = LastProTS.AddDays(1)
+                            EmpcurrentDateOutTime = LastProTS.Date.AddDays(1)
                         Else
-                            EmpcurrentDateOutTime = LastProTS
+                            EmpcurrentDateOutTime = LastProTS.Date
                         End If
                         EmpcurrentDateOutTime = EmpcurrentDateOutTime.AddHours(structCurrentShift.OutTime.Hour)
                         EmpcurrentDateOutTime = EmpcurrentDateOutTime.AddMinutes(structCurrentShift.OutTime.Minute)
@@ -100,9 +100,9 @@ Partial Public Class clsVariablePattern
                         EmpCurrentDateInTime = EmpCurrentDateInTime.AddHours(structCurrentShift.InTime.Hour)
                         EmpCurrentDateInTime = EmpCurrentDateInTime.AddMinutes(structCurrentShift.InTime.Minute)
                         If structCurrentShift.PlusDay = 1 Then
-                            EmpcurrentDateOutTime = LastProTS.AddDays(1)
+                            EmpcurrentDateOutTime = LastProTS.Date.AddDays(1)
                         Else
-                            EmpcurrentDateOutTime = LastProTS
+                            EmpcurrentDateOutTime = LastProTS.Date
                         End If
                         EmpcurrentDateOutTime = EmpcurrentDateOutTime.AddHours(structCurrentShift.OutTime.Hour)
                         EmpcurrentDateOutTime = EmpcurrentDateOutTime.AddMinutes(structCurrentShift.OutTime.Minute)
@@ -131,9 +131,9 @@ Partial Public Class clsVariablePattern
                         EmpCurrentDateInTime = EmpCurrentDateInTime.AddHours(structCurrentShift.InTime.Hour)
                         EmpCurrentDateInTime = EmpCurrentDateInTime.AddMinutes(structCurrentShift.InTime.Minute)
                         If structCurrentShift.PlusDay = 1 Then
-                            EmpcurrentDateOutTime = LastProTS.AddDays(1)
+                            EmpcurrentDateOutTime = LastProTS.Date.AddDays(1)
                         Else
-                            EmpcurrentDateOutTime = LastProTS
+                            EmpcurrentDateOutTime = LastProTS.Date
                         End If
                         EmpcurrentDateOutTime = EmpcurrentDateOutTime.AddHours(structCurrentShift.OutTime.Hour)
                         EmpcurrentDateOutTime = EmpcurrentDateOutTime.AddMinutes(structCurrentShift.OutTime.Minute)
@@ -147,7 +147,7 @@ Partial Public Class clsVariablePattern
             ElseIf Mode = ShiftProcessMode.Defaulter Then
             End If
         Catch ex As Exception
-            Me.vErrorFlag = False
+            Me.vErrorFlag = True
             Me.vErrorLog = ex.Message
             objerr.GetErrorMessage("Variable Class : Function : ReprocessDate :-" & "EmployeeId='" & EmpID & "' Error :" & ex.Message, Convert.ToString(vAccountId))
         End Try
@@ -430,6 +430,7 @@ Partial Public Class clsVariablePattern
                     End If
                 End If
             End If
+            Return True
         Catch ex As Exception
             ' Any exception, including the ones thrown for account 249, ends here with the flag
             ' set and the message logged.
