@@ -17,6 +17,7 @@ Partial Public Class clsVariablePattern
     ''' logged through objerr.
     ''' </summary>
     Public Function Start(ByVal EmployeeID As ULong, ByVal procdate As Date, ByVal vBranchId As Integer) As Boolean
+        Dim ProcessEntryPending As Boolean = False
         Try
             BranchId = vBranchId
             ' 1/1/1900 marks a timestamp or transfer date that was never set. It is parsed with
@@ -25,6 +26,7 @@ Partial Public Class clsVariablePattern
             EmpID = EmployeeID
 
             If vAccountId = 249 Then
+                ProcessEntryPending = True
                 ' If storing the entry fails without ErrorFlag, processing still continues.
                 If Not objFenrotoDataHalper.StoreProcessEmployee(EmployeeID, procdate.ToString("yyyy-MM-dd")) Then
                     If objFenrotoDataHalper.ErrorFlag Then
@@ -493,6 +495,7 @@ Partial Public Class clsVariablePattern
             ' This is paired with the StoreProcessEmployee call at the top. Every successful exit
             ' for account 249 passes through here.
             If vAccountId = 249 Then
+                ProcessEntryPending = False
                 If Not objFenrotoDataHalper.DeleteProcessEmployee(EmployeeID, procdate.ToString("yyyy-MM-dd")) Then
                     If objFenrotoDataHalper.ErrorFlag Then
                         Throw New Exception(objFenrotoDataHalper.ErrorLog)
@@ -505,6 +508,7 @@ Partial Public Class clsVariablePattern
             ' it does not outlive a run. If the delete fails with ErrorFlag set, a new exception
             ' leaves Start instead of False being returned, and the original error is not logged.
             If vAccountId = 249 Then
+                ProcessEntryPending = False
                 If Not objFenrotoDataHalper.DeleteProcessEmployee(EmployeeID, procdate.ToString("yyyy-MM-dd")) Then
                     ' Only an error reported by the helper is rethrown here. A failed delete with
                     ' no ErrorFlag set still falls through to the normal error logging.
@@ -519,6 +523,17 @@ Partial Public Class clsVariablePattern
             vErrorLog = ex.Message
             objerr.GetErrorMessage("Variable Class : Function : Start :-EmployeeId='" & EmpID & "' Error :" & ex.Message, Convert.ToString(vAccountId))
             Return False
+        Finally
+            ' Early False returns for account 249 also remove the process-employee entry.
+            If ProcessEntryPending Then
+                ProcessEntryPending = False
+                If Not objFenrotoDataHalper.DeleteProcessEmployee(EmployeeID, procdate.ToString("yyyy-MM-dd")) Then
+                    If objFenrotoDataHalper.ErrorFlag Then
+                        vErrorFlag = True
+                        vErrorLog = objFenrotoDataHalper.ErrorLog
+                    End If
+                End If
+            End If
         End Try
 
     End Function
