@@ -173,7 +173,7 @@ Partial Public Class clsVariablePattern
                 If objFenrotoDataHalper.ErrorFlag = True Then
                     vErrorFlag = True
                     vErrorLog = objFenrotoDataHalper.ErrorLog
-                    objerr.GetErrorMessage("Variable Class : Function : GetBranchIdByEmpId DB:-EmployeeId='" & EmpID & "' Error :" & vErrorLog, vAccountId)
+                    objerr.GetErrorMessage("Variable Class : Function : GetBranchIdByEmpId DB:-EmployeeId='" & vEmpId & "' Error :" & vErrorLog, vAccountId)
                 End If
                 Return 0
             End If
@@ -443,7 +443,7 @@ Partial Public Class clsVariablePattern
                 If objFenrotoDataHalper.ErrorFlag = True Then
                     vErrorFlag = True
                     vErrorLog = objFenrotoDataHalper.ErrorLog
-                    objerr.GetErrorMessage("Variable Class : Function : GetEmpAuxBranchDetails DB:-EmployeeId='" & EmpID & "' Error :" & vErrorLog, vAccountId)
+                    objerr.GetErrorMessage("Variable Class : Function : GetEmpAuxBranchDetails DB:-EmployeeId='" & vEmpId & "' Error :" & vErrorLog, vAccountId)
                 End If
                 Return False
             End If
@@ -451,7 +451,7 @@ Partial Public Class clsVariablePattern
         Catch ex As Exception
             vErrorFlag = True
             vErrorLog = ex.Message
-            objerr.GetErrorMessage("Variable Class : Function : GetEmpAuxBranchDetails:-EmployeeId='" & EmpID & "' Error :" & ex.Message, vAccountId)
+            objerr.GetErrorMessage("Variable Class : Function : GetEmpAuxBranchDetails:-EmployeeId='" & vEmpId & "' Error :" & ex.Message, vAccountId)
             Return False
         End Try
     End Function

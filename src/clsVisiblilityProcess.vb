@@ -190,7 +190,7 @@ Partial Public Class clsVisiblilityProcess
                 If objFenrotoDataHalper.ErrorFlag Then
                     vErrorFlag = True
                     vErrorLog = objFenrotoDataHalper.ErrorLog
-                    objerr.GetErrorMessage("cls24HoursSimpleProcess : Function : GetBranchIdByEmpId DB:-EmployeeId='" & EmpID & "' Error :" & vErrorLog, vAccountId)
+                    objerr.GetErrorMessage("cls24HoursSimpleProcess : Function : GetBranchIdByEmpId DB:-EmployeeId='" & vEmpId & "' Error :" & vErrorLog, vAccountId)
                 End If
                 Return 0
             Else
