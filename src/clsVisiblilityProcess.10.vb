@@ -205,7 +205,7 @@ Partial Public Class clsVisiblilityProcess
                                 If FromDate.Date <= Now.Date Then
                                     ' Days of the window that fall before the transfer date are
                                     ' skipped, but FromDate still advances.
-                                    If FromDate >= TRDate Then
+                                    If FromDate.Date >= TRDate.Date Then
                                         If FromDate.Date >= DOJDate.Date Then
                                             Dim PreEmpTime As Date = GetEmpLastTimeRecord(EmpID, FromDate.Date)
                                             If PreEmpTime.ToString("yyyy-MM-dd HH:mm:ss") = "1900-01-01 00:00:00" Then
