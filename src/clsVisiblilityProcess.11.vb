@@ -94,7 +94,7 @@ Partial Public Class clsVisiblilityProcess
             AttDate = FromDate.Date
             ' Stops on reaching ToDate + 1, so ToDate itself is included. For FromDate 1st and
             ' ToDate 3rd, the 1st, 2nd and 3rd are cleared.
-            While (AttDate.Date.Equals(ToDate.AddDays(1).Date) = False)
+            While (AttDate.Date <= ToDate.Date)
                 Dim intAttendanceRegId As Integer = objFenrotoDataHalper.GetAttendanceRegId(EmpID, CDate(AttDate.ToString("yyyy-MM-dd")), vBranchId)
                 If intAttendanceRegId = 0 Then
                     If objFenrotoDataHalper.ErrorFlag Then
