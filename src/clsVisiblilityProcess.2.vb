@@ -387,10 +387,9 @@ Partial Public Class clsVisiblilityProcess
         Try
             vDayNumber = getnthdays(vFromDate)
 
-            ' The day name comes from the current culture, but GetDayIndex compares English
-            ' names. When the names are not English, DayIndex is 0 and no configured day
-            ' matches.
-            vDayName = vFromDate.ToString("dddd")
+            ' The day name is the English DayOfWeek name, whatever the current culture, as
+            ' GetDayIndex compares English names.
+            vDayName = vFromDate.DayOfWeek.ToString()
             Dim DayIndex As Integer = GetDayIndex(vDayName)
 
             strWeekHoliDays = objFenrotoDataHalper.CheckWeekdayHoliday(vBranchId)
