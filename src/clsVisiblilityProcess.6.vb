@@ -266,6 +266,7 @@ Partial Public Class clsVisiblilityProcess
                     End If
                 End If
             End If
+            Return True
 
         Catch ex As Exception
             vErrorFlag = True
