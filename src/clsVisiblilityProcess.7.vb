@@ -409,7 +409,7 @@ Partial Public Class clsVisiblilityProcess
                 End If
             End If
         Catch ex As Exception
-            vErrorFlag = False
+            vErrorFlag = True
             vErrorLog = ex.Message
             objerr.GetErrorMessage("clsVisiblilityProcess : Function : getProcessedRecords :-EmployeeId='" & EmpID & "' Error :" & ex.Message, vAccountId)
         End Try
@@ -484,9 +484,9 @@ Partial Public Class clsVisiblilityProcess
                     ' A PlusDay of 1 marks a shift that ends on the following day, such as
                     ' 22:00 to 06:00.
                     If structCurrentShift.PlusDay = 1 Then
-                        prOutTime = LastProTS.AddDays(1)
+                        prOutTime = LastProTS.Date.AddDays(1)
                     Else
-                        prOutTime = LastProTS
+                        prOutTime = LastProTS.Date
                     End If
                     prOutTime = prOutTime.AddHours(structCurrentShift.OutTime.Hour)
                     prOutTime = prOutTime.AddMinutes(structCurrentShift.OutTime.Minute)
@@ -547,9 +547,9 @@ Partial Public Class clsVisiblilityProcess
                     prInTime = prInTime.AddMinutes(structCurrentShift.InTime.Minute)
                     Dim prOutTime As Date
                     If structCurrentShift.PlusDay = 1 Then
-                        prOutTime = LastProTS.AddDays(1)
+                        prOutTime = LastProTS.Date.AddDays(1)
                     Else
-                        prOutTime = LastProTS
+                        prOutTime = LastProTS.Date
                     End If
                     prOutTime = prOutTime.AddHours(structCurrentShift.OutTime.Hour)
                     prOutTime = prOutTime.AddMinutes(structCurrentShift.OutTime.Minute)
@@ -575,9 +575,9 @@ Partial Public Class clsVisiblilityProcess
                     prInTime = prInTime.AddMinutes(structCurrentShift.InTime.Minute)
                     Dim prOutTime As Date
                     If structCurrentShift.PlusDay = 1 Then
-                        prOutTime = LastProTS.AddDays(1)
+                        prOutTime = LastProTS.Date.AddDays(1)
                     Else
-                        prOutTime = LastProTS
+                        prOutTime = LastProTS.Date
                     End If
                     prOutTime = prOutTime.AddHours(structCurrentShift.OutTime.Hour)
                     prOutTime = prOutTime.AddMinutes(structCurrentShift.OutTime.Minute)
@@ -590,7 +590,7 @@ Partial Public Class clsVisiblilityProcess
 
             End If
         Catch ex As Exception
-            vErrorFlag = False
+            vErrorFlag = True
             vErrorLog = ex.Message
             objerr.GetErrorMessage("clsVisiblilityProcess : Function : ReprocessDate :-EmployeeId='" & EmpID & "' Error :" & ex.Message, vAccountId)
         End Try
