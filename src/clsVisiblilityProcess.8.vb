@@ -223,6 +223,7 @@ Partial Public Class clsVisiblilityProcess
                 End If
 
             End If
+            Return True
         Catch ex As Exception
             ' Exceptions are logged and not rethrown.
             vErrorFlag = True
