@@ -137,7 +137,7 @@ Public Class clsManualShiftAnalysis
                 Return tblTM
             End If
         Catch ex As Exception
-            vErrorFlag = False
+            vErrorFlag = True
             vErrorLog = ex.Message
             objerr.GetErrorMessage("clsManualShiftAnalysis Class : Function : getProcessedRecordsNoBranch ex:-EmployeeId='" & vEmpId & "' Error :" & ex.Message, vAccountId)
             Return Nothing
@@ -159,7 +159,7 @@ Public Class clsManualShiftAnalysis
                 Return tblTM
             End If
         Catch ex As Exception
-            vErrorFlag = False
+            vErrorFlag = True
             vErrorLog = "clsManualShiftAnalysis --> getProcessedRecords" & ex.Message
             objerr.GetErrorMessage("clsManualShiftAnalysis Class : Function : getProcessedRecords ex:-EmployeeId='" & vEmpId & "' Error :" & ex.Message, vAccountId)
             Return Nothing
