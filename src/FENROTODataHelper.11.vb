@@ -155,7 +155,7 @@ Partial Public Class FENROTODataHelper
                 ' The test compares the formatted text, not the date value. A stamp exactly at the
                 ' cutoff minute formats as "2013/02/06 00:00", which is shorter than the literal
                 ' and so not greater. It takes the branch that keeps seconds.
-                If (Convert.ToDateTime(R("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00:00") Then
+                If (Convert.ToDateTime(R("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00:00") Then
                     ' The string is parsed back into the DateTime column. Stamps after the cutoff
                     ' are therefore stored with seconds dropped, while earlier stamps keep them.
                     cTbl.Rows.Add(Convert.ToDateTime(R("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
@@ -192,7 +192,7 @@ Partial Public Class FENROTODataHelper
             Con = objSql.OpenDatabaseConnection
             Dim R As SqlDataReader = objSql.ExecuteReader(Con, CommandType.Text, vSql, Nothing)
             Do While (R.Read())
-                If (Convert.ToDateTime(R("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00:00") Then
+                If (Convert.ToDateTime(R("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00:00") Then
                     cTbl.Rows.Add(Convert.ToDateTime(R("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                 Else
                     cTbl.Rows.Add(Convert.ToDateTime(R("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))
@@ -230,7 +230,7 @@ Partial Public Class FENROTODataHelper
                 ' The literal here has no seconds, unlike the FPPWD and plain variants. A stamp
                 ' exactly at the cutoff still compares equal rather than greater, so it keeps its
                 ' seconds.
-                If (Convert.ToDateTime(R("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00") Then
+                If (Convert.ToDateTime(R("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00") Then
                     cTbl.Rows.Add(Convert.ToDateTime(R("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                 Else
                     cTbl.Rows.Add(Convert.ToDateTime(R("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))
@@ -265,7 +265,7 @@ Partial Public Class FENROTODataHelper
             Con = objSql.OpenDatabaseConnection
             Dim R As SqlDataReader = objSql.ExecuteReader(Con, CommandType.Text, vSql, Nothing)
             Do While (R.Read())
-                If (Convert.ToDateTime(R("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00") Then
+                If (Convert.ToDateTime(R("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00") Then
                     cTbl.Rows.Add(Convert.ToDateTime(R("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                 Else
                     cTbl.Rows.Add(Convert.ToDateTime(R("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))

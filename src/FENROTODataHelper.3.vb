@@ -291,7 +291,7 @@ Partial Public Class FENROTODataHelper
                 ' sides are fixed-width and zero-padded. A punch at exactly midnight on the
                 ' cut-over day formats to a prefix of the literal, so it sorts before it and keeps
                 ' its seconds.
-                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00:00" Then
+                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00:00" Then
                     ' Later punches are cut to minute precision before being parsed back into the
                     ' DateTime column. For example, 08:59:47 is stored as 08:59:00, so two punches
                     ' in the same minute become equal.
@@ -340,7 +340,7 @@ Partial Public Class FENROTODataHelper
             dr = objSql.ExecuteReader(cdrSTR, CommandType.Text, sSQL)
 
             While dr.Read()
-                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00:00" Then
+                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00:00" Then
                     vTimeLogDt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                 Else
                     vTimeLogDt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))
@@ -385,7 +385,7 @@ Partial Public Class FENROTODataHelper
             dr = objSql.ExecuteReader(cdrSTR, CommandType.Text, sSQL)
 
             While dr.Read()
-                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00:00" Then
+                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00:00" Then
                     vTimeLogDt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                 Else
                     vTimeLogDt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))
@@ -433,7 +433,7 @@ Partial Public Class FENROTODataHelper
             dr = objSql.ExecuteReader(cdrSTR, CommandType.Text, sSQL)
 
             While dr.Read()
-                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00:00" Then
+                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00:00" Then
                     vTimeLogDt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                 Else
                     vTimeLogDt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))
@@ -479,7 +479,7 @@ Partial Public Class FENROTODataHelper
             dr = objSql.ExecuteReader(cdrSTR, CommandType.Text, sSQL)
 
             While dr.Read()
-                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00:00" Then
+                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00:00" Then
                     vTimeLogDt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                 Else
                     vTimeLogDt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))
@@ -525,7 +525,7 @@ Partial Public Class FENROTODataHelper
             dr = objSql.ExecuteReader(cdrSTR, CommandType.Text, sSQL)
 
             While dr.Read()
-                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00:00" Then
+                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00:00" Then
                     vTimeLogDt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                 Else
                     vTimeLogDt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))
@@ -572,7 +572,7 @@ Partial Public Class FENROTODataHelper
             dr = objSql.ExecuteReader(cdrSTR, CommandType.Text, sSQL)
 
             While dr.Read()
-                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00:00" Then
+                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00:00" Then
                     vTimeLogDt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                 Else
                     vTimeLogDt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))
@@ -618,7 +618,7 @@ Partial Public Class FENROTODataHelper
             dr = objSql.ExecuteReader(cdrSTR, CommandType.Text, sSQL)
 
             While dr.Read()
-                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00:00" Then
+                If Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00:00" Then
                     vTimeLogDt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                 Else
                     vTimeLogDt.Rows.Add(Convert.ToDateTime(dr("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))

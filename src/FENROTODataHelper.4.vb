@@ -52,7 +52,7 @@ Partial Public Class FENROTODataHelper
                 ' order match time order. Stamps after the cutoff keep only hours and minutes, so
                 ' 08:15:42 becomes 08:15:00. A stamp at exactly midnight of the cutoff day formats
                 ' as a prefix of the literal, compares lower, and keeps its seconds.
-                If Convert.ToDateTime(sdr.Item("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00:00" Then
+                If Convert.ToDateTime(sdr.Item("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00:00" Then
                     ' The string is converted back to DateTime by the typed column. Any seconds
                     ' dropped by the format stay zero.
                     dt.Rows.Add(Convert.ToDateTime(sdr.Item("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
@@ -102,7 +102,7 @@ Partial Public Class FENROTODataHelper
             sdr = objSql.ExecuteReader(conn, CommandType.Text, sSQL, Nothing)
 
             While sdr.Read
-                If Convert.ToDateTime(sdr.Item("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00:00" Then
+                If Convert.ToDateTime(sdr.Item("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00:00" Then
                     dt.Rows.Add(Convert.ToDateTime(sdr.Item("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                 Else
                     dt.Rows.Add(Convert.ToDateTime(sdr.Item("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))
@@ -149,7 +149,7 @@ Partial Public Class FENROTODataHelper
             sdr = objSql.ExecuteReader(conn, CommandType.Text, sSQL, Nothing)
 
             While sdr.Read
-                If Convert.ToDateTime(sdr.Item("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00:00" Then
+                If Convert.ToDateTime(sdr.Item("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00:00" Then
                     dt.Rows.Add(Convert.ToDateTime(sdr.Item("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                 Else
                     dt.Rows.Add(Convert.ToDateTime(sdr.Item("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))

@@ -541,7 +541,7 @@ Partial Public Class FENROTODataHelper
                     ' The year-first, fixed-width text makes string order follow time order.
                     ' Punches after the cutoff keep only hours and minutes, so 08:59:47 is stored
                     ' as 08:59:00; earlier punches keep their seconds.
-                    If Convert.ToDateTime(objDR("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00" Then
+                    If Convert.ToDateTime(objDR("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00" Then
                         Dt.Rows.Add(Convert.ToDateTime(objDR("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                     Else
                         Dt.Rows.Add(Convert.ToDateTime(objDR("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))
@@ -590,7 +590,7 @@ Partial Public Class FENROTODataHelper
                 While objDR.Read
                     ' Same cutoff rule as GetEmpTimeLogFP: minute precision after it, seconds kept
                     ' before it.
-                    If Convert.ToDateTime(objDR("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00" Then
+                    If Convert.ToDateTime(objDR("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00" Then
                         Dt.Rows.Add(Convert.ToDateTime(objDR("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                     Else
                         Dt.Rows.Add(Convert.ToDateTime(objDR("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))
@@ -643,7 +643,7 @@ Partial Public Class FENROTODataHelper
                 While objDR.Read
                     ' Same cutoff rule as GetEmpTimeLogFP: minute precision after it, seconds kept
                     ' before it.
-                    If Convert.ToDateTime(objDR("TimeStamp")).ToString("yyyy/MM/dd HH:mm") > "2013/02/06 00:00" Then
+                    If Convert.ToDateTime(objDR("TimeStamp")).ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) > "2013/02/06 00:00" Then
                         Dt.Rows.Add(Convert.ToDateTime(objDR("TimeStamp")).ToString("yyyy/MM/dd HH:mm"))
                     Else
                         Dt.Rows.Add(Convert.ToDateTime(objDR("TimeStamp")).ToString("yyyy/MM/dd HH:mm:ss"))

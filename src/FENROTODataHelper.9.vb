@@ -52,10 +52,9 @@ Partial Public Class FENROTODataHelper
 
             While drEmpLog.Read()
                 tmpTimeStamp = Convert.ToDateTime(drEmpLog("TimeStamp"))
-                vTTTS = tmpTimeStamp.ToString("yyyy/MM/dd HH:mm")
+                vTTTS = tmpTimeStamp.ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                 ' Plain string comparison stands in for a time comparison here; it works only
-                ' because the year-first, zero-padded text sorts in time order. Note that "/" in a
-                ' custom format is the current culture's date separator, not a fixed slash.
+                ' because the year-first, zero-padded text sorts in time order.
                 If vTTTS > "2013/02/06 00:00" Then
                     ' After the cutoff the seconds are dropped and the DateTime column parses the
                     ' text back, so a punch at 08:15:42 is stored as 08:15:00. Earlier punches
@@ -124,7 +123,7 @@ Partial Public Class FENROTODataHelper
                 While drEmpLog.Read()
 
                     tmpTimeStamp = Convert.ToDateTime(drEmpLog("TimeStamp"))
-                    vTTTS = tmpTimeStamp.ToString("yyyy/MM/dd HH:mm")
+                    vTTTS = tmpTimeStamp.ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                     If vTTTS > "2013/02/06 00:00" Then
                         dtEmpLog.Rows.Add(tmpTimeStamp.ToString("yyyy/MM/dd HH:mm"))
                     Else
@@ -185,7 +184,7 @@ Partial Public Class FENROTODataHelper
                 While drEmpLog.Read()
 
                     tmpTimeStamp = Convert.ToDateTime(drEmpLog("TimeStamp"))
-                    vTTTS = tmpTimeStamp.ToString("yyyy/MM/dd HH:mm")
+                    vTTTS = tmpTimeStamp.ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                     If vTTTS > "2013/02/06 00:00" Then
                         dtEmpLog.Rows.Add(tmpTimeStamp.ToString("yyyy/MM/dd HH:mm"))
                     Else
@@ -248,7 +247,7 @@ Partial Public Class FENROTODataHelper
             While drTimeLog.Read()
 
                 tmpTimeStamp = Convert.ToDateTime(drTimeLog("TimeStamp"))
-                vTTTS = tmpTimeStamp.ToString("yyyy/MM/dd HH:mm")
+                vTTTS = tmpTimeStamp.ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                 ' The literal has three time fields but vTTTS has two, so a punch at exactly the
                 ' cutoff minute is a prefix of the literal and sorts lower. It falls to the branch
                 ' that keeps seconds.
@@ -312,7 +311,7 @@ Partial Public Class FENROTODataHelper
             While drTimeLog.Read()
 
                 tmpTimeStamp = Convert.ToDateTime(drTimeLog("TimeStamp"))
-                vTTTS = tmpTimeStamp.ToString("yyyy/MM/dd HH:mm")
+                vTTTS = tmpTimeStamp.ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                 If vTTTS > "2013/02/06 00:00:00" Then
                     dtLog.Rows.Add(tmpTimeStamp.ToString("yyyy/MM/dd HH:mm"))
                 Else
@@ -376,7 +375,7 @@ Partial Public Class FENROTODataHelper
             While drTimeLog.Read()
 
                 tmpTimeStamp = Convert.ToDateTime(drTimeLog("TimeStamp"))
-                vTTTS = tmpTimeStamp.ToString("yyyy/MM/dd HH:mm")
+                vTTTS = tmpTimeStamp.ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                 If vTTTS > "2013/02/06 00:00:00" Then
                     dtLog.Rows.Add(tmpTimeStamp.ToString("yyyy/MM/dd HH:mm"))
                 Else
@@ -433,7 +432,7 @@ Partial Public Class FENROTODataHelper
             While drTimeLog.Read()
 
                 tmpTimeStamp = Convert.ToDateTime(drTimeLog("TimeStamp"))
-                vTTTS = tmpTimeStamp.ToString("yyyy/MM/dd HH:mm")
+                vTTTS = tmpTimeStamp.ToString("yyyy/MM/dd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                 If vTTTS > "2013/02/06 00:00:00" Then
                     dtLog.Rows.Add(tmpTimeStamp.ToString("yyyy/MM/dd HH:mm"))
                 Else
