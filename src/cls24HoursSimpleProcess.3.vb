@@ -233,9 +233,8 @@ Partial Public Class cls24HoursSimpleProcess
                             Dim objDeductTHourEHour As New clsDeductTHourEHour(vAccountId)
                             Dim vStoreEarnHours As Boolean
                             vStoreEarnHours = objDeductTHourEHour.StoreEarnHoursOnLeave(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId)
-                            ' Earned-hours failures return False without writing to the error log
-                            ' here.
                             If vStoreEarnHours = False Then
+                                If objDeductTHourEHour.ErrorFlag Then Throw New Exception(objDeductTHourEHour.ErrorLog)
                                 Return False
                             End If
                         Else
@@ -243,6 +242,7 @@ Partial Public Class cls24HoursSimpleProcess
                             Dim vStoreEarnHours As Boolean
                             vStoreEarnHours = objDeductTHourEHour.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId, "")
                             If vStoreEarnHours = False Then
+                                If objDeductTHourEHour.ErrorFlag Then Throw New Exception(objDeductTHourEHour.ErrorLog)
                                 Return False
                             End If
                         End If
@@ -251,6 +251,7 @@ Partial Public Class cls24HoursSimpleProcess
                         Dim vStoreEarnHours As Boolean
                         vStoreEarnHours = objDeductTHourEHour.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId, "")
                         If vStoreEarnHours = False Then
+                            If objDeductTHourEHour.ErrorFlag Then Throw New Exception(objDeductTHourEHour.ErrorLog)
                             Return False
                         End If
                     End If

@@ -203,12 +203,14 @@ Partial Public Class cls24HoursSimpleProcess
                         Dim objLeave As New clsDeductTHourEHour(vAccountId)
                         Dim blnEarnHours = objLeave.StoreEarnHoursOnLeave(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId)
                         If blnEarnHours = False Then
+                            If objLeave.ErrorFlag Then Throw New Exception(objLeave.ErrorLog)
                             Return False
                         End If
                     Else
                         Dim objLeave As New clsDeductTHourEHour(vAccountId)
                         Dim blnEarnHours = objLeave.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId, "")
                         If blnEarnHours = False Then
+                            If objLeave.ErrorFlag Then Throw New Exception(objLeave.ErrorLog)
                             Return False
                         End If
                     End If
@@ -216,6 +218,7 @@ Partial Public Class cls24HoursSimpleProcess
                     Dim objLeave As New clsDeductTHourEHour(vAccountId)
                     Dim blnEarnHours = objLeave.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId, "")
                     If blnEarnHours = False Then
+                        If objLeave.ErrorFlag Then Throw New Exception(objLeave.ErrorLog)
                         Return False
                     End If
                 End If

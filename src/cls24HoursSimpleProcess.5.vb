@@ -374,8 +374,7 @@ Partial Public Class cls24HoursSimpleProcess
                                 Dim objHours As New clsDeductTHourEHour(vAccountId)
                                 Dim blnStoreEarnhours As Boolean = objHours.StoreEarnHoursOnLeave(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), iBranchId)
                                 If blnStoreEarnhours = False Then
-                                    ' A failure here returns False without setting vErrorFlag or
-                                    ' logging anything.
+                                    If objHours.ErrorFlag Then Throw New Exception(objHours.ErrorLog)
                                     Return False
                                 End If
                             Else
@@ -384,6 +383,7 @@ Partial Public Class cls24HoursSimpleProcess
                                 Dim blnStoreEarnhours As Boolean = objHours.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), iBranchId, "")
 
                                 If blnStoreEarnhours = False Then
+                                    If objHours.ErrorFlag Then Throw New Exception(objHours.ErrorLog)
                                     Return False
                                 End If
 

@@ -301,12 +301,14 @@ Partial Public Class cls24HoursSimpleProcess
                                 Dim objStoreContractedHours As New clsDeductTHourEHour(vAccountId)
                                 Dim StoreResult As Boolean = objStoreContractedHours.StoreEarnHoursOnLeave(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), EmpBranchId)
                                 If StoreResult = False Then
+                                    If objStoreContractedHours.ErrorFlag Then Throw New Exception(objStoreContractedHours.ErrorLog)
                                     Return False
                                 End If
                             Else
                                 Dim objStoreContractedHours As New clsDeductTHourEHour(vAccountId)
                                 Dim StoreResult As Boolean = objStoreContractedHours.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), EmpBranchId, "")
                                 If StoreResult = False Then
+                                    If objStoreContractedHours.ErrorFlag Then Throw New Exception(objStoreContractedHours.ErrorLog)
                                     Return False
                                 End If
                             End If

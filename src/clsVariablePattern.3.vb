@@ -332,6 +332,7 @@ Partial Public Class clsVariablePattern
 
                         objDedEah = New clsDeductTHourEHour(vAccountId)
                         If objDedEah.StoreEarnHoursOnLeave(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), intBranchId) = False Then
+                            If objDedEah.ErrorFlag Then Throw New Exception(objDedEah.ErrorLog)
                             Return False
                         End If
                     Else
@@ -342,6 +343,7 @@ Partial Public Class clsVariablePattern
                             Dim objDedEah As clsDeductTHourEHour
                             objDedEah = New clsDeductTHourEHour(vAccountId)
                             If objDedEah.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), intBranchId, "") = False Then
+                                If objDedEah.ErrorFlag Then Throw New Exception(objDedEah.ErrorLog)
                                 Return False
                             End If
                         ElseIf obj47Week = False Then
@@ -358,6 +360,7 @@ Partial Public Class clsVariablePattern
                         Dim objDedEah As clsDeductTHourEHour
                         objDedEah = New clsDeductTHourEHour(vAccountId)
                         If objDedEah.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), intBranchId, "") = False Then
+                            If objDedEah.ErrorFlag Then Throw New Exception(objDedEah.ErrorLog)
                             Return False
                         End If
                     ElseIf obj47Week = False Then

@@ -151,6 +151,7 @@ Partial Public Class clsVariablePattern
                     If vAccountId = 218 Then
                         Dim objEarnThours As New clsDeductTHourEHour(vAccountId)
                         Dim bStoreValue As Boolean = objEarnThours.StoreEarnHoursOnLeave(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId)
+                        If Not bStoreValue AndAlso objEarnThours.ErrorFlag Then Throw New Exception(objEarnThours.ErrorLog)
                         If Not bStoreValue Then Return False
                     Else
                         ' If the check fails without ErrorFlag, no hours are credited and
@@ -160,6 +161,7 @@ Partial Public Class clsVariablePattern
                             'Update Monthly ContHours
                             Dim objEarnThours As New clsDeductTHourEHour(vAccountId)
                             Dim bStoreValue As Boolean = objEarnThours.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId, "")
+                            If Not bStoreValue AndAlso objEarnThours.ErrorFlag Then Throw New Exception(objEarnThours.ErrorLog)
                             If Not bStoreValue Then Return False
                         Else
                             If objFenrotoDataHalper.ErrorFlag Then
@@ -172,6 +174,7 @@ Partial Public Class clsVariablePattern
                         'Update Monthly ContHours
                         Dim objEarnThours As New clsDeductTHourEHour(vAccountId)
                         Dim bStoreValue As Boolean = objEarnThours.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId, "")
+                        If Not bStoreValue AndAlso objEarnThours.ErrorFlag Then Throw New Exception(objEarnThours.ErrorLog)
                         If Not bStoreValue Then Return False
                     Else
                         If objFenrotoDataHalper.ErrorFlag Then

@@ -550,6 +550,7 @@ Partial Public Class clsVariablePattern
                                 Dim objDEH As New clsDeductTHourEHour(vAccountId)
                                 Dim vResult As Boolean = objDEH.StoreEarnHoursOnLeave(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId)
                                 If vResult = False Then
+                                    If objDEH.ErrorFlag Then Throw New Exception(objDEH.ErrorLog)
                                     Return False
                                 End If
                             Else
@@ -557,6 +558,7 @@ Partial Public Class clsVariablePattern
                                     Dim objT47E35 As New clsDeductTHourEHour(vAccountId)
                                     Dim vResult As Boolean = objT47E35.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId, "")
                                     If vResult = False Then
+                                        If objT47E35.ErrorFlag Then Throw New Exception(objT47E35.ErrorLog)
                                         Return False
                                     End If
                                 Else

@@ -341,9 +341,11 @@ Partial Public Class clsVisiblilityProcess
 
                             Dim objClsDeductTHourEHour As New clsDeductTHourEHour(vAccountId)
                             bReturn = objClsDeductTHourEHour.StoreEarnHoursOnLeave(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId)
+                            If Not bReturn AndAlso objClsDeductTHourEHour.ErrorFlag Then Throw New Exception(objClsDeductTHourEHour.ErrorLog)
                         Else
                             Dim objClsDeductTHourEHour As New clsDeductTHourEHour(vAccountId)
                             bReturn = objClsDeductTHourEHour.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId, "")
+                            If Not bReturn AndAlso objClsDeductTHourEHour.ErrorFlag Then Throw New Exception(objClsDeductTHourEHour.ErrorLog)
 
                         End If
 
@@ -355,6 +357,7 @@ Partial Public Class clsVisiblilityProcess
                         Dim objClsDeductTHourEHour As New clsDeductTHourEHour(vAccountId)
                         Dim bReturn As Boolean = objClsDeductTHourEHour.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId, "")
                         If bReturn = False Then
+                            If objClsDeductTHourEHour.ErrorFlag Then Throw New Exception(objClsDeductTHourEHour.ErrorLog)
                             Return False
                         End If
                     End If

@@ -242,6 +242,7 @@ Partial Public Class clsVisiblilityProcess
                         'Store THour in EarnHours Table
                         Dim objDelEHour As New clsDeductTHourEHour(vAccountId)
                         If Not objDelEHour.StoreEarnHoursOnLeave(EmpID, CDate(CurrentProcessDate.ToString("yyyy-MM-dd")), lngBranchID) Then
+                            If objDelEHour.ErrorFlag Then Throw New Exception(objDelEHour.ErrorLog)
                             Return False
                         End If
 
@@ -250,6 +251,7 @@ Partial Public Class clsVisiblilityProcess
                         'Store THour in EarnHours Table
                         Dim objDelEHour As New clsDeductTHourEHour(vAccountId)
                         If Not objDelEHour.StoreContractedEarnHours(EmpID, CDate(CurrentProcessDate.ToString("yyyy-MM-dd")), lngBranchID, "") Then
+                            If objDelEHour.ErrorFlag Then Throw New Exception(objDelEHour.ErrorLog)
                             Return False
                         End If
 
@@ -260,6 +262,7 @@ Partial Public Class clsVisiblilityProcess
                     'Store THour in EarnHours Table
                     Dim objDelEHour As New clsDeductTHourEHour(vAccountId)
                     If Not objDelEHour.StoreContractedEarnHours(EmpID, CDate(CurrentProcessDate.ToString("yyyy-MM-dd")), lngBranchID, "") Then
+                        If objDelEHour.ErrorFlag Then Throw New Exception(objDelEHour.ErrorLog)
                         Return False
                     End If
                 End If

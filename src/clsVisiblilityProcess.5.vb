@@ -331,8 +331,7 @@ Partial Public Class clsVisiblilityProcess
                             If vStatus = "OnLeave" Then
 
                                 ' Account 218 stores leave earned hours one way and every other
-                                ' account uses contracted earned hours. A failure in either
-                                ' returns False without setting vErrorFlag or logging.
+                                ' account uses contracted earned hours.
                                 If vAccountId = 218 Then
 
                                     ' A new instance per call, which shadows the objDeduHour field
@@ -340,6 +339,7 @@ Partial Public Class clsVisiblilityProcess
                                     Dim objDeduHour As New clsDeductTHourEHour(vAccountId)
                                     If Not objDeduHour.StoreEarnHoursOnLeave(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId) Then
 
+                                        If objDeduHour.ErrorFlag Then Throw New Exception(objDeduHour.ErrorLog)
                                         Return False
                                     End If
 
@@ -348,6 +348,7 @@ Partial Public Class clsVisiblilityProcess
                                     Dim objDeduHour As New clsDeductTHourEHour(vAccountId)
                                     If Not objDeduHour.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId, "") Then
 
+                                        If objDeduHour.ErrorFlag Then Throw New Exception(objDeduHour.ErrorLog)
                                         Return False
                                     End If
 

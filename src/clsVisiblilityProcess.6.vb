@@ -250,15 +250,15 @@ Partial Public Class clsVisiblilityProcess
                             If vAccountId = 218 Then
                                 Dim dat As New clsDeductTHourEHour(vAccountId)
                                 Dim dchk1 As Boolean = dat.StoreEarnHoursOnLeave(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), EmpBranchId)
-                                ' A failure here returns False without setting vErrorFlag or
-                                ' logging.
                                 If dchk1 = False Then
+                                    If dat.ErrorFlag Then Throw New Exception(dat.ErrorLog)
                                     Return False
                                 End If
                             Else
                                 Dim dat As New clsDeductTHourEHour(vAccountId)
                                 Dim dchk1 As Boolean = dat.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), EmpBranchId, "")
                                 If dchk1 = False Then
+                                    If dat.ErrorFlag Then Throw New Exception(dat.ErrorLog)
                                     Return False
                                 End If
                             End If
