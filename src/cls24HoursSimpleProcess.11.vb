@@ -162,7 +162,7 @@ Partial Public Class cls24HoursSimpleProcess
                                 If FrmDate.Date > Now.Date Then Throw New Exception("AuxBranch Transfer Date is available and Plus Day Shift :- EmpId :" & CStr(EmpID) & " From Date: " & FrmDate.Date & " ToDate: " & ToDate.Date & " PreLastProcessdate is Greater then currentdate")
                                 ' Days before the transfer date or before the joining date are
                                 ' skipped, but they still advance the loop.
-                                If FrmDate >= TRDate Then
+                                If FrmDate.Date >= TRDate.Date Then
                                     If FrmDate.Date >= DOJDate.Date Then
 
                                         If HWapproveStatus = 1 Then

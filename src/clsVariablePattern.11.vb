@@ -209,7 +209,7 @@ Partial Public Class clsVariablePattern
                         If preProcessDate.Date <= Now.Date Then
                             ' With a transfer date set, the first-day block only handles days
                             ' on or after TRDate. Days before it are skipped without error.
-                            If preProcessDate >= TRDate Then
+                            If preProcessDate.Date >= TRDate.Date Then
                                 If preProcessDate.Date >= DOJDate.Date Then
                                     If vAccountId = 232 Then
                                         Dim dt232 As DataTable = objFenrotoDataHalper.GetEmployeeShiftByDate232(EmployeeID, CDate(preProcessDate.ToString("yyyy-MM-dd")))

@@ -201,7 +201,7 @@ Partial Public Class clsVariablePattern
                                 Throw New Exception("AuxBranch Transfer Date is available and Plus Day Shift :- EmpId :" & EmpID & " From Date: " & PrePreviousDate.Date & " ToDate: " & LastProcessRunpreviousDate.Date & " PreLastProcessdate is Greater then currentdate")
                             Else
                                 ' This compares full DateTime values, not just their dates.
-                                If PrePreviousDate >= TRDate Then
+                                If PrePreviousDate.Date >= TRDate.Date Then
                                     If PrePreviousDate.Date >= DOJDate.Date Then
 
                                         If vAccountId = 232 Then
