@@ -158,6 +158,22 @@ Public Class ShiftTotalHoursTests
         Assert.Equal({"388", "30"}, result)
     End Sub
 
+    ''' <summary>A later record whose lateness matches no band keeps its clock-in: the earlier record's deduction is not applied again.</summary>
+    <Fact>
+    Public Sub ProcessHoursRunning_ALaterRecordOutsideTheBandsTakesNoDeduction()
+        Dim ids As Integer() = Setup()
+        Exec("INSERT INTO tblBreakRule (FromEmpHourWork, ToEmpHourWork, Paid, UnPaid) VALUES (0, 600, 0, 0)")
+        Dim attRegId As Integer = SeedRegister(ids(1), ids(0))
+        SeedShTR(ids, attRegId, Day & " 09:20", Day & " 12:00")
+        SeedShTR(ids, attRegId, Day & " 13:00", Day & " 17:00")
+
+        Dim records As DataTable = New FENROTODataHelper(1).GetShTRByAttIdEmpId(attRegId, ids(1), D(Day), New Date(1900, 1, 1))
+        Dim result As String() = New clsShiftTotalHoursProcess(1).ProcessHoursRunning(records, ids(1), attRegId, D(Day), ids(0))
+
+        ' 09:20 is 20 late and takes 15, leaving 09:35-12:00 = 145; 13:00 lies outside every band, so 13:00-17:00 = 240.
+        Assert.Equal({"385", "0"}, result)
+    End Sub
+
     <Fact>
     Public Sub StoreEmpEHDateWise_InsertsThenAddsToDayWeekAndBalance()
         SeedSettings()

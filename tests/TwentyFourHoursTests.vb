@@ -395,4 +395,29 @@ Public Class TwentyFourHoursTests
         Assert.Equal(#3/8/2026#, CDate(w("WeekEnd")))
         Assert.Equal(0.1, CDbl(w("WeekValue")))
     End Sub
+
+    ''' <summary>A range starting days after its end runs no day, instead of walking on for ever.</summary>
+    <Theory>
+    <InlineData("ReStart")>
+    <InlineData("ReStartMultiDevice")>
+    Public Sub ReStart_OfAReversedRangeReturns(ByVal job As String)
+        Dim br As Integer
+        Dim emp As Integer = Standard(br)
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Dim run As Task(Of Boolean) = Task.Run(Function() If(job = "ReStart", p.ReStart(CULng(emp), #3/10/2026#, #3/3/2026#, br), p.ReStartMultiDevice(CULng(emp), #3/10/2026#, #3/3/2026#, br)))
+        Assert.True(run.Wait(TimeSpan.FromSeconds(20)), job & " did not return")
+        Assert.Equal("", Pairs(emp))
+    End Sub
+
+    ''' <summary>A night with an in punch and no out is stored unapproved, with the defaulter mark.</summary>
+    <Fact>
+    Public Sub Start_StoresAnUnpairedInUnapproved()
+        Dim br As Integer
+        Dim emp As Integer = NightShift(br)
+        SeedPunches(emp, br, "2026-03-02 22:05")
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Assert.True(p.Start(CULng(emp), #3/3/2026#, br), p.ErrorLog)
+        Dim r As DataRow = Rows("SELECT InTime, Defaulter, Approved FROM tblTimeRecord WHERE Employee_id = @p0", emp).Rows(0)
+        Assert.Equal("22:05 9 0", CDate(r(0)).ToString("HH:mm") & " " & r(1).ToString() & " " & r(2).ToString())
+    End Sub
 End Class

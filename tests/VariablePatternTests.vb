@@ -396,4 +396,39 @@ Public Class VariablePatternTests
         Assert.Contains("Greater then currentdate", vp.ErrorLog)
         Assert.Contains("ReStart", Errors())
     End Sub
+
+    ''' <summary>Account 249 marks the employee while it runs; a run that stops early leaves no mark behind.</summary>
+    <Fact>
+    Public Sub Start_249_StoppingEarlyLeavesNoProcessMark()
+        Seed()
+        Exec("UPDATE tblBranch SET LastProcessedTimeStamp = LastDownloadTimeStamp")
+        Assert.False(New clsVariablePattern(249).Start(CULng(EmpId), D("2026-12-01"), BranchId))
+        Assert.Equal(0L, CLng(Scalar("SELECT COUNT(*) FROM tblProcessEmployee")))
+    End Sub
+
+    ''' <summary>Under a culture with other day names, only the branch's weekly off (Tuesday) takes punches as a work-off day; leave on Wednesday still counts.</summary>
+    <Fact>
+    Public Sub PunchedLeaveDays_UnderAJapaneseCulture_WeeklyOffIsTuesdayOnly()
+        Seed()
+        Exec("UPDATE tblBranch SET WeekHoliday = '3'")
+        Dim lt As Long = Exec("INSERT INTO tblLeaveType (Name) VALUES ('Sick')")
+        Exec("INSERT INTO tblLeaveApplication (Employee_id, Leave_id, FromDate, ToDate) VALUES (@p0, @p1, '2026-12-01', '2026-12-02')", EmpId, lt)
+        SeedPunches(EmpId, BranchId, "2026-12-01 09:00", "2026-12-01 17:00", "2026-12-02 09:00", "2026-12-02 17:00")
+        CultureInfo.CurrentCulture = New CultureInfo("ja-JP")
+        Assert.True(New clsVariablePattern(Acc).ReStart(CULng(EmpId), D("2026-12-01"), D("2026-12-02"), BranchId), Errors())
+        Assert.Equal({1, 5}, {Status("2026-12-01"), Status("2026-12-02")})
+    End Sub
+
+    ''' <summary>ShiftChangeReStart leaves out an aux branch whose assignment ended before the day.</summary>
+    <Fact>
+    Public Sub ShiftChangeReStart_SkipsAnAuxBranchThatEndedBefore()
+        Seed()
+        Dim br2 As Integer = SeedBranch2()
+        Exec("INSERT INTO tblEmpMultiBranch (Emp_Id, Branch_Id, DUID, FromDate, ToDate) VALUES (@p0, @p1, @p0, '2026-11-01', '2026-11-30')", EmpId, br2)
+        SeedPunches(EmpId, BranchId, "2026-12-01 09:00", "2026-12-01 12:00")
+        SeedPunches(EmpId, br2, "2026-12-01 13:00", "2026-12-01 17:00")
+        Dim vp As New clsVariablePattern(Acc)
+        Assert.True(vp.ShiftChangeReStart(CULng(EmpId), D("2026-12-01"), D("2026-12-01"), BranchId), vp.ErrorLog & Errors())
+        Assert.Equal({"09:00-12:00@" & BranchId}, Records("2026-12-01"))
+    End Sub
 End Class

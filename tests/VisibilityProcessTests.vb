@@ -406,4 +406,15 @@ Public Class VisibilityProcessTests
 
         Assert.Equal("12-07 10:00-14:00, 12-08 09:00-13:00, 12-08 13:30-15:00, 12-09 09:00-13:00", Pairs(aux))
     End Sub
+
+    ''' <summary>A range starting after its end runs no day, instead of walking on for ever.</summary>
+    <Fact>
+    Public Sub ReStartMultiDevice_OfAReversedRangeReturns()
+        Arrange()
+        SeedPunches(E, B, "2026-12-01 09:00", "2026-12-01 17:00")
+        Dim p As clsVisiblilityProcess = Visibility()
+        Dim run As Task(Of Boolean) = Task.Run(Function() p.ReStartMultiDevice(CULng(E), D("2026-12-03"), D("2026-12-01"), B))
+        Assert.True(run.Wait(TimeSpan.FromSeconds(20)), "ReStartMultiDevice did not return")
+        Assert.Equal("", Pairs())
+    End Sub
 End Class
