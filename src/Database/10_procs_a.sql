@@ -1,4 +1,5 @@
--- Procedures called by FENROTODataHelper.vb, .2.vb, .3.vb and .4.vb (group A).
+-- Procedures called by FENROTODataHelper.vb, .AttendanceRegister.vb, .ShiftsAndTimeLogs.vb and
+-- .TimeRecords.vb (group A).
 -- Each takes its arguments in the order and form the VB text sends them (quoted numbers,
 -- 'yyyy-MM-dd' / 'yyyy/MM/dd' dates, 'yyyy-MM-dd HH:mm:ss' times).
 -- Time records: ChangeStatus_Id 3 and 4 mark stale rows (reset before re-store) that are no

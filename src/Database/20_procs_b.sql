@@ -1,5 +1,5 @@
--- Group B procedures: the ones called by the helper methods in FENROTODataHelper.5.vb,
--- FENROTODataHelper.6.vb, FENROTODataHelper.7.vb and FENROTODataHelper.8.vb (hours, earned and
+-- Group B procedures: the ones called by the helper methods in FENROTODataHelper.EarnedHours.vb,
+-- FENROTODataHelper.TotalHours.vb, FENROTODataHelper.ContractedHoursAndQueue.vb and FENROTODataHelper.DayCalc.vb (hours, earned and
 -- contracted hours, day calculation, deduction and rounding rules, branch operation, mobile log,
 -- fingerprint punch loaders). Helpers that nothing in the library calls get no procedure here.
 --

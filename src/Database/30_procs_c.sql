@@ -1,5 +1,6 @@
 -- Stored procedures, group C (MariaDB). Loaded after 01_tables.sql and 02_fixed_rows.sql.
---  (a) the procedures that the helper methods of FENROTODataHelper.9.vb, .10.vb, .11.vb and .12.vb
+--  (a) the procedures that the helper methods of FENROTODataHelper.LeaveAndFlags.vb, .LateEarlyActions.vb,
+--      .AttendanceProcess.vb and .Settings.vb
 --      call (only those with a caller in the library);
 --  (b) the procedures that the classes of the larger program call: ErrorHandlerClass, clsComman,
 --      Notification, Employee, Leave, HolidayHours, Shift and JobRoles.
