@@ -106,7 +106,6 @@ Partial Public Class cls24HoursSimpleProcess
 
             ' End
 
-            ' As per CR92823
             'Process from the from date till the to date
             Dim MainProcessDate As Date = FromDate.Date
             ' The loop runs while the date is not past ToDate, so ToDate is included. For example,
