@@ -237,12 +237,12 @@ Partial Public Class cls24HoursSimpleProcess
                                     ' 1900-01-01 or 2100-01-01) or a row that ended before the
                                     ' current day. Otherwise that branch is skipped for this day.
                                     If (vBranchId <> vRowBranchId) Then
-                                        Dim dr3 = tblEmpMultiBranch.Select("EmpId='" & EmpID & "' And BranchId='" & vRowBranchId & "' And ToDate='1900-01-01 00:00:00'")
-                                        If dr3.Length = 0 Then
-                                            Dim row33 = tblEmpMultiBranch.Select("EmpId='" & EmpID & "' And BranchId='" & vRowBranchId & "' And ToDate='2100-01-01 00:00:00'")
-                                            If row33.Length = 0 Then
-                                                Dim dr3prev = tblEmpMultiBranch.Select("EmpId='" & EmpID & "' And BranchId='" & vRowBranchId & "' And ToDate<'" & CurrentProcessDate.ToString("yyyy-MM-dd") & "'")
-                                                If dr3prev.Length = 0 Then
+                                        Dim row1900 = tblEmpMultiBranch.Select("EmpId='" & EmpID & "' And BranchId='" & vRowBranchId & "' And ToDate='1900-01-01 00:00:00'")
+                                        If row1900.Length = 0 Then
+                                            Dim row2100 = tblEmpMultiBranch.Select("EmpId='" & EmpID & "' And BranchId='" & vRowBranchId & "' And ToDate='2100-01-01 00:00:00'")
+                                            If row2100.Length = 0 Then
+                                                Dim rowEnded = tblEmpMultiBranch.Select("EmpId='" & EmpID & "' And BranchId='" & vRowBranchId & "' And ToDate<'" & CurrentProcessDate.ToString("yyyy-MM-dd") & "'")
+                                                If rowEnded.Length = 0 Then
                                                     Continue For
                                                 End If
                                             End If

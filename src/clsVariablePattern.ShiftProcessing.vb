@@ -474,7 +474,7 @@ Partial Public Class clsVariablePattern
     Private Sub processDate(ByVal pd As Date, ByVal vPWO As Integer)
         ' When this is 1, punches on a holiday are saved as PresentOnHoliday. Otherwise they are
         ' saved as ordinary TimeStamp days.
-        Dim b As Integer = objFenrotoDataHalper.GetHolidayShowFlag()
+        Dim HolidayShowFlag As Integer = objFenrotoDataHalper.GetHolidayShowFlag()
 
         Dim vRes As Boolean = FindTimeStamps(pd)
 
@@ -484,7 +484,7 @@ Partial Public Class clsVariablePattern
             If vPWO = 1 Then
                 If CheckValidShift(pd) = True Then
                     If CheckHoliday(pd) = True Then
-                        If b = 1 Then
+                        If HolidayShowFlag = 1 Then
                             ProcessShifts(ShiftProcessMode.PresentOnHoliday)
                         Else
                             ProcessShifts(ShiftProcessMode.TimeStamp)
@@ -527,7 +527,7 @@ Partial Public Class clsVariablePattern
 
                 If CheckValidShift(pd) = True Then
                     If CheckHoliday(pd) = True Then
-                        If b = 1 Then
+                        If HolidayShowFlag = 1 Then
                             ProcessShifts(ShiftProcessMode.PresentOnHoliday)
                         Else
                             ProcessShifts(ShiftProcessMode.TimeStamp)
@@ -559,7 +559,7 @@ Partial Public Class clsVariablePattern
                     End If
                 Else
                     If CheckHoliday(pd) = True Then
-                        If b = 1 Then
+                        If HolidayShowFlag = 1 Then
                             ProcessShifts(ShiftProcessMode.PresentOnHoliday)
                         Else
                             ProcessShifts(ShiftProcessMode.TimeStamp)
@@ -593,7 +593,7 @@ Partial Public Class clsVariablePattern
 
             Else
                 If CheckHoliday(pd) = True Then
-                    If b = 1 Then
+                    If HolidayShowFlag = 1 Then
                         ProcessShifts(ShiftProcessMode.PresentOnHoliday)
                     Else
                         ProcessShifts(ShiftProcessMode.TimeStamp)

@@ -249,13 +249,13 @@ Partial Public Class clsVariablePattern
                     ' opens the window at 09:15 on pd, and OutTime 06:00 with PlusDay 1 and OutSlot 30
                     ' closes it at 06:30 the next day.
                     If vAccountId = 232 Then
-                        Dim tblack As DataTable = objFenrotoDataHalper.GetSysParams()
+                        Dim tblSysParams As DataTable = objFenrotoDataHalper.GetSysParams()
                         ' Both slots stay 0 when GetSysParams returns no rows, so the window is then
                         ' not widened.
                         Dim vInSlot As Integer = 0, vOutSlot As Integer = 0
-                        For Each rack As DataRow In tblack.Rows
-                            vInSlot = Convert.ToInt32(rack("InSlot"))
-                            vOutSlot = Convert.ToInt32(rack("OutSlot"))
+                        For Each drSysParam As DataRow In tblSysParams.Rows
+                            vInSlot = Convert.ToInt32(drSysParam("InSlot"))
+                            vOutSlot = Convert.ToInt32(drSysParam("OutSlot"))
                         Next
 
                         InTimeRange = InTimeRange.AddHours(ShInTime.Hour)
@@ -395,11 +395,11 @@ Partial Public Class clsVariablePattern
             ' vHolData is read one character per weekday code, numbered 1 for Sunday through 7 for
             ' Saturday as in GetDayIndex. For example, "17" makes Sunday and Saturday weekly offs.
             ' A non-digit character throws, which is logged and returns False.
-            Dim aryspit(vHolData.Length - 1) As String
+            Dim aryDayCodes(vHolData.Length - 1) As String
             For t As Integer = 0 To vHolData.Length - 1
-                aryspit(t) = vHolData.Substring(t, 1)
+                aryDayCodes(t) = vHolData.Substring(t, 1)
             Next
-            For Each vdaycode As String In aryspit
+            For Each vdaycode As String In aryDayCodes
                 Dim vholCode As Integer = Convert.ToInt32(vdaycode)
                 If vholCode = vCurrent Then
                     Return True

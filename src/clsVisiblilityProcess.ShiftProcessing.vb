@@ -248,17 +248,17 @@ Partial Public Class clsVisiblilityProcess
                     If CurrentProcessDate.Date >= shiftTM.Date Then
                         If vStatus = "OnLeave" Then
                             If vAccountId = 218 Then
-                                Dim dat As New clsDeductTHourEHour(vAccountId)
-                                Dim dchk1 As Boolean = dat.StoreEarnHoursOnLeave(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), EmpBranchId)
-                                If dchk1 = False Then
-                                    If dat.ErrorFlag Then Throw New Exception(dat.ErrorLog)
+                                Dim objStoreContractedHours As New clsDeductTHourEHour(vAccountId)
+                                Dim StoreResult As Boolean = objStoreContractedHours.StoreEarnHoursOnLeave(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), EmpBranchId)
+                                If StoreResult = False Then
+                                    If objStoreContractedHours.ErrorFlag Then Throw New Exception(objStoreContractedHours.ErrorLog)
                                     Return False
                                 End If
                             Else
-                                Dim dat As New clsDeductTHourEHour(vAccountId)
-                                Dim dchk1 As Boolean = dat.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), EmpBranchId, "")
-                                If dchk1 = False Then
-                                    If dat.ErrorFlag Then Throw New Exception(dat.ErrorLog)
+                                Dim objStoreContractedHours As New clsDeductTHourEHour(vAccountId)
+                                Dim StoreResult As Boolean = objStoreContractedHours.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), EmpBranchId, "")
+                                If StoreResult = False Then
+                                    If objStoreContractedHours.ErrorFlag Then Throw New Exception(objStoreContractedHours.ErrorLog)
                                     Return False
                                 End If
                             End If
