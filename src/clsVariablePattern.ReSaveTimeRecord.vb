@@ -303,17 +303,12 @@ Partial Public Class clsVariablePattern
                         If vStatus = "OnLeave" Then
                             ' Account 218 stores earned hours on leave directly. Every other
                             ' account stores contracted earned hours only when Check47Week
-                            ' holds for the join date. Failures here return False; a helper
-                            ' error sets vErrorFlag and writes a log entry.
+                            ' holds for the join date. A helper error is thrown into the Catch.
                             If vAccountId = 218 Then
                                 Dim objDEH As New clsDeductTHourEHour(vAccountId)
                                 Dim vResult As Boolean = objDEH.StoreEarnHoursOnLeave(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId)
                                 If vResult = False Then
-                                    If objDEH.ErrorFlag Then
-                                        vErrorFlag = True
-                                        vErrorLog = objDEH.ErrorLog
-                                        objerr.GetErrorMessage("Variable Class : Function :ReSaveTimeRecord StoreEarnHoursOnLeave  :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
-                                    End If
+                                    If objDEH.ErrorFlag Then Throw New Exception(objDEH.ErrorLog)
                                     Return False
                                 End If
                             Else
@@ -324,11 +319,7 @@ Partial Public Class clsVariablePattern
                                     Dim objT47E35 As New clsDeductTHourEHour(vAccountId)
                                     Dim vResult As Boolean = objT47E35.StoreContractedEarnHours(EmpID, CurrentProcessDate.ToString("yyyy-MM-dd"), vBranchId, "")
                                     If vResult = False Then
-                                        If objT47E35.ErrorFlag Then
-                                            vErrorFlag = True
-                                            vErrorLog = objT47E35.ErrorLog
-                                            objerr.GetErrorMessage("Variable Class : Function :ReSaveTimeRecord StoreContractedEarnHours  :-EmployeeId='" & EmpID & "' Error :" & vErrorLog, Convert.ToString(vAccountId))
-                                        End If
+                                        If objT47E35.ErrorFlag Then Throw New Exception(objT47E35.ErrorLog)
                                         Return False
                                     End If
                                 Else
