@@ -765,8 +765,8 @@ Public Class clsManualShiftAnalysis
 
     ''' <summary>
     ''' Input is a JSON array of day objects. Each carries EmpId, AttId, Status, BranchId, Date and
-    ''' TimeRecord. Output is one JSON object: EmpId, AttRegId, AttDate, TotalHours, TotalBreak and
-    ''' BranchHours as "HH:mm". BranchHours adds this record's fresh total to the hours already
+    ''' TimeRecord. Output is one JSON object, for the last day with pairs: EmpId, AttRegId, AttDate,
+    ''' TotalHours, TotalBreak and BranchHours as "HH:mm". BranchHours adds this record's fresh total to the hours already
     ''' stored for the rest of the branch that day. Any exception returns an empty string and sets
     ''' ErrorLog.
     ''' </summary>
@@ -780,6 +780,11 @@ Public Class clsManualShiftAnalysis
             Dim vProcDate As Date = New Date(1900, 1, 1)
             Dim vBranchId As Integer = 0
             Dim tblManualTM As New DataTable
+            tblManualTM.Columns.Add("EmpId")
+            tblManualTM.Columns.Add("AttRegId")
+            tblManualTM.Columns.Add("AttDate")
+            tblManualTM.Columns.Add("TotalHours")
+            tblManualTM.Columns.Add("TotalBreak")
             For i As Integer = 0 To tbljWeekTR.Length - 1 Step 1
                 Dim tblBrShiftTR As New DataTable
                 With tblBrShiftTR
@@ -874,11 +879,6 @@ Public Class clsManualShiftAnalysis
                     End If
                     a = a + 1
                 End While
-                tblManualTM.Columns.Add("EmpId")
-                tblManualTM.Columns.Add("AttRegId")
-                tblManualTM.Columns.Add("AttDate")
-                tblManualTM.Columns.Add("TotalHours")
-                tblManualTM.Columns.Add("TotalBreak")
                 If tblBrShiftTR.Rows.Count > 0 Then
                     statustrhour = CalculateRunningTotal(tblBrShiftTR, vEmpId, vAttId, vProcDate.ToString("yyyy-MM-dd"), vBranchId)
                     If statustrhour Is Nothing Then
@@ -901,14 +901,14 @@ Public Class clsManualShiftAnalysis
             Dim gDic As New Dictionary(Of [String], Object)()
             For Each drRow1 As DataRow In tblManualTM.Rows
 
-                gDic.Add("EmpId", Convert.ToString(drRow1("EmpId")))
-                gDic.Add("AttRegId", Convert.ToString(drRow1("AttRegId")))
-                gDic.Add("AttDate", Convert.ToDateTime(drRow1("AttDate")).ToString("yyyy-MM-dd"))
-                gDic.Add("TotalHours", GetHHmmStringFromMin(Convert.ToDouble(drRow1("TotalHours"))))
-                gDic.Add("TotalBreak", GetHHmmStringFromMin(Convert.ToDouble(drRow1("TotalBreak"))))
+                gDic("EmpId") = Convert.ToString(drRow1("EmpId"))
+                gDic("AttRegId") = Convert.ToString(drRow1("AttRegId"))
+                gDic("AttDate") = Convert.ToDateTime(drRow1("AttDate")).ToString("yyyy-MM-dd")
+                gDic("TotalHours") = GetHHmmStringFromMin(Convert.ToDouble(drRow1("TotalHours")))
+                gDic("TotalBreak") = GetHHmmStringFromMin(Convert.ToDouble(drRow1("TotalBreak")))
                 ' Branch hours = other records' stored hours that day + this record's new total.
                 Dim TotalCHr As Double = BranchHr + Convert.ToDouble(drRow1("TotalHours"))
-                gDic.Add("BranchHours", GetHHmmStringFromMin(TotalCHr))
+                gDic("BranchHours") = GetHHmmStringFromMin(TotalCHr)
             Next
             Dim vJsonString As String = giveJson(gDic)
             Return vJsonString

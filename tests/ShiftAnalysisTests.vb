@@ -489,6 +489,19 @@ Public Class ManualShiftAnalysisTests
     End Sub
 
     <Fact>
+    Public Sub DailyRunningTotal_OfTwoDays_ReturnsTheLastDay()
+        Dim b, e As Integer
+        Setup(b, e, "09:00", "17:00")
+        Dim a1 As Integer = SeedRegister(e, b, "2026-03-02")
+        Dim a2 As Integer = SeedRegister(e, b, "2026-03-03")
+
+        Dim m As New clsManualShiftAnalysis(1)
+        Dim json As String = m.DailyRunningTotal("[" & DayJson(e, a1, b, "02-03-2026", 0, "09:00,0,17:00,0") & "," & DayJson(e, a2, b, "03-03-2026", 0, "09:00,0,13:00,0") & "]")
+
+        Assert.Equal("{""EmpId"":""" & e & """,""AttRegId"":""" & a2 & """,""AttDate"":""2026-03-03"",""TotalHours"":""04:00"",""TotalBreak"":""00:00"",""BranchHours"":""04:00""}", json)
+    End Sub
+
+    <Fact>
     Public Sub WeeklyRunningTotal_ReturnsChangedDayAndWeekHours()
         Dim b, e As Integer
         Setup(b, e, "09:00", "17:00")
