@@ -587,8 +587,8 @@ Public Class clsManualShiftAnalysis
                         ' The shift in time is the first row's InTime and the shift out time is
                         ' the last row's OutTime, taken in the order the rows arrive. Rows must
                         ' come in time order for these to be the earliest in and the latest out.
-                        ' The list is never empty here, because it is built from a non-empty
-                        ' FilTMRow.
+                        ' The list is empty only when every record fell in an earlier shift;
+                        ' indexing (0) then throws and the Catch returns False.
                         FInTime = Convert.ToDateTime(tblShTr(0)("InTime")).ToString("yyyy-MM-dd HH:mm:ss")
                         FOutTime = Convert.ToDateTime(tblShTr(TrCount - 1)("OutTime")).ToString("yyyy-MM-dd HH:mm:ss")
                         ' 8 marks a missing in punch, held as the 1900-01-01 00:00:00 placeholder.
@@ -730,9 +730,9 @@ Public Class clsManualShiftAnalysis
             ' ones.
             Dim tblValidate As DataTable = IRows.CopyToDataTable()
 
-            For Each dr As DataRow In tblValidate.Rows
+            For Each dr As DataRow In tblValidate.Select
 
-                If CInt(Date.Equals(csInTime, Convert.ToDateTime(dr("InTime")))) < 0 Then
+                If Convert.ToDateTime(dr("InTime")).CompareTo(csInTime) < 0 Then
                     For Each cDr As DataRow In ar
 
                         Dim iDate As DateTime
@@ -749,8 +749,9 @@ Public Class clsManualShiftAnalysis
                         Dim PSOutTime As DateTime = ProcessDate
                         PSOutTime = PSOutTime.AddHours(Convert.ToDateTime(cDr("SOutTime")).Hour)
                         PSOutTime = PSOutTime.AddMinutes(Convert.ToDateTime(cDr("SOutTime")).Minute)
-                        If CInt(Date.Equals(PSInTime, Convert.ToDateTime(dr("InTime")))) > 0 And CInt(Date.Equals(PSOutTime, Convert.ToDateTime(dr("InTime")))) < 0 Then
+                        If PSInTime.CompareTo(Convert.ToDateTime(dr("InTime"))) <= 0 And PSOutTime.CompareTo(Convert.ToDateTime(dr("InTime"))) > 0 Then
                             tblValidate.Rows.Remove(dr)
+                            Exit For
                         End If
                     Next
                 End If

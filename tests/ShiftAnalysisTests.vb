@@ -375,6 +375,25 @@ Public Class ManualShiftAnalysisTests
         Assert.Equal(435.0, CDbl(h.Rows(0)("DeductedHour")))
     End Sub
 
+    ''' <summary>A night shift's last record, punched in the next shift's early window, is no part of that shift.</summary>
+    <Fact>
+    Public Sub ManualShiftAnalysisTM_LeavesOutARecordOfTheNightBefore()
+        Dim b, e As Integer
+        Setup(b, e, "22:00", "06:00")
+        Dim s As Integer = SeedShift(b, e, "06:30", "14:30", Day, Day)
+        Dim a As Integer = SeedRegister(e, b)
+        SeedTimeRecord(e, a, b, "05:40", "06:00")
+        SeedTimeRecord(e, a, b, "06:30", "14:30")
+
+        Dim m As New clsManualShiftAnalysis(1)
+        Assert.True(m.ManualShiftAnalysisTM(e, CDate(Day), b, a, "Reprocess"), m.ErrorLog)
+
+        Dim st As DataTable = ShiftRecords(a)
+        Assert.Equal(1, st.Rows.Count)
+        Assert.Equal(s, CInt(st.Rows(0)("ShiftId")))
+        Assert.Equal(Day & " 06:30", CStr(st.Rows(0)("TIn")))
+    End Sub
+
     <Fact>
     Public Sub ManualShiftAnalysisTMShift_StoresShiftRecordAndShiftHours()
         Dim b, e As Integer
