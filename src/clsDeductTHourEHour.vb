@@ -2428,9 +2428,10 @@ Public Class clsDeductTHourEHour
     End Function
 
     ''' <summary>
-    ''' Zeroes the date row, then subtracts the day value from the week and the leave total,
-    ''' clamping both at 0. The value subtracted is worked out from the current percentage, not the
-    ''' DayValue stored for the date; DeductDayCalculation subtracts the stored DayValue instead.
+    ''' When the date holds a DayValue above 0, zeroes it, then subtracts the day value from the week
+    ''' and the leave total, clamping both at 0. The value subtracted is worked out from the current
+    ''' percentage, not the DayValue stored for the date; DeductDayCalculation subtracts the stored
+    ''' DayValue instead.
     ''' </summary>
     Private Function SubtractDayCalculation(ByVal vEmpId As Integer, ByVal vLeaveId As Integer, ByVal vAttDate As DateTime, ByVal vWeekEnd As DateTime, ByVal vCalcPercen As Double) As Boolean
         Try
@@ -2443,7 +2444,8 @@ Public Class clsDeductTHourEHour
             'Check whether row exists for the date in tblEmployeeDayCalc table
             Dim dtEmpD As DataTable = objFenrotoDataHalper.CheckDateWiseDayCalc(vEmpId, vLeaveId, CDate(vAttDate.ToString("yyyy-MM-dd")))
             If dtEmpD Is Nothing Then Throw New Exception(objFenrotoDataHalper.ErrorLog)
-            ' With no date row nothing is zeroed, but the week and total below are still reduced.
+            ' Without a date row holding a DayValue above 0 nothing was credited, so nothing is taken back.
+            If dtEmpD.Rows.Count = 0 OrElse Convert.ToDouble(dtEmpD.Rows(0)("DayValue")) <= 0 Then Return True
             If dtEmpD.Rows.Count > 0 Then
                 'Update tblEmployeeDayCalc
                 Dim rt As Boolean = objFenrotoDataHalper.UpdateDateWiseDayCalc(vEmpId, vLeaveId, CDate(vAttDate.ToString("yyyy-MM-dd")), 0)

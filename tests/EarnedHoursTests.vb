@@ -372,6 +372,19 @@ Public Class EarnedHoursTests
     End Sub
 
     <Fact>
+    Public Sub ReprocessDayCalculation_AbsentOnADateNeverCreditedLeavesWeekAndTotal()
+        SeedPerson()
+        SeedLeaveDays(3, 12, 10.36)
+        Exec("INSERT INTO tblWeekWiseDayCalc (Emp_Id, Leave_Id, WeekEnd, WeekValue) VALUES (@p0, 3, @p1, 0.36)", emp, Sql(LastMonday().AddDays(6)))
+        Dim job As New clsDeductTHourEHour(1)
+
+        Assert.True(job.ReprocessDayCalculation(emp, LastMonday().AddDays(2), LastMonday().AddDays(6), 2), job.ErrorLog)
+
+        Assert.Equal(0.36, CDbl(WeekValue(3, LastMonday().AddDays(6))), 3)
+        Assert.Equal(10.36, LeaveDays(3), 3)
+    End Sub
+
+    <Fact>
     Public Sub DeductDayCalculation_TakesTheStoredDayValueOffTheWeekItFallsIn()
         SeedPerson()
         SeedLeaveDays(3, 12, 1.36)
