@@ -107,7 +107,8 @@ Partial Public Class clsShiftTotalHoursProcess
                 End If
 
                 ' An out time of 1900-01-01 00:00:00 means the record has no clock-out. It adds
-                ' nothing to the totals, but it still moves vPreBrId and the row counter.
+                ' nothing to the totals and leaves vPreBrId alone, but it still moves the row
+                ' counter.
                 If vOutTime.ToString("yyyy-MM-dd HH:mm:ss") <> "1900-01-01 00:00:00" Then
                     If vMaxOutTime.ToString("yyyy-MM-dd HH:mm:ss") = "1900-01-01 00:00:00" Then
                         vMaxOutTime = vOutTime ''Get the latest out time to compare
@@ -177,8 +178,8 @@ Partial Public Class clsShiftTotalHoursProcess
 
                     ''add value to the table
 
-                    If vLastBrId = 0 Then
-                        'First record added to table
+                    If vPreBrId = 0 Then
+                        'First record with a clock-out added to table
                         vWorkedHour = CalulateHours(vInTime, vOutTime)
                         ' A Variable shift counts no deduction or break minutes and is flagged
                         ' IsDefault = 1. The weekly sum then takes its actual hours instead of its
@@ -308,9 +309,9 @@ Partial Public Class clsShiftTotalHoursProcess
                             tblEmployeeHour.Rows.Add(AttRegId, vBranchId, vWorkedHour, vLateDeMin, vEalyDeMin, vDedHour, vBreakMin, vIsDefault, vJobRoleId, vIgnorBreak, 0, 0)
                         End If
                     End If
+                    vPreBrId = vBranchId
 
                 End If
-                vPreBrId = vBranchId
                 vPreOutTime = vOutTime
                 vLastBrId = vLastBrId + 1
 

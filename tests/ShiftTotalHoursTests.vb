@@ -128,6 +128,23 @@ Public Class ShiftTotalHoursTests
         Assert.Equal(390.0, WeekTotal(ids(1), "TotalHour"))
     End Sub
 
+    ''' <summary>A record without clock-out at another branch, between two records of one branch, takes none of that branch's hours.</summary>
+    <Fact>
+    Public Sub ProcessEmployeeHoursShift_AnUnclosedRecordAtAnotherBranchTakesNoHours()
+        Dim ids As Integer() = Setup()
+        Dim branch2 As Integer = SeedBranch()
+        Dim attRegId As Integer = SeedRegister(ids(1), ids(0))
+        SeedShTR(ids, attRegId, Day & " 09:00", Day & " 12:00")
+        SeedShTR({branch2, ids(1), ids(2)}, attRegId, Day & " 12:15", "1900-01-01 00:00")
+        SeedShTR(ids, attRegId, Day & " 13:00", Day & " 17:00")
+
+        Dim process As New clsShiftTotalHoursProcess(1)
+        Assert.True(process.ProcessEmployeeHoursShift(ids(1), attRegId, ids(0), D(Day), "Process"), process.ErrorLog)
+
+        Dim dt As DataTable = Rows("SELECT Branch_Id, ActualHours, DeductedHour FROM tblShAttTotalHours WHERE AttReg_Id = @p0", attRegId)
+        Assert.Equal({CDbl(ids(0)), 420, 420}, dt.Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray).Select(Function(v) Convert.ToDouble(v)).ToArray())
+    End Sub
+
     <Fact>
     Public Sub ProcessEmployeeHours_KeepsARowForEachBranchOfTheDay()
         Dim ids As Integer() = Setup()
