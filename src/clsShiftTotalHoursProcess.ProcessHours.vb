@@ -325,8 +325,8 @@ Partial Public Class clsShiftTotalHoursProcess
                     ' records adds its manual break each time.
                     TotalBreakedHour = TotalBreakedHour + MBreakmin
 
-                    ' The first record assigns the totals. Later records add to them.
-                    If Count = 0 Then
+                    ' The first record with a clock-out assigns the totals. Later records add to them.
+                    If vLastBranchId = 0 Then
 
                         ' Deduct mode: late and early minutes come from the shift's deduction
                         ' rules. Adjusted times are not written back to the record.
@@ -1690,8 +1690,8 @@ Partial Public Class clsShiftTotalHoursProcess
                         End If
 
                     Else
-                        ' The record is at the same branch as the previous record, which may
-                        ' itself have had no clock-out.
+                        ' The record is at the same branch as the previous record with a
+                        ' clock-out.
                         If vLastBranchId = BranchId_TR Then
                             ' Deduct mode for a later record at the same branch. Totals are added.
                             If AbsentDeductStatus = 1 Then
@@ -4356,6 +4356,7 @@ Partial Public Class clsShiftTotalHoursProcess
                         End If
                     End If
 
+                    vLastBranchId = BranchId_TR
                 Else
 
                     ' This record has no clock-out, so only the clock-in is adjusted. No hours or
@@ -4985,11 +4986,9 @@ Partial Public Class clsShiftTotalHoursProcess
                     End If
 
                 End If
-                ' This runs for every record, with or without a clock-out. The next record's
-                ' branch comparison and break gap therefore always refer to the record just
-                ' processed. LastOutTime keeps the adjusted clock-out, or the 1900 marker when
-                ' this record had none.
-                vLastBranchId = BranchId_TR
+                ' This runs for every record, with or without a clock-out, so the next record's
+                ' break gap always refers to the record just processed. LastOutTime keeps the
+                ' adjusted clock-out, or the 1900 marker when this record had none.
                 ' The next record measures its break gap from this value.
                 LastOutTime = OutTime
                 ' Must stay the last step of the pass, so that the final-flush check sees the

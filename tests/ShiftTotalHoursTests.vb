@@ -129,8 +129,10 @@ Public Class ShiftTotalHoursTests
     End Sub
 
     ''' <summary>A record without clock-out at another branch, between two records of one branch, takes none of that branch's hours.</summary>
-    <Fact>
-    Public Sub ProcessEmployeeHoursShift_AnUnclosedRecordAtAnotherBranchTakesNoHours()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub ProcessEmployeeHours_AnUnclosedRecordAtAnotherBranchTakesNoHours(ByVal byShift As Boolean)
         Dim ids As Integer() = Setup()
         Dim branch2 As Integer = SeedBranch()
         Dim attRegId As Integer = SeedRegister(ids(1), ids(0))
@@ -139,7 +141,8 @@ Public Class ShiftTotalHoursTests
         SeedShTR(ids, attRegId, Day & " 13:00", Day & " 17:00")
 
         Dim process As New clsShiftTotalHoursProcess(1)
-        Assert.True(process.ProcessEmployeeHoursShift(ids(1), attRegId, ids(0), D(Day), "Process"), process.ErrorLog)
+        Dim ok As Boolean = If(byShift, process.ProcessEmployeeHoursShift(ids(1), attRegId, ids(0), D(Day), "Process"), process.ProcessEmployeeHours(ids(1), attRegId, ids(0), D(Day), "Process", 0))
+        Assert.True(ok, process.ErrorLog)
 
         Dim dt As DataTable = Rows("SELECT Branch_Id, ActualHours, DeductedHour FROM tblShAttTotalHours WHERE AttReg_Id = @p0", attRegId)
         Assert.Equal({CDbl(ids(0)), 420, 420}, dt.Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray).Select(Function(v) Convert.ToDouble(v)).ToArray())
