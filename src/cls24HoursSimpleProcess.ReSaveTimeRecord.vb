@@ -76,9 +76,9 @@ Partial Public Class cls24HoursSimpleProcess
                 Return False
             End If
 
-            ' Work-off, holiday and leave days skip time records and shift analysis entirely; they
-            ' take the Else branch below.
-            If vStatus <> "OnWorkOff" And vStatus <> "OnHoliday" And vStatus <> "OnLeave" Then
+            ' Work-off, holiday, leave and absent days skip time records and shift analysis
+            ' entirely; they take the Else branch below.
+            If vStatus <> "OnWorkOff" And vStatus <> "OnHoliday" And vStatus <> "OnLeave" And vStatus <> "Absent" Then
 
                 'Saving Default Records in Time Record Table 
                 'EmployeeId, AttendanceRegisterId, Shift_id, RecDate, InTime, OutTime, Defaulter, Approved

@@ -611,7 +611,7 @@ Partial Public Class cls24HoursSimpleProcess
                 strucTimeRecord = Nothing
                 strucTimeRecord.RecDate = LastProTS.Date
                 lstInOutTimes.Clear()
-                UpdateTimeRecord("OnWorkOff", LastProTS)
+                UpdateTimeRecord("Absent", LastProTS)
             ElseIf Mode = ShiftProcessMode.PresentOnHoliday Then
                 getProcessedRecords(LastProTS)
                 For Each dr As DataRow In rowAvailableShifts

@@ -78,9 +78,9 @@ Partial Public Class cls24HoursSimpleProcess
                 Return False
             End If
 
-            ' Leave, holiday and work-off days carry no punches, so they take the register and
-            ' hours path below instead of saving in/out pairs.
-            If vStatus <> "OnWorkOff" And vStatus <> "OnHoliday" And vStatus <> "OnLeave" Then
+            ' Leave, holiday, work-off and absent days carry no punches, so they take the register
+            ' and hours path below instead of saving in/out pairs.
+            If vStatus <> "OnWorkOff" And vStatus <> "OnHoliday" And vStatus <> "OnLeave" And vStatus <> "Absent" Then
 
                 'this is because if registration did not exist earlier, in/out will also not. so SaveTimeRecordReprocess will return false coz the transaction did not exist or updated
                 If lstInOutTimes.Count > 0 Then
@@ -498,13 +498,13 @@ Partial Public Class cls24HoursSimpleProcess
         ElseIf Mode = ShiftProcessMode.Absent Then
 
             ' Days without punches save only the record date and an empty pair list. Absent is
-            ' stored under the same status as WorkOff.
+            ' stored under its own status, apart from WorkOff.
             strucTimeRecord = Nothing
             With strucTimeRecord
                 .RecDate = CurrentProcessDate
             End With
             lstInOutTimes.Clear()
-            SaveTimeRecord("OnWorkOff")
+            SaveTimeRecord("Absent")
         ElseIf Mode = ShiftProcessMode.Leave Then
             strucTimeRecord = Nothing
             With strucTimeRecord

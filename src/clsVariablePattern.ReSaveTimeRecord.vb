@@ -90,8 +90,8 @@ Partial Public Class clsVariablePattern
                     Return False
                 End If
             End If
-            ' Any status other than these three is treated as a worked day with clock records.
-            If vStatus <> "OnWorkOff" And vStatus <> "OnHoliday" And vStatus <> "OnLeave" Then
+            ' Any status other than these four is treated as a worked day with clock records.
+            If vStatus <> "OnWorkOff" And vStatus <> "OnHoliday" And vStatus <> "OnLeave" And vStatus <> "Absent" Then
 
                 If lstInOutTimes.Count > 0 Then
                     For Each r In lstInOutTimes
@@ -394,7 +394,7 @@ Partial Public Class clsVariablePattern
                     Return False
                 End If
             End If
-            If vStatus <> "OnWorkOff" And vStatus <> "OnHoliday" And vStatus <> "OnLeave" Then
+            If vStatus <> "OnWorkOff" And vStatus <> "OnHoliday" And vStatus <> "OnLeave" And vStatus <> "Absent" Then
 
 
                 If lstInOutTimes.Count > 0 Then

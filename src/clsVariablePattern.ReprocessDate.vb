@@ -81,7 +81,7 @@ Partial Public Class clsVariablePattern
                 strucTimeRecord = Nothing
                 strucTimeRecord.RecDate = LastProTS.Date
                 lstInOutTimes.Clear()
-                UpdateTimeRecord("OnWorkOff", LastProTS)
+                UpdateTimeRecord("Absent", LastProTS)
             ElseIf Mode = ShiftProcessMode.PresentOnHoliday Then
                 getProcessedRecords(LastProTS)
                 For Each row As DataRow In rowAvailableShifts

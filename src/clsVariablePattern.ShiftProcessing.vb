@@ -209,7 +209,7 @@ Partial Public Class clsVariablePattern
             strucTimeRecord = Nothing
             strucTimeRecord.RecDate = CurrentProcessDate
             lstInOutTimes.Clear()
-            SaveTimeRecord("OnWorkOff")
+            SaveTimeRecord("Absent")
 
         ElseIf Mode = ShiftProcessMode.Leave Then
             strucTimeRecord = Nothing

@@ -529,7 +529,7 @@ Partial Public Class clsVisiblilityProcess
                     .RecDate = LastProTS.Date
                 End With
                 lstInOutTimes.Clear()
-                UpdateTimeRecord("OnWorkOff", LastProTS)
+                UpdateTimeRecord("Absent", LastProTS)
             ElseIf Mode = ShiftProcessMode.PresentOnHoliday Then
                 getProcessedRecords(LastProTS)
                 For Each row As DataRow In rowAvailableShifts

@@ -80,9 +80,9 @@ Partial Public Class clsVisiblilityProcess
                 End If
                 Return False
             End If
-            ' The work-off, holiday and leave statuses skip punch reconciliation and take the Else
-            ' branch.
-            If vStatus <> "OnWorkOff" And vStatus <> "OnHoliday" And vStatus <> "OnLeave" Then
+            ' The work-off, holiday, leave and absent statuses skip punch reconciliation and take
+            ' the Else branch.
+            If vStatus <> "OnWorkOff" And vStatus <> "OnHoliday" And vStatus <> "OnLeave" And vStatus <> "Absent" Then
                 ' With no punches, shift analysis is skipped, but the weekly leave recalculation
                 ' below still runs.
                 If lstInOutTimes.Count > 0 Then

@@ -59,9 +59,9 @@ Partial Public Class clsVisiblilityProcess
                 End If
                 Return False
             End If
-            ' OnWorkOff, OnHoliday and OnLeave store no time pairs. Every other status saves
-            ' the pairs from lstInOutTimes and then rebuilds the week.
-            If vStatus <> "OnWorkOff" And vStatus <> "OnHoliday" And vStatus <> "OnLeave" Then
+            ' OnWorkOff, OnHoliday, OnLeave and Absent store no time pairs. Every other status
+            ' saves the pairs from lstInOutTimes and then rebuilds the week.
+            If vStatus <> "OnWorkOff" And vStatus <> "OnHoliday" And vStatus <> "OnLeave" And vStatus <> "Absent" Then
                 If lstInOutTimes.Count > 0 Then
                     For Each row As PE2RETimeRecord In lstInOutTimes
                         Dim shift_id As Integer = row.Shift_id
@@ -491,10 +491,10 @@ Partial Public Class clsVisiblilityProcess
                 End If
             Next
         ElseIf Mode = ShiftProcessMode.Absent Then
-            ' Absent is saved with the same status as WorkOff.
+            ' Absent is saved with its own status, apart from WorkOff.
             strucTimeRecord = New PE2RETimeRecord With {.RecDate = CurrentProcessDate}
             lstInOutTimes.Clear()
-            SaveTimeRecord("OnWorkOff")
+            SaveTimeRecord("Absent")
         ElseIf Mode = ShiftProcessMode.Leave Then
             strucTimeRecord = New PE2RETimeRecord With {.RecDate = CurrentProcessDate}
             lstInOutTimes.Clear()

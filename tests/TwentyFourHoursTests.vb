@@ -63,7 +63,7 @@ Public Class TwentyFourHoursTests
         Dim ok As Boolean = p.Start(CULng(emp), #3/3/2026#, br)
         Assert.True(ok, p.ErrorLog)
         AssertStandardDay(emp)
-        Assert.Equal("03-02:1 03-03:3", Register(emp))
+        Assert.Equal("03-02:1 03-03:2", Register(emp))
     End Sub
 
     <Theory>
@@ -72,7 +72,7 @@ Public Class TwentyFourHoursTests
     Public Sub LeaveStart_RewritesProcessedDaysAsLeave(ByVal job As String)
         Dim br As Integer
         Dim emp As Integer = Standard(br)
-        ' 4 March has no punches and is stored as 3.
+        ' 4 March has no punches and is stored as 2.
         Assert.True(New cls24HoursSimpleProcess(Account).Start(CULng(emp), #3/4/2026#, br))
         Dim lt As Long = Exec("INSERT INTO tblLeaveType (Name) VALUES ('Annual')")
         Exec("INSERT INTO tblLeaveApplication (Employee_id, Leave_id, FromDate, ToDate) VALUES (@p0, @p1, '2026-03-03', '2026-03-04')", emp, lt)
@@ -250,13 +250,13 @@ Public Class TwentyFourHoursTests
     End Sub
 
     <Fact>
-    Public Sub DayWithoutPunches_IsStoredAsWorkOff()
+    Public Sub DayWithoutPunches_IsStoredAsAbsent()
         Dim br As Integer
         Dim emp As Integer = NightShift(br)
         Dim p As New cls24HoursSimpleProcess(Account)
         Assert.True(p.Start(CULng(emp), #3/3/2026#, br), p.ErrorLog)
         Assert.Equal("", Pairs(emp))
-        Assert.Equal("03-02:3 03-03:3", Register(emp))
+        Assert.Equal("03-02:2 03-03:2", Register(emp))
     End Sub
     <Fact>
     Public Sub PunchesWithoutShift_UnderPwos_MarksDayAndNotifiesApprover()
@@ -273,7 +273,7 @@ Public Class TwentyFourHoursTests
         Dim p As New cls24HoursSimpleProcess(Account)
         Assert.True(p.Start(CULng(emp), #3/2/2026#, br), p.ErrorLog)
         Assert.Equal("", Pairs(emp))
-        Assert.Equal("3|11", String.Join("|", Rows("SELECT AttStatus, Late_Early_Status FROM tblAttendanceRegister WHERE Employee_ID = @p0", emp).Rows(0).ItemArray))
+        Assert.Equal("2|11", String.Join("|", Rows("SELECT AttStatus, Late_Early_Status FROM tblAttendanceRegister WHERE Employee_ID = @p0", emp).Rows(0).ItemArray))
         Dim n As DataTable = Rows("SELECT REmpId, EmpId, Message FROM tblNotification")
         Assert.Single(n.Rows)
         Assert.Equal(emp & "|" & boss & "|Ann Lee(E1) From Head Office(B1) has clocked in without Shift 02-03-2026", String.Join("|", n.Rows(0).ItemArray))

@@ -123,7 +123,7 @@ Public Class VariablePatternTests
         Seed()
         SeedPunches(EmpId, BranchId, "2026-12-01 09:00", "2026-12-01 17:00")
         Assert.True(New clsVariablePattern(Acc).ReStart(CULng(EmpId), D("2026-12-01"), D("2026-12-02"), BranchId))
-        Assert.Equal(3, Status("2026-12-02"))
+        Assert.Equal(2, Status("2026-12-02"))
         SeedLeave("2026-12-02")
         Dim vp As New clsVariablePattern(Acc)
         Assert.True(vp.LeaveStart(CULng(EmpId), D("2026-12-01"), D("2026-12-02"), BranchId), vp.ErrorLog & Errors())
@@ -309,7 +309,7 @@ Public Class VariablePatternTests
     End Sub
 
     <Theory>
-    <InlineData("", 3)>
+    <InlineData("", 2)>
     <InlineData("holiday", 4)>
     <InlineData("leave", 5)>
     <InlineData("weekoff", 3)>
@@ -346,7 +346,7 @@ Public Class VariablePatternTests
         Exec("INSERT INTO tblBranchDayShift (Branch_Id, DayName, Shift_Id) VALUES (@p0, 'Tuesday', @p1)", BranchId, sh)
         SeedPunches(EmpId, BranchId, "2026-12-01 09:00", "2026-12-01 17:00")
         Assert.True(New clsVariablePattern(Acc).ReStart(CULng(EmpId), D("2026-12-01"), D("2026-12-01"), BranchId), Errors())
-        Assert.Equal(3, Status("2026-12-01"))
+        Assert.Equal(2, Status("2026-12-01"))
         Assert.Equal(11, CInt(Scalar("SELECT Late_Early_Status FROM tblAttendanceRegister")))
         Assert.Contains("has clocked in without Shift 01-12-2026", CStr(Scalar("SELECT Message FROM tblNotification")))
         Assert.Equal(11, CInt(Scalar("SELECT AttFlag FROM tblLateEarlyAction")))

@@ -106,7 +106,7 @@ Public Class VisibilityProcessTests
     Public Sub LeaveStart_TurnsADayProcessedAsAbsentIntoLeave(ByVal job As String)
         Arrange()
         Assert.True(Visibility().Start(CULng(E), D("2026-12-01"), B))
-        Assert.Equal(3, Status("2026-12-01"))
+        Assert.Equal(2, Status("2026-12-01"))
         ' The leave approved for the day, which has no punches.
         SeedLeave("2026-12-01", "2026-12-01")
         Dim p As clsVisiblilityProcess = Visibility()
@@ -165,7 +165,7 @@ Public Class VisibilityProcessTests
 
         Assert.Equal("12-01 09:00-17:00", Pairs())
         Assert.Equal(1, Status("2026-12-01"))
-        Assert.Equal(3, Status("2026-12-02"))
+        Assert.Equal(2, Status("2026-12-02"))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblShiftTimeRecord WHERE Date = '2026-12-01'")))
         Assert.Equal("480/0/480", Hours())
         Assert.Equal("2026-12-06 0.12", WeekDayValue())
@@ -234,7 +234,7 @@ Public Class VisibilityProcessTests
     ''' <summary>processDate's choice of status for Tuesday 2026-12-01 (weekly off '3' = Tuesday).</summary>
     <Theory>
     <InlineData(True, False, False, False, 0, 1, "12-01 09:00-17:00")>
-    <InlineData(False, False, False, False, 0, 3, "")>
+    <InlineData(False, False, False, False, 0, 2, "")>
     <InlineData(False, True, False, False, 0, 5, "")>
     <InlineData(False, False, False, True, 0, 3, "")>
     <InlineData(False, False, True, False, 0, 4, "")>
