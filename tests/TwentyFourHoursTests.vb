@@ -258,6 +258,23 @@ Public Class TwentyFourHoursTests
         Assert.Equal("", Pairs(emp))
         Assert.Equal("03-02:2 03-03:2", Register(emp))
     End Sub
+
+    ''' <summary>Days without punches stored by Start stay Absent (2) through a later ReStart or LeaveStart, which add no leave day value for them.</summary>
+    <Theory>
+    <InlineData("ReStart")>
+    <InlineData("LeaveStart")>
+    Public Sub DaysWithoutPunches_StartThenRerun_StayAbsentWithoutDayValue(ByVal job As String)
+        Dim br As Integer
+        Dim emp As Integer = NightShift(br)
+        Dim lt As Long = Exec("INSERT INTO tblLeaveType (Name) VALUES ('Annual')")
+        Exec("INSERT INTO tblEmployeeLeave (Emp_Id, Leave_Id, Allocated_Days) VALUES (@p0, @p1, 20)", emp, lt)
+        Exec("INSERT INTO tblLeaveCalculation (Leave_Id, Calc_Percentage, EffectiveFrom) VALUES (@p0, 10, '2026-01-01')", lt)
+        Assert.True(New cls24HoursSimpleProcess(Account).Start(CULng(emp), #3/3/2026#, br))
+        Dim p As New cls24HoursSimpleProcess(Account)
+        Assert.True(If(job = "ReStart", p.ReStart(CULng(emp), #3/2/2026#, #3/3/2026#, br), p.LeaveStart(CULng(emp), #3/2/2026#, #3/3/2026#, br)), p.ErrorLog)
+        Assert.StartsWith("03-02:2 03-03:2", Register(emp))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblDateWiseDayCalc WHERE DayValue > 0")))
+    End Sub
     <Fact>
     Public Sub PunchesWithoutShift_UnderPwos_MarksDayAndNotifiesApprover()
         Dim br As Integer

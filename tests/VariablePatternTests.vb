@@ -324,6 +324,24 @@ Public Class VariablePatternTests
         Assert.Equal("", Errors())
     End Sub
 
+    ''' <summary>Working days without punches stay Absent (2) through Start (1 Dec redone from the last process date, 2 Dec new) and a later ReStart or LeaveStart, which add no leave day value for them.</summary>
+    <Theory>
+    <InlineData("ReStart")>
+    <InlineData("LeaveStart")>
+    Public Sub DaysWithoutPunches_StartThenRerun_StayAbsentWithoutDayValue(ByVal job As String)
+        Seed()
+        Exec("UPDATE tblBranch SET LastProcessedTimeStamp = '2026-12-01 00:00' WHERE Id = @p0", BranchId)
+        Dim lt As Long = Exec("INSERT INTO tblLeaveType (Name) VALUES ('Annual')")
+        Exec("INSERT INTO tblEmployeeLeave (Emp_Id, Leave_Id, Allocated_Days) VALUES (@p0, @p1, 20)", EmpId, lt)
+        Exec("INSERT INTO tblLeaveCalculation (Leave_Id, Calc_Percentage, EffectiveFrom) VALUES (@p0, 10, '2026-01-01')", lt)
+        Assert.True(New clsVariablePattern(100).Start(CULng(EmpId), D("2026-12-02"), BranchId), Errors())
+        Assert.Equal({2, 2}, {Status("2026-12-01"), Status("2026-12-02")})
+        Dim vp As New clsVariablePattern(Acc)
+        Assert.True(If(job = "ReStart", vp.ReStart(CULng(EmpId), D("2026-12-01"), D("2026-12-02"), BranchId), vp.LeaveStart(CULng(EmpId), D("2026-12-01"), D("2026-12-02"), BranchId)), Errors())
+        Assert.Equal({2, 2}, {Status("2026-12-01"), Status("2026-12-02")})
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblDateWiseDayCalc WHERE DayValue > 0")))
+    End Sub
+
     <Theory>
     <InlineData(0, 1)>
     <InlineData(1, 6)>

@@ -255,6 +255,22 @@ Public Class VisibilityProcessTests
         Assert.Equal(expectedPairs, Pairs())
     End Sub
 
+    ''' <summary>Working days without punches stored by Start stay Absent (2) through a later ReStart or LeaveStart, which add no day value for them.</summary>
+    <Theory>
+    <InlineData("ReStart")>
+    <InlineData("LeaveStart")>
+    Public Sub DaysWithoutPunches_StartThenRerun_StayAbsentWithoutDayValue(ByVal job As String)
+        Arrange()
+        SeedDayCalc()
+        Assert.True(Visibility().Start(CULng(E), D("2026-12-02"), B))
+        Dim p As clsVisiblilityProcess = Visibility()
+
+        Assert.True(If(job = "ReStart", p.ReStart(CULng(E), D("2026-12-01"), D("2026-12-02"), B), p.LeaveStart(CULng(E), D("2026-12-01"), D("2026-12-02"), B)), p.ErrorLog)
+
+        Assert.Equal({2, 2}, {Status("2026-12-01"), Status("2026-12-02")})
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblDateWiseDayCalc WHERE DayValue > 0")))
+    End Sub
+
     ''' <summary>Where Start begins: the branch's creation, a transfer in, the (re)joining date or the last process date.</summary>
     <Theory>
     <InlineData("2026-01-01", "", "", "2026-12-01")>
