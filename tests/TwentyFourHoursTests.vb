@@ -24,6 +24,13 @@ Public Class TwentyFourHoursTests
         Return emp
     End Function
 
+    ''' <summary>A leave earning 10% of each worked day, so worked days write a day value.</summary>
+    Private Shared Sub SeedDayCalc(ByVal emp As Integer)
+        Dim lt As Long = Exec("INSERT INTO tblLeaveType (Name) VALUES ('Annual')")
+        Exec("INSERT INTO tblEmployeeLeave (Emp_Id, Leave_Id, Allocated_Days) VALUES (@p0, @p1, 20)", emp, lt)
+        Exec("INSERT INTO tblLeaveCalculation (Leave_Id, Calc_Percentage, EffectiveFrom) VALUES (@p0, 10, '2026-01-01')", lt)
+    End Sub
+
     ''' <summary>Live time records: "date in-out" with times as dd HH:mm, ordered by in time.</summary>
     Private Shared Function Pairs(ByVal emp As Integer) As String
         Dim parts As New List(Of String)
@@ -266,9 +273,7 @@ Public Class TwentyFourHoursTests
     Public Sub DaysWithoutPunches_StartThenRerun_StayAbsentWithoutDayValue(ByVal job As String)
         Dim br As Integer
         Dim emp As Integer = NightShift(br)
-        Dim lt As Long = Exec("INSERT INTO tblLeaveType (Name) VALUES ('Annual')")
-        Exec("INSERT INTO tblEmployeeLeave (Emp_Id, Leave_Id, Allocated_Days) VALUES (@p0, @p1, 20)", emp, lt)
-        Exec("INSERT INTO tblLeaveCalculation (Leave_Id, Calc_Percentage, EffectiveFrom) VALUES (@p0, 10, '2026-01-01')", lt)
+        SeedDayCalc(emp)
         Assert.True(New cls24HoursSimpleProcess(Account).Start(CULng(emp), #3/3/2026#, br))
         Dim p As New cls24HoursSimpleProcess(Account)
         Assert.True(If(job = "ReStart", p.ReStart(CULng(emp), #3/2/2026#, #3/3/2026#, br), p.LeaveStart(CULng(emp), #3/2/2026#, #3/3/2026#, br)), p.ErrorLog)
@@ -400,9 +405,7 @@ Public Class TwentyFourHoursTests
         Dim br As Integer
         Dim emp As Integer = NightShift(br, "2026-03-03")
         Exec("UPDATE tblShiftAllocation SET StartDate = '2026-03-03'")
-        Dim lt As Long = Exec("INSERT INTO tblLeaveType (Name) VALUES ('Annual')")
-        Exec("INSERT INTO tblEmployeeLeave (Emp_Id, Leave_Id, Allocated_Days) VALUES (@p0, @p1, 20)", emp, lt)
-        Exec("INSERT INTO tblLeaveCalculation (Leave_Id, Calc_Percentage, EffectiveFrom) VALUES (@p0, 10, '2026-01-01')", lt)
+        SeedDayCalc(emp)
         SeedPunches(emp, br, "2026-03-03 22:05", "2026-03-04 05:55")
         Dim p As New cls24HoursSimpleProcess(Account)
         Dim ok As Boolean = If(job = "Start", p.Start(CULng(emp), #3/3/2026#, br), p.AddStart(emp, #3/3/2026#, #3/3/2026#, br))

@@ -35,6 +35,13 @@ Public Class VariablePatternTests
         Exec("INSERT INTO tblNotiApprovalRule (Designation_Id, AppDesignation_Id) VALUES (1, 2)")
     End Sub
 
+    ''' <summary>A leave earning 10% of each worked day, so worked days write a day value.</summary>
+    Private Sub SeedDayCalc()
+        Dim lt As Long = Exec("INSERT INTO tblLeaveType (Name) VALUES ('Annual')")
+        Exec("INSERT INTO tblEmployeeLeave (Emp_Id, Leave_Id, Allocated_Days) VALUES (@p0, @p1, 20)", EmpId, lt)
+        Exec("INSERT INTO tblLeaveCalculation (Leave_Id, Calc_Percentage, EffectiveFrom) VALUES (@p0, 10, '2026-01-01')", lt)
+    End Sub
+
     Private Sub SeedLeave(ByVal day As String)
         Dim lt As Long = Exec("INSERT INTO tblLeaveType (Name) VALUES ('Sick')")
         Exec("INSERT INTO tblLeaveApplication (Employee_id, Leave_id, FromDate, ToDate) VALUES (@p0, @p1, @p2, @p2)", EmpId, lt, day)
@@ -331,9 +338,7 @@ Public Class VariablePatternTests
     Public Sub DaysWithoutPunches_StartThenRerun_StayAbsentWithoutDayValue(ByVal job As String)
         Seed()
         Exec("UPDATE tblBranch SET LastProcessedTimeStamp = '2026-12-01 00:00' WHERE Id = @p0", BranchId)
-        Dim lt As Long = Exec("INSERT INTO tblLeaveType (Name) VALUES ('Annual')")
-        Exec("INSERT INTO tblEmployeeLeave (Emp_Id, Leave_Id, Allocated_Days) VALUES (@p0, @p1, 20)", EmpId, lt)
-        Exec("INSERT INTO tblLeaveCalculation (Leave_Id, Calc_Percentage, EffectiveFrom) VALUES (@p0, 10, '2026-01-01')", lt)
+        SeedDayCalc()
         Assert.True(New clsVariablePattern(100).Start(CULng(EmpId), D("2026-12-02"), BranchId), Errors())
         Assert.Equal({2, 2}, {Status("2026-12-01"), Status("2026-12-02")})
         Dim vp As New clsVariablePattern(Acc)
@@ -377,9 +382,7 @@ Public Class VariablePatternTests
     <InlineData("AddStart")>
     Public Sub WorkedDay_AddsLeaveDayValueToItsWeek(ByVal job As String)
         Seed()
-        Dim lt As Long = Exec("INSERT INTO tblLeaveType (Name) VALUES ('Annual')")
-        Exec("INSERT INTO tblEmployeeLeave (Emp_Id, Leave_Id, Allocated_Days) VALUES (@p0, @p1, 20)", EmpId, lt)
-        Exec("INSERT INTO tblLeaveCalculation (Leave_Id, Calc_Percentage, EffectiveFrom) VALUES (@p0, 10, '2026-01-01')", lt)
+        SeedDayCalc()
         SeedPunches(EmpId, BranchId, "2026-12-01 09:00", "2026-12-01 17:00")
         Dim ok As Boolean
         Select Case job
